@@ -18,7 +18,7 @@ Public Class XLMLDocument
 
     Private Const AbschnittEnde As String = "END"
     Private Const AbschnittStart As String = "START"
-    Private pXDoc As XmlDocument
+    Private pXDoc As Xml.XmlDocument
     Private pXLMLDocNode As XmlNode
     Private pDocPropNode As XmlNode
     Private pNamedCells As New List(Of String)
@@ -32,7 +32,7 @@ Public Class XLMLDocument
         ' holding the sheets read before the error.
         If IO.File.Exists(XLMLDocPath) Then
             Try
-                pXDoc = New XmlDocument()
+                pXDoc = New Xml.XmlDocument()
                 ' With no resolver, Load fetches no external DTDs or entities.
                 pXDoc.XmlResolver = Nothing
                 pXDoc.Load(XLMLDocPath)
@@ -55,7 +55,7 @@ Public Class XLMLDocument
 
     End Sub
 
-    Public ReadOnly Property XMLDoc() As XmlDocument
+    Public ReadOnly Property XMLDoc() As Xml.XmlDocument
         Get
             Return pXDoc
         End Get

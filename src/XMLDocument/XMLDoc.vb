@@ -291,7 +291,7 @@ Namespace XMLDocument
         End Function
 
         Public Shared Function LoadFromXML_Seq(ByVal Path As String, Optional ByVal Compressed As Boolean = False, Optional ByVal SupressMessages As Boolean = False, Optional ByVal BinarySaveOnImport As Boolean = False) As XMLDoc
-            Dim t1 As Double = Timer
+            Dim t1 As Double = Microsoft.VisualBasic.DateAndTime.Timer
             Try
                 If (MainXMLDoc Is Nothing) Then
                     MainXMLDoc = New XMLDoc
@@ -640,7 +640,7 @@ Namespace XMLDocument
         End Sub
 
         Public Function Save(Optional ByVal SupressMessages As Boolean = False) As Boolean
-            Dim t1 As Double = Timer
+            Dim t1 As Double = Microsoft.VisualBasic.DateAndTime.Timer
             Dim fs As FileStream = Nothing
             RaiseEvent BeforeSave(Me, New SaveDocEventArgs(Me, SupressMessages, Nothing))
 
@@ -1101,9 +1101,9 @@ Namespace XMLDocument
 #End Region
 
 #Region "Create or AEInfo"
-        Public Property AEComment() As String
-        Public Property AEComputer() As String
-        Public Property AEDateTime() As String
+        Public Property AEComment() As String Implements IObjectSyncInfo.AEComment
+        Public Property AEComputer() As String Implements IObjectSyncInfo.AEComputer
+        Public Property AEDateTime() As String Implements IObjectSyncInfo.AEDateTime
 
         <ComponentModel.Category("XML Dokument Eigenschaften"), ComponentModel.ReadOnly(True), ComponentModel.DisplayName("Letzte Änderung")> Public ReadOnly Property AEDateTimeFormatted() As String
             Get
@@ -1114,9 +1114,9 @@ Namespace XMLDocument
                 End Try
             End Get
         End Property
-        Public Property AEUser() As String
-        Public Property CreateComputer() As String
-        Public Property CreateDateTime() As String
+        Public Property AEUser() As String Implements IObjectSyncInfo.AEUser
+        Public Property CreateComputer() As String Implements IObjectSyncInfo.CreateComputer
+        Public Property CreateDateTime() As String Implements IObjectSyncInfo.CreateDateTime
         <ComponentModel.Category("XML Dokument Eigenschaften"), ComponentModel.ReadOnly(True), ComponentModel.DisplayName("Erstellungsdatum")> Public ReadOnly Property CreateDateTimeFormatted() As String
             Get
                 Try
@@ -1127,29 +1127,29 @@ Namespace XMLDocument
                 End Try
             End Get
         End Property
-        Public Property CreateUser() As String
+        Public Property CreateUser() As String Implements IObjectSyncInfo.CreateUser
         Private _AESuspended As Boolean = False
 
-        Public Sub SetAEInfo()
+        Public Sub SetAEInfo() Implements IObjectSyncInfo.SetAEInfo
             If Not _AESuspended Then
                 _AEDateTime = Format(Now, "yyyyMMddHHmmss")
                 _AEUser = My.User.Name
                 _AEComputer = My.Computer.Name
             End If
         End Sub
-        Public Sub SetCreateInfo()
+        Public Sub SetCreateInfo() Implements IObjectSyncInfo.SetCreateInfo
             _CreateDateTime = Format(Now, "yyyyMMddHHmmss")
             _CreateUser = My.User.Name
             _CreateComputer = My.Computer.Name
             SetAEInfo()
         End Sub
-        Public Sub SetAEComment(ByVal Comment As String)
+        Public Sub SetAEComment(ByVal Comment As String) Implements IObjectSyncInfo.SetAEComment
             _AEComment = Comment
         End Sub
-        Public Sub ResumeAE()
+        Public Sub ResumeAE() Implements IObjectSyncInfo.ResumeAE
             _AESuspended = False
         End Sub
-        Public Sub SuspendAE()
+        Public Sub SuspendAE() Implements IObjectSyncInfo.SuspendAE
             _AESuspended = True
         End Sub
 #End Region

@@ -1,0 +1,5 @@
+Public Class SmokeTests
+    <Fact> Public Sub Placeholder()
+        Assert.True(True)
+    End Sub
+End Class
