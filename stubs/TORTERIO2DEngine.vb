@@ -28,7 +28,10 @@ Namespace TORTERIO.TORTERIO2DEngine
             Do Until t Is GetType(Object)
                 For Each fi As FieldInfo In t.GetFields(Flags)
                     If Not fi.IsNotSerialized AndAlso Not GetType([Delegate]).IsAssignableFrom(fi.FieldType) AndAlso Array.IndexOf(skip, fi.Name) < 0 Then
-                        info.AddValue(fi.Name, fi.GetValue(obj))
+                        Dim v As Object = fi.GetValue(obj)
+                        ' Enums go by name: Mono's SoapFormatter reads a boxed enum back as its default value.
+                        If TypeOf v Is [Enum] Then v = v.ToString
+                        info.AddValue(fi.Name, v)
                     End If
                 Next
                 t = t.BaseType
@@ -41,7 +44,11 @@ Namespace TORTERIO.TORTERIO2DEngine
                 Do Until t Is GetType(Object)
                     Dim fi As FieldInfo = t.GetField(e.Name, Flags)
                     If fi IsNot Nothing Then
-                        fi.SetValue(obj, info.GetValue(e.Name, fi.FieldType))
+                        If fi.FieldType.IsEnum Then
+                            fi.SetValue(obj, [Enum].Parse(fi.FieldType, CStr(e.Value)))
+                        Else
+                            fi.SetValue(obj, info.GetValue(e.Name, fi.FieldType))
+                        End If
                         Exit Do
                     End If
                     t = t.BaseType
