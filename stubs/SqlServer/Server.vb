@@ -100,24 +100,27 @@ Partial Friend Class Session
                 If (status And &H8) <> 0 AndAlso tranDepth > 0 Then ' RESETCONNECTION: a pooled connection is reused
                     Exec("ROLLBACK") : tranDepth = 0
                 End If
-                Select Case type
-                    Case &H12 ' PRELOGIN: VERSION 9.0.5000 and ENCRYPT_NOT_SUP
-                        out.Bytes({0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 9, 0, &H13, &H88, 0, 0, 2})
-                        Send(False)
-                        Continue Do
-                    Case &H10
-                        If Not Login(data) Then Send(True) : Exit Do
-                    Case &H1 : Batch(data)
-                    Case &H3 : Rpc(data)
-                    Case &HE : TransactionRequest(data)
-                    Case &H6 : out.Done(&HFD, &H20, 0, 0) ' attention
-                    Case Else : Trace("unknown message", type.ToString())
-                End Select
+                Try
+                    Select Case type
+                        Case &H12 ' PRELOGIN: VERSION 9.0.5000 and ENCRYPT_NOT_SUP
+                            out.Bytes({0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 9, 0, &H13, &H88, 0, 0, 2})
+                            Send(False)
+                            Continue Do
+                        Case &H10
+                            If Not Login(data) Then Send(True) : Exit Do
+                        Case &H1 : Batch(data)
+                        Case &H3 : Rpc(data)
+                        Case &HE : TransactionRequest(data)
+                        Case &H6 : out.Done(&HFD, &H20, 0, 0) ' attention
+                        Case Else : Throw New SqlError(4002, "The stand-in does not take TDS messages of type " & type & ".")
+                    End Select
+                Catch ex As Exception When Not TypeOf ex Is IOException
+                    out = New TdsWriter : ReportError(ex) : out.Done(&HFD, 2, 0, 0)
+                End Try
                 Send(True)
             Loop
-        Catch ex As IOException
-        Catch ex As SocketException
-        Catch ex As ObjectDisposedException
+        Catch ex As Exception ' client gone or server stopped
+            Trace("connection ended", ex.Message)
         Finally
             Close()
         End Try

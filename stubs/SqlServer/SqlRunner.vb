@@ -28,7 +28,7 @@ Partial Friend Class Session
                         If Not ExecText(st, ps) Then Return False
                         Continue For
                     Case "CREATE", "ALTER"
-                        If w(1).StartsWith("PROC") OrElse w(3).StartsWith("PROC") Then ' takes the rest of the batch
+                        If w(1).StartsWith("PROC") OrElse (w(1) = "OR" AndAlso w(3).StartsWith("PROC")) Then ' takes the rest of the batch
                             DefineProc(t.GetRange(rng(0), t.Count - rng(0)), w(0) = "CREATE" AndAlso w(1) <> "OR")
                             out.Done(tok, 1, 0, 0)
                             Return True
@@ -36,7 +36,7 @@ Partial Friend Class Session
                         ExecSqlite(st, ps, tok) : Continue For
                     Case "DROP"
                         If Not w(1).StartsWith("PROC") Then ExecSqlite(st, ps, tok) : Continue For
-                        Exec("DELETE FROM __procedures WHERE name = @p0 COLLATE NOCASE", ProcName(w(2)))
+                        Exec("DELETE FROM __procedures WHERE name = @p0", ProcName(String.Concat(st)))
                     Case Else
                         ExecSqlite(st, ps, tok) : Continue For
                 End Select
@@ -54,7 +54,7 @@ Partial Friend Class Session
     Private Sub ExecSqlite(st As List(Of String), ps As Dictionary(Of String, Object), tok As Integer)
         Dim sql = Translate(st), kind = Array.IndexOf({"INSERT", "DELETE", "UPDATE"}, Words(st)(0))
         Trace("sqlite", sql)
-        Using cmd = Cmd(sql, ps), rd = cmd.ExecuteReader()
+        Using c = Cmd(sql, ps), rd = c.ExecuteReader()
             If rd.FieldCount > 0 Then
                 out.Done(tok, &H11, &HC1, WriteResult(rd))
             Else
@@ -123,23 +123,23 @@ Partial Friend Class Session
     ''' <summary>Column type from the declared SQL type, else from the first value; falls back to wider types
     ''' (then nvarchar) when a value does not convert. Converts the column's values in place.</summary>
     Private Shared Function PickKind(t As String, rows As List(Of Object()), i As Integer) As ColKind
-        Dim has = Function(ParamArray s() As String) s.Any(Function(x) t.Contains(x))
+        Dim has = Function(s As String()) s.Any(Function(x) t.Contains(x))
         Dim k As ColKind
-        If has("uniqueidentifier", "guid") Then
+        If has({"uniqueidentifier", "guid"}) Then
             k = ColKind.Guid
-        ElseIf has("bigint") Then
+        ElseIf has({"bigint"}) Then
             k = ColKind.I8
-        ElseIf has("int") Then
+        ElseIf has({"int"}) Then
             k = ColKind.I4
-        ElseIf has("bit", "bool") Then
+        ElseIf has({"bit", "bool"}) Then
             k = ColKind.Bit
-        ElseIf has("float", "real", "doub", "dec", "numeric", "money") Then
+        ElseIf has({"float", "real", "doub", "dec", "numeric", "money"}) Then
             k = ColKind.F8
-        ElseIf has("date", "time") Then
+        ElseIf has({"date", "time"}) Then
             k = ColKind.DT
-        ElseIf has("char", "text", "clob", "xml") Then
+        ElseIf has({"char", "text", "clob", "xml"}) Then
             k = ColKind.Str
-        ElseIf has("binary", "blob", "image") Then
+        ElseIf has({"binary", "blob", "image"}) Then
             k = ColKind.Bin
         Else
             Dim v = rows.Select(Function(r) r(i)).FirstOrDefault(Function(x) Not IsDBNull(x))
@@ -150,9 +150,9 @@ Partial Friend Class Session
         Dim tries = If(k = ColKind.I4, {k, ColKind.I8, ColKind.F8, ColKind.Str}, If(k = ColKind.I8 OrElse k = ColKind.Bit, {k, ColKind.I8, ColKind.F8, ColKind.Str}, {k, ColKind.F8, ColKind.Str}))
         For Each c In tries
             Try
-                Dim conv = rows.Select(Function(r) Conv(c, r(i))).ToArray()
+                Dim vals = rows.Select(Function(r) Conv(c, r(i))).ToArray()
                 For j = 0 To rows.Count - 1
-                    rows(j)(i) = conv(j)
+                    rows(j)(i) = vals(j)
                 Next
                 Return c
             Catch ex As Exception
@@ -320,10 +320,11 @@ Partial Friend Class Session
         For Each a In SplitTop(st.Skip(nameEnd + 1).ToList())
             Dim s = NextSig(a, -1), key = ""
             If s >= a.Count Then Continue For
-            If a(s).StartsWith("@") AndAlso Tok(a, NextSig(a, s)) = "=" Then key = a(s) : a = a.Skip(NextSig(a, s) + 1).ToList()
-            Dim e = a.FindLastIndex(Function(x) Not IsTrivia(x))
-            If {"OUT", "OUTPUT"}.Contains(Up(a(e))) Then a(e) = ""
-            args.Add(New KeyValuePair(Of String, Object)(key, Scalar("SELECT " & Translate(a), ps)))
+            Dim v = a
+            If a(s).StartsWith("@") AndAlso Tok(a, NextSig(a, s)) = "=" Then key = a(s) : v = a.Skip(NextSig(a, s) + 1).ToList()
+            Dim e = v.FindLastIndex(Function(x) Not IsTrivia(x))
+            If e >= 0 AndAlso {"OUT", "OUTPUT"}.Contains(Up(v(e))) Then v(e) = ""
+            args.Add(New KeyValuePair(Of String, Object)(key, Scalar("SELECT " & Translate(v), ps)))
         Next
         Return CallProc(ProcName(String.Concat(st.GetRange(i, nameEnd - i + 1))), args)
     End Function
