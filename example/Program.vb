@@ -38,7 +38,8 @@ Module Program
 
         Dim form As New Form With {.Text = "TORTERIO.XMLStructure – " & XMLProject.ActiveProject.Name, .Width = 700, .Height = 600}
         Dim grid As New PropertyGrid With {.Dock = DockStyle.Fill}
-        Dim list As New ListBox With {.Dock = DockStyle.Left, .Width = 220, .DataSource = items, .Name = "lstObjects"}
+        Dim list As New ListBox With {.Dock = DockStyle.Left, .Width = 220, .FormattingEnabled = True, .DataSource = items, .Name = "lstObjects"}
+        AddHandler list.Format, Sub(sender, e) e.Value = TypeName(e.ListItem) & ": " & If(TypeOf e.ListItem Is TORTERIOTheme, e.ListItem.ThemeName, If(TypeOf e.ListItem Is TORTERIOGraphNode, e.ListItem.GElement.Name, e.ListItem.Name))
         AddHandler list.SelectedIndexChanged, Sub() grid.SelectedObject = list.SelectedItem
         form.Controls.Add(grid)
         form.Controls.Add(list)
@@ -57,7 +58,7 @@ Module Program
         field(TORTERIOTheme.ThemeFieldCols.FieldMultiply) = 1
         field(TORTERIOTheme.ThemeFieldCols.StdValue) = ""
         theme.AddField(field)
-        doc.AddTheme(theme)
+        doc.Themes.Add(theme, theme.ThemeName)
 
         Dim line = doc.GraphDoc.AddPolyLine("Raum1", {New TORTERIOPoint(0, 0), New TORTERIOPoint(10, 0), New TORTERIOPoint(10, 5)})
         Dim node As New TORTERIOGraphNode()
