@@ -74,8 +74,8 @@ Public Class FThematicsEditor
     End Sub
 
     Private Sub FThematicsEditor_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
-        ' This runs on every close, including Abbrechen and the close from Load.
-        pTheme.Thematics = CType(dgThematics.DataSource, DataTable)
+        ' This runs on every close, including Abbrechen; after the close from Load the grid is unbound.
+        If dgThematics.DataSource IsNot Nothing Then pTheme.Thematics = CType(dgThematics.DataSource, DataTable)
     End Sub
 
     Private Sub FThematicsEditor_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load

@@ -68,7 +68,8 @@ Public Class TORTERIOThematicsEditor
             ' Closing the form writes the table back to Theme.Thematics.
             ShowDialog(provider, frm)
         End Using
-        ' Brings the layers and the drawn thematic shapes in line with the edited rules.
+        ' Puts the rules' layers (with the colours set in the form) under the root layer of the drawing,
+        ' where the form's Load reads the colours back and its delete removes them.
         Theme.UpdateThematics()
         Return value
     End Function
@@ -86,7 +87,6 @@ Public Class TORTERIOThemeCategoryEditor
             ' The form adds, renames and removes through the theme itself.
             ShowDialog(provider, frm)
         End Using
-        Theme.NotifyCategoryChangedSubscribers()
         Return value
     End Function
 End Class

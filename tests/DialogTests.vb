@@ -1,0 +1,277 @@
+Imports System.ComponentModel
+Imports System.ComponentModel.Design
+Imports System.Drawing
+Imports System.Drawing.Design
+Imports System.IO
+Imports System.Linq
+Imports System.Reflection
+Imports System.Windows.Forms.Design
+Imports TORTERIO.TORTERIOGeometrics
+Imports TORTERIO.XMLStructure
+Imports TORTERIO.XMLStructure.XMLDocument
+
+''' <summary>The library's dialogs, opened from a PropertyGrid as the host program shows them.</summary>
+Public Class DialogTests
+    <Fact> Public Sub EachEditorOpensItsDialogFromThePropertyGrid()
+        Dim theme As TORTERIOTheme = NewTheme("Bezeichnung")
+        Dim opened As New List(Of String)
+        Dim answer As Action(Of Form) = Sub(f)
+                                            opened.Add(f.Name)
+                                            If f.Name <> "LongTextEditorForm" Then f.Close() : Exit Sub
+                                            Find(Of TextBox)(f, "txtValue").Text = "Function Main() As Integer" & vbCrLf & "Return 1" & vbCrLf & "End Function"
+                                            Accept(f)
+                                        End Sub
+        Edit(New XMLProject("P"), "DataSourcesEditor", answer)
+        For Each p As String In {"FieldTableEdit", "ThematicsEdit", "CategoryEdit", "QueriesEdit", "UserDefinedFunctionsEdit"}
+            Edit(theme, p, answer)
+        Next
+        Assert.Equal({"FDataSource", "FFieldEditor", "FThematicsEditor", "FCategoryEditor", "FQueryEditor", "LongTextEditorForm"}, opened)
+        Assert.StartsWith("Function Main()", theme.UserDefinedFunctions)
+    End Sub
+
+    <Fact> Public Sub FieldEditorAddsRenamesDeletesMovesAndExports()
+        Dim theme As TORTERIOTheme = NewTheme("Bezeichnung")
+        Dim csv As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".csv")
+        Dim changes As String() = Nothing
+        Edit(theme, "FieldTableEdit", Sub(f)
+                                          Dim dg = Find(Of DataGridView)(f, "dgFields")
+                                          Find(Of Button)(f, "cmdShowAEList").PerformClick()
+                                          For Each t As String In {"Zahl", "Kommazahl", "Zeichenfolge"}
+                                              Find(Of ComboBox)(f, "cmbFieldType").SelectedItem = t
+                                              Find(Of TextBox)(f, "txtFieldName").Text = t & "Feld"
+                                              Find(Of Button)(f, "cmdNewField").PerformClick()
+                                          Next
+                                          EditCell(dg, 2, "FieldName", "Breite")
+                                          dg.CurrentCell = dg.Rows(0).Cells("FieldName")
+                                          Nested(Sub() Find(Of Button)(f, "cmdDelete").PerformClick(), AddressOf Accept)
+                                          dg.CurrentCell = dg.Rows(2).Cells("FieldName")
+                                          Find(Of Button)(f, "cmdUp").PerformClick()
+                                          dg.CurrentCell = dg.Rows(0).Cells("FieldName")
+                                          Find(Of Button)(f, "cmdDown").PerformClick()
+                                          Nested(Sub() Find(Of Button)(f, "cmdExportFields").PerformClick(), Sub(d) SaveAs(d, csv))
+                                          Dim ae = Application.OpenForms.OfType(Of FAEList).Last()
+                                          changes = Find(Of ListView)(ae, "lstAEList").Items.Cast(Of ListViewItem).Select(Function(i) i.Text & " " & i.SubItems(2).Text).ToArray()
+                                          Find(Of Button)(f, "cmdOK").PerformClick()
+                                      End Sub)
+        Assert.Equal({"ZeichenfolgeFeld", "ZahlFeld", "Breite"}, theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) r("FieldName").ToString))
+        Assert.Equal({"Zeichenfolge", "Zahl", "Kommazahl"}, theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) r("FieldTypeInt").ToString))
+        Assert.Equal({"ZeichenfolgeFeld", "ZahlFeld", "Breite"}, theme.ThemeDataTable.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal(GetType(Double), theme.ThemeDataTable.Columns("Breite").DataType)
+        Assert.Equal({"Hinzugefügt Bezeichnung", "Hinzugefügt ZahlFeld", "Hinzugefügt KommazahlFeld", "Hinzugefügt ZeichenfolgeFeld", "Umbenannt KommazahlFeld", "Gelöscht Bezeichnung"}, changes)
+        Dim lines As String() = File.ReadAllLines(csv)
+        Assert.Equal(4, lines.Length)
+        Assert.StartsWith("Feldname;Feldtyp;", lines(0))
+        Assert.StartsWith("ZahlFeld;Zahl;;", lines(2))
+        File.Delete(csv)
+    End Sub
+
+    <Fact> Public Sub FieldEditorRefusesATakenNameAndCancelRevertsTheTable()
+        Dim theme As TORTERIOTheme = NewTheme("Bezeichnung")
+        Dim said As New List(Of String)
+        Edit(theme, "FieldTableEdit", Sub(f)
+                                          For Each n As String In {"BEZEICHNUNG", "Neu"}
+                                              Find(Of TextBox)(f, "txtFieldName").Text = n
+                                              Nested(Sub() Find(Of Button)(f, "cmdNewField").PerformClick(), Sub(m)
+                                                                                                                     said.Add(m.Text)
+                                                                                                                     Accept(m)
+                                                                                                                 End Sub)
+                                          Next
+                                          Find(Of Button)(f, "cmdCancel").PerformClick()
+                                      End Sub)
+        Assert.Single(said)
+        Assert.Equal({"Bezeichnung"}, theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) r("FieldName").ToString))
+        Assert.Equal({"Bezeichnung"}, theme.ThemeDataTable.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+    End Sub
+
+    <Fact> Public Sub CategoriesAreEditedAndFilterTheNodeGrid()
+        Dim theme As TORTERIOTheme = NewTheme("Bezeichnung", "Breite", "Hoehe")
+        Dim node As TORTERIOGraphNode = NewNode(theme)
+        Edit(theme, "CategoryEdit", Sub(f)
+                                        Dim lst = Find(Of ListView)(f, "lstFields")
+                                        For i As Integer = 1 To 3
+                                            Find(Of Button)(f, "cmdAddCategory").PerformClick()
+                                        Next
+                                        Raise(lst, "OnAfterLabelEdit", New LabelEditEventArgs(0, "Allgemein"))
+                                        Nested(Sub() Raise(lst, "OnAfterLabelEdit", New LabelEditEventArgs(2, "Allgemein")), AddressOf Accept)
+                                        Raise(lst, "OnAfterLabelEdit", New LabelEditEventArgs(2, "Masse"))
+                                        lst.Items(1).Selected = True
+                                        Find(Of Button)(f, "cmdDelCategory").PerformClick()
+                                        lst.SelectedItems.Clear()
+                                        lst.Items(1).Selected = True
+                                        Edit(Find(Of PropertyGrid)(f, "prgCategory"), "ReletedFieldEditor", Sub(d)
+                                                                                                                For Each n As String In {"Breite", "Hoehe"}
+                                                                                                                    Find(Of TreeView)(d, "trvFields").Nodes(n).Checked = True
+                                                                                                                Next
+                                                                                                            End Sub)
+                                        Find(Of Button)(f, "cmdOK").PerformClick()
+                                    End Sub)
+        Assert.Equal({"Allgemein", "Masse"}, theme.Categories.Cast(Of TORTERIOCategory).Select(Function(c) c.Name))
+        Try
+            TORTERIOTheme.CurrentCategory = "Masse"
+            Assert.Equal({"Breite", "Hoehe", "Thema"}, Labels(node.ThemeFieldValues))
+            TORTERIOTheme.CurrentCategory = "Allgemein"
+            Assert.Equal({"Thema"}, Labels(node.ThemeFieldValues))
+            TORTERIOTheme.CurrentCategory = "keine"
+            Assert.Equal({"Bezeichnung", "Breite", "Hoehe", "Thema"}, Labels(node.ThemeFieldValues))
+        Finally
+            TORTERIOTheme.CurrentCategory = Nothing
+        End Try
+    End Sub
+
+    <Fact> Public Sub ThematicsAreEditedWithTheirLayers()
+        Dim theme As TORTERIOTheme = NewTheme("Nutzung")
+        Edit(theme, "ThematicsEdit", Sub(f)
+                                         Dim dg = Find(Of DataGridView)(f, "dgThematics")
+                                         For i As Integer = 1 To 3
+                                             Find(Of Button)(f, "cmdAddThematics").PerformClick()
+                                         Next
+                                         EditCell(dg, 0, "FieldName", "Buero")
+                                         Dim color As Integer = dg.Columns("FieldColor").Index
+                                         Nested(Sub() Raise(dg, "OnCellMouseClick", New DataGridViewCellMouseEventArgs(color, 0, 1, 1, New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))), AddressOf PickRed)
+                                         dg.CurrentCell = dg.Rows(1).Cells("FieldName")
+                                         Find(Of Button)(f, "cmdDelThematics").PerformClick()
+                                         Find(Of Button)(f, "cmdOK").PerformClick()
+                                     End Sub)
+        Assert.Equal({"Buero", "Thematik3"}, theme.Thematics.Rows.Cast(Of DataRow).Select(Function(r) r("FieldName").ToString))
+        Assert.Equal({"Buero", "Thematik3"}, theme.ThematicsLayer.Cast(Of TORTERIO.TORTERIO2DEngine.TORTERIOLayers.TORTERIOLayer).Select(Function(l) l.Name))
+        Dim layers = XMLDoc.MainXMLDoc.GraphDoc.LayerManager
+        Assert.True(layers.GetLayer(TORTERIOTheme.ThematicsRootLayerDef).SystemLayer)
+        Assert.Equal(TORTERIOTheme.ThematicsRootLayerDef, layers.GetLayer("Buero").ParentLayer.Name)
+        Assert.Equal(Color.Red.ToArgb, layers.GetLayer("Buero").Color.ToArgb)
+        Assert.Equal(TORTERIOTheme.ThematicsRootLayerDef, layers.GetLayer("Thematik3").ParentLayer.Name)
+        Assert.Null(layers.GetLayer("Thematik2"))
+    End Sub
+
+    <Fact> Public Sub ThematicsEditorWithoutFieldsKeepsTheTable()
+        Dim theme As TORTERIOTheme = NewTheme()
+        Dim table As DataTable = theme.Thematics
+        Dim said As New List(Of String)
+        Edit(theme, "ThematicsEdit", Sub(f)
+                                         said.Add(f.GetType().Name)
+                                         Accept(f)
+                                     End Sub)
+        Assert.Contains("MessageBoxForm", said)
+        Assert.Same(table, theme.Thematics)
+    End Sub
+
+    ''' <summary>WithDialogs for a dialog opened from a handled one: the forms open before are left alone.</summary>
+    Private Shared Sub Nested(action As Action, handler As Action(Of Form))
+        Dim before As List(Of Form) = Application.OpenForms.Cast(Of Form).ToList()
+        WithDialogs(action, Sub(f)
+                                If Not before.Contains(f) Then handler(f)
+                            End Sub)
+    End Sub
+
+    ''' <summary>A new main document holding one theme "Raeume" with the given text fields.</summary>
+    Private Shared Function NewTheme(ParamArray fields As String()) As TORTERIOTheme
+        XMLDoc.MainXMLDoc = New XMLDoc
+        XMLDoc.CurrentXMLDoc = XMLDoc.MainXMLDoc
+        Dim theme As New TORTERIOTheme("Raeume")
+        For Each n As String In fields
+            Dim r As DataRow = theme.FieldTable.NewRow
+            r("FieldName") = n
+            r("FieldType") = "Zeichenfolge"
+            r("FieldTypeInt") = "Zeichenfolge"
+            r("FieldMultiply") = 1
+            r("FieldStdValue") = ""
+            theme.AddField(r)
+        Next
+        XMLDoc.MainXMLDoc.Themes.Add(theme, theme.ThemeName)
+        Return theme
+    End Function
+
+    Private Shared Function NewNode(theme As TORTERIOTheme) As TORTERIOGraphNode
+        Dim line = XMLDoc.MainXMLDoc.GraphDoc.AddPolyLine("Raum1", {New TORTERIOPoint(0, 0), New TORTERIOPoint(10, 0), New TORTERIOPoint(10, 5)})
+        Dim node As New TORTERIOGraphNode With {.GElement = line}
+        line.AttachedObjects = node
+        node.ThemeStr = theme.ThemeName
+        Return node
+    End Function
+
+    ''' <summary>
+    ''' Shows obj in a PropertyGrid of its own and opens the editor of prop there. The grid lists alphabetically: Mono's
+    ''' categorized view drops a property whose name equals its category (XMLProject's "Datenquellen").
+    ''' </summary>
+    Private Shared Sub Edit(obj As Object, prop As String, handler As Action(Of Form))
+        Using host As New Form, grid As New PropertyGrid With {.Dock = DockStyle.Fill, .PropertySort = PropertySort.Alphabetical}
+            host.Controls.Add(grid)
+            host.Show()
+            Application.DoEvents()
+            grid.SelectedObject = obj
+            Edit(grid, prop, handler)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Opens the editor of prop as the grid does (Mono's GridEntry.EditValue): the grid item is the context,
+    ''' the provider holds the grid's view as IWindowsFormsEditorService. A drop-down is handed to handler in its form, then
+    ''' closed; Mono runs timers only inside a modal loop, so a drop-down is opened from a dialog's grid.
+    ''' </summary>
+    Private Shared Sub Edit(grid As PropertyGrid, prop As String, handler As Action(Of Form))
+        Dim item As GridItem = Items(grid).First(Function(g) g.PropertyDescriptor.Name = prop)
+        grid.SelectedGridItem = item
+        Dim svc = All(grid).OfType(Of IWindowsFormsEditorService).First()
+        Dim sp As New ServiceContainer
+        sp.AddService(GetType(IWindowsFormsEditorService), svc)
+        Dim ed = CType(item.PropertyDescriptor.GetEditor(GetType(UITypeEditor)), UITypeEditor)
+        Dim t As New Timer With {.Interval = 100, .Enabled = ed.GetEditStyle(CType(item, ITypeDescriptorContext)) = UITypeEditorEditStyle.DropDown}
+        AddHandler t.Tick, Sub()
+                               t.Stop()
+                               handler(Application.OpenForms.Cast(Of Form).Last(Function(f) f.Visible AndAlso f.Controls.OfType(Of CategoryFieldUIEditor).Any))
+                               svc.CloseDropDown()
+                           End Sub
+        WithDialogs(Sub() ed.EditValue(CType(item, ITypeDescriptorContext), sp, item.Value), handler)
+        t.Dispose()
+    End Sub
+
+    Private Shared Function All(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(All(x)))
+    End Function
+
+    ''' <summary>The property rows of the grid, below their category rows.</summary>
+    Private Shared Function Items(grid As PropertyGrid) As IEnumerable(Of GridItem)
+        Dim root As GridItem = grid.SelectedGridItem
+        Do While root.Parent IsNot Nothing
+            root = root.Parent
+        Loop
+        Return root.GridItems.Cast(Of GridItem).SelectMany(Function(c) If(c.GridItemType = GridItemType.Category, c.GridItems.Cast(Of GridItem), {c}))
+    End Function
+
+    ''' <summary>The sorted labels a PropertyGrid shows for obj.</summary>
+    Private Shared Function Labels(obj As Object) As String()
+        Using host As New Form, grid As New PropertyGrid With {.Dock = DockStyle.Fill}
+            host.Controls.Add(grid)
+            host.Show()
+            grid.SelectedObject = obj
+            Return Items(grid).Select(Function(g) g.Label).OrderBy(Function(s) s).ToArray()
+        End Using
+    End Function
+
+    ''' <summary>Types value into a grid cell and leaves it, as a user does.</summary>
+    Private Shared Sub EditCell(dg As DataGridView, row As Integer, col As String, value As String)
+        dg.CurrentCell = dg.Rows(row).Cells(col)
+        dg.BeginEdit(True)
+        dg.EditingControl.Text = value
+        dg.CurrentCell = dg.Rows(If(row = 0, 1, 0)).Cells(col)
+    End Sub
+
+    ''' <summary>Raises a control's event that only user input triggers, through its protected On... method.</summary>
+    Private Shared Sub Raise(c As Control, method As String, e As EventArgs)
+        c.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {e})
+    End Sub
+
+    ''' <summary>Answers Mono's save dialog with a file name.</summary>
+    Private Shared Sub SaveAs(d As Form, file As String)
+        d.Controls.OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.Text = "").Text = file
+        d.Controls.OfType(Of Button).First(Function(b) b.Text = "Save").PerformClick()
+    End Sub
+
+    ''' <summary>Answers Mono's colour dialog with red, typed into its Red box.</summary>
+    Private Shared Sub PickRed(d As Form)
+        Dim red = d.Controls.OfType(Of Label).First(Function(l) l.Text = "Red:")
+        Dim box = d.Controls.OfType(Of TextBox).OrderBy(Function(t) Math.Abs(t.Top - red.Top) + Math.Abs(t.Left - red.Right)).First()
+        Raise(box, "OnKeyPress", New KeyPressEventArgs("2"c))
+        box.Text = "255"
+        d.Controls.OfType(Of Button).First(Function(b) b.Text = "OK").PerformClick()
+    End Sub
+End Class
