@@ -10,6 +10,7 @@ Imports TORTERIO.XMLStructure.XMLDocument
 Module Program
     Sub Main(args As String())
         Application.EnableVisualStyles()
+        TORTERIOTheme.CurrentCategory = "keine" ' the host's category choice: all fields
         If args.Length > 0 AndAlso File.Exists(args(0)) Then
             XMLProject.LoadProjects(args(0))
         Else
