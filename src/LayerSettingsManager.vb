@@ -348,7 +348,7 @@ Public Class LayerSettingsManager
     Public Shared Function RemoveSetting(Key As String) As Boolean
         Try
             If Not m_Settings.ContainsKey(Key) Then Return False
-            Dim filename = IO.Path.Combine(m_RootPath, Key & ".xml")
+            Dim filename = IO.Path.Combine(m_RootPath, m_Settings(Key).Name & ".xml")
             IO.File.Delete(filename)
             Return m_Settings.Remove(Key)
         Catch ex As Exception
@@ -375,7 +375,7 @@ Public Class LayerSettingsManager
     Public Shared Function RemoveSettingGroup(Key As String) As Boolean
         Try
             If Not m_Groups.ContainsKey(Key) Then Return False
-            Dim filename = IO.Path.Combine(m_RootPathGroups, Key & ".xml")
+            Dim filename = IO.Path.Combine(m_RootPathGroups, m_Groups(Key).Name & ".xml")
             IO.File.Delete(filename)
             Return m_Groups.Remove(Key)
         Catch ex As Exception
@@ -761,7 +761,7 @@ Public Class LayerSettingsManager
     End Function
     Public Shared Sub DisplayScaleChanged(scale As Double)
         If scale = 0 Then Exit Sub
-
+        Dim changed = False
         For Each item In m_Settings.Values
             If item.DisplayScaleNumLower IsNot Nothing OrElse item.DisplayScaleNumUpper IsNot Nothing Then
                 Dim setIt = False
@@ -773,23 +773,26 @@ Public Class LayerSettingsManager
                     status = LayerSettingStatusEnum.On
                 End If
                 If item.Status <> status Then
-                    m_ToolStrip.Items(item.Name).PerformClick()
+                    item.Status = status : changed = True
                 End If
             End If
         Next
+        If changed Then ApplyLayerSettings(True)
     End Sub
     Private Shared Sub SetSubLayerPrintable(layer As TORTERIOLayer, layerName As String, ls As LayerSetting, RLayersOff As Dictionary(Of String, Integer))
         If layer.Name Like layerName Then
             If ls.Status = LayerSettingStatusEnum.On Then
                 layer.PrintAble = False
                 If Not RLayersOff.ContainsKey(layer.Name) Then RLayersOff.Add(layer.Name, 0)
+            ElseIf Not RLayersOff.ContainsKey(layer.Name) Then
+                layer.PrintAble = True
             End If
         End If
     End Sub
 
     Private Shared Sub SetSubLayerProperties(layer As TORTERIOLayer, setting As LayerSettingRKVView)
         'Speichern der aktuellen Einstellungen
-        m_RKVVLayerViewSetting.Add(layer.Name, New LayerSettingRKVView With {.Visible = Not layer.Frozen})
+        If Not m_RKVVLayerViewSetting.ContainsKey(layer.Name) Then m_RKVVLayerViewSetting.Add(layer.Name, New LayerSettingRKVView With {.Visible = Not layer.Frozen})
 
         layer.SuspendAE()
         layer.Frozen = Not setting.Visible
