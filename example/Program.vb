@@ -42,6 +42,19 @@ Module Program
         AddHandler list.SelectedIndexChanged, Sub() grid.SelectedObject = list.SelectedItem
         form.Controls.Add(grid)
         form.Controls.Add(list)
+
+        ' The layer settings toolbar of the active project, switching the layers of its DWF (xrefs get their own settings).
+        Dim layerBar As New ToolStrip With {.Name = "tsLayerSettings"}
+        Dim dwf As New TORTERIO.HostStandIns.DWFLayerDocument("A-Wand", "A-Tuer", "M-Moebel", "Nachbar|A-Wand")
+        LayerSettingsManager.InitLayerSettings(layerBar, dwf, Path.Combine(XMLProject.ActiveProject.RootDWFPath, LayerSettingsManager.ProjectLayerSettingsFolder), New ToolTip)
+        If LayerSettingsManager.LayerSettings.Count = 0 Then
+            Dim furniture = LayerSettingsManager.AddGetSetting("Moebel")
+            furniture.Status = LayerSettingStatusEnum.Off
+            furniture.DWFLayerNames.Add("m-*")
+            LayerSettingsManager.SaveSetting(furniture)
+        End If
+        LayerSettingsManager.CreateXrefSettings(dwf.DWFLayerListCollection)
+        form.Controls.Add(layerBar)
         grid.SelectedObject = XMLProject.ActiveProject
         AddHandler form.FormClosed, Sub() doc.Save(True)
         Application.Run(form)
