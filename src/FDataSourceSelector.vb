@@ -132,9 +132,10 @@ Public Class FDataSourceSelector
                 Dim ds As TORTERIODataSource = XMLProject.ActiveProject.GetDataSource(cmdDataSources.Text)
                 If Not ds Is Nothing Then
                     Try
-                        ' pDataSource is only replaced if OpenConnection and GetTables do not
-                        ' throw. The Finally block always closes the connection and ignores errors
-                        ' from closing.
+                        ' pDataSource is replaced first, so selecting a table below lists the
+                        ' columns of this source. The Finally block always closes the connection
+                        ' and ignores errors from closing.
+                        pDataSource = ds
                         If ds.OpenConnection Then
 
                             ' get the tables of the Project
@@ -150,7 +151,6 @@ Public Class FDataSourceSelector
                             If DT.Rows.Count > 0 Then cmbTables.SelectedIndex = 0
 
                         End If
-                        pDataSource = ds
                     Catch ex As Exception
 
                     Finally

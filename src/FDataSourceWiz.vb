@@ -135,6 +135,7 @@ Public Class FDataSourceWiz
                 Else
                     pDB = New TORTERIOSqlServerDS(txtMDBPath.Text, txtDefDb.Text, txtUser.Text, txtPassWd.Text)
                 End If
+                If TypeOf pDataSource Is TORTERIOSqlServerDS Then CType(pDB, TORTERIOSqlServerDS).FailSaveConnection = CType(pDataSource, TORTERIOSqlServerDS).FailSaveConnection
             Case 2
                 'Excel
         End Select

@@ -17,8 +17,8 @@ Public NotInheritable Class TORTERIOSqlServerDS
     Dim pFailSaveConnection As TORTERIOSqlServerDS
 
     Private Const pConnStrIN As String = "Data Source=@servername;Initial Catalog=@defdb;Trusted_Connection=True;"
-    Private Const pConnStrSQL As String = "Data Source=@servername;Initial Catalog=@defdb;User ID=@user;Password=@pwd;" & _
-                                            "MultipleActiveResultSets=False;Network Library=dbmssocn;Workstation ID=RKVViev"
+    Private Const pConnStrSQL As String = "Data Source=tcp:@servername;Initial Catalog=@defdb;User ID=@user;Password=@pwd;" & _
+                                            "MultipleActiveResultSets=False;Workstation ID=RKVViev"
 
 #Region " Properties "
     <Browsable(False)> _
@@ -173,7 +173,7 @@ Public NotInheritable Class TORTERIOSqlServerDS
             ' A single lock on pConnections guards the whole open sequence, including the failover
             ' attempt. pConnectionString keeps the built string with every occurrence of PassWd's
             ' text replaced by a marker, so it is never the string the connection actually uses.
-            pConnectionString = ConnString.Replace(PassWd, "**PASSWD**")
+            pConnectionString = If(String.IsNullOrEmpty(PassWd), ConnString, ConnString.Replace(PassWd, "**PASSWD**"))
             Try
                 If Not pConnections.ContainsKey(ThreadID) Then
                     pConnections.Add(ThreadID, New SqlConnection(ConnString))
