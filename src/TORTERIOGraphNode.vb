@@ -127,7 +127,7 @@ Public Class TORTERIOGraphNode
                 If Not pGElement Is Nothing Then
                     Dim tRow As DataRow
                     For Each tRow In Theme.FieldTable.Rows
-                        Dim tStr As String = TryCast(tRow(ThemeFieldCols.Value), String)
+                        Dim tStr As String = pThemeFieldsVals(CStr(tRow(ThemeFieldCols.Name)))
                         If Not tRow(ThemeFieldCols.Annotation) Is DBNull.Value AndAlso tRow(ThemeFieldCols.Annotation) = True Then
                             If tStr Is Nothing Then
                                 tStr = ""

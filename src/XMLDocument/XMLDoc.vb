@@ -122,6 +122,7 @@ Namespace XMLDocument
                 If pGraphNodes.Count <> CType(pGraphDoc.GraphObjects, ArrayList).Count Then
                     pGraphNodes.Clear()
                     For Each gbase As ISHGBase In CType(pGraphDoc.GraphObjects, ArrayList)
+                        If TypeOf gbase.AttachedObjects Is TORTERIOGraphNode Then CType(gbase.AttachedObjects, TORTERIOGraphNode).GElement = gbase
                         pGraphNodes.Add(gbase.AttachedObjects)
                     Next
                 End If
@@ -654,7 +655,7 @@ Namespace XMLDocument
 
             Try
                 If DataFileExsists() Then
-                    CheckXMLFilesBackupAndDelete(pXMLPath)
+                    CheckXMLFilesBackupAndDelete(CStr(BuildFileName(pXMLPath, False, pBinary)))
                 Else
                     If Not Directory.Exists(Path.GetDirectoryName(pXMLPath)) AndAlso Not SupressMessages Then
                         Dim ret As MsgBoxResult = MsgBox("Speicherordner kann nicht gefunden werden! Wollen Sie einen neuen wählen? Wenn nein gewählt wird sind die Daten unwiederbringlich verloren!", MsgBoxStyle.YesNo Or MsgBoxStyle.Critical)
@@ -791,7 +792,7 @@ Namespace XMLDocument
             If pXMLPath = String.Empty Then Return False
             Dim tDirectory As String = Path.GetDirectoryName(pXMLPath)
             Dim tFilenameNoEx As String = GetFilenameWithoutExtension(pXMLPath)
-            Dim Files2Verify() As String = {Path.Combine(tDirectory, tFilenameNoEx & DefaultExt), Path.Combine(tDirectory, tFilenameNoEx & ".xml" & ZipExt), Path.Combine(tDirectory, tFilenameNoEx & ".rkvv" & ZipExt)}
+            Dim Files2Verify() As String = {Path.Combine(tDirectory, tFilenameNoEx & DefaultExt), Path.Combine(tDirectory, tFilenameNoEx & ".xml" & ZipExt), Path.Combine(tDirectory, tFilenameNoEx & BinExt), Path.Combine(tDirectory, tFilenameNoEx & ".rkvv" & ZipExt)}
             For fi As Integer = 0 To Files2Verify.Length - 1
                 If IO.File.Exists(Files2Verify(fi)) Then Return True
             Next

@@ -1,0 +1,143 @@
+Imports System.Drawing
+Imports System.IO
+Imports TORTERIO.TORTERIOGeometrics
+Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
+Imports TORTERIO.XMLStructure
+Imports TORTERIO.XMLStructure.XMLDocument
+
+''' <summary>Drawing data files: XMLDoc.Save in its four formats, LoadFromXML with imports and viewports, SyncNodes.</summary>
+Public Class XMLDocTests
+    Private Shared ReadOnly Fields As String() = {"Nutzung", "Flaeche"}
+
+    ''' <summary>A new empty folder for data files.</summary>
+    Friend Shared Function NewFolder() As String
+        Dim d As String = Path.Combine(Path.GetTempPath(), "xmldoc_" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(d)
+        Return d
+    End Function
+
+    ''' <summary>A theme with text fields, built as the field editor does.</summary>
+    Friend Shared Function NewTheme(name As String, ParamArray fields As String()) As TORTERIOTheme
+        Dim t As New TORTERIOTheme(name)
+        For Each f As String In fields
+            Dim r As DataRow = t.FieldTable.NewRow
+            r(TORTERIOTheme.ThemeFieldCols.Name) = f
+            r(TORTERIOTheme.ThemeFieldCols.Type) = TORTERIOTheme.ThemeFieldDataTyp.VarChar
+            r(TORTERIOTheme.ThemeFieldCols.TypeInt) = TORTERIOTheme.ThemeFieldDataTyp.VarChar
+            t.AddField(r)
+        Next
+        t.UpdateThemeDataTable()
+        Return t
+    End Function
+
+    ''' <summary>A polyline on the layer carrying a graph node of the theme with the given field values.</summary>
+    Friend Shared Function AddNode(doc As XMLDoc, name As String, layer As String, theme As String, ParamArray values As String()) As TORTERIOGraphNode
+        Dim pl As ISHGPolyLine = doc.GraphDoc.AddPolyLine(name, {New TORTERIOPoint(1, 2), New TORTERIOPoint(5, 2), New TORTERIOPoint(5, 6)})
+        pl.LayerName = layer
+        Dim node As New TORTERIOGraphNode With {.GElement = pl}
+        pl.AttachedObjects = node
+        node.ThemeStr = theme
+        For i As Integer = 0 To values.Length - 1
+            node.ThemeFieldValColl(Fields(i)) = values(i)
+        Next
+        Return node
+    End Function
+
+    ''' <summary>The main document: layers TORTERIO > Bau > Raeume, theme "Raum" and two objects.</summary>
+    Friend Shared Function NewDoc() As XMLDoc
+        Dim doc As New XMLDoc
+        XMLDoc.MainXMLDoc = doc
+        XMLDoc.CurrentXMLDoc = doc
+        doc.GraphDoc.LayerManager.AddLayer("TORTERIO").SystemLayer = True
+        doc.GraphDoc.LayerManager.AddLayer("Bau", "TORTERIO")
+        doc.GraphDoc.LayerManager.AddLayer("Raeume", "Bau").Color = Color.Red
+        Dim theme As TORTERIOTheme = NewTheme("Raum", Fields)
+        doc.Themes.Add(theme, theme.ThemeName)
+        AddNode(doc, "R1", "Raeume", "Raum", "Buero", "12")
+        AddNode(doc, "W1", "Bau", "Raum", "Flur")
+        Return doc
+    End Function
+
+    Friend Shared Function Node(doc As XMLDoc, name As String) As TORTERIOGraphNode
+        Return CType(CType(doc.GraphDoc.GraphObjects(name), ISHGBase).AttachedObjects, TORTERIOGraphNode)
+    End Function
+
+    <Theory>
+    <InlineData(False, False, "plan.xml")>
+    <InlineData(True, False, "plan.xml.gzip")>
+    <InlineData(False, True, "plan.rkvv")>
+    <InlineData(True, True, "plan.rkvv.gzip")>
+    Public Sub SaveWritesEachFormatAndLoadReadsItBack(compress As Boolean, binary As Boolean, rootFile As String)
+        Dim dir As String = NewFolder()
+        Dim doc As XMLDoc = NewDoc()
+        doc.Compress = compress
+        doc.Binary = binary
+        Assert.True(doc.Save(Path.Combine(dir, "plan.xml"), True))
+        Node(doc, "R1").ThemeFieldValColl("Nutzung") = "Labor"
+        Assert.True(doc.Save(True))
+        Dim ext As String = rootFile.Substring(4)
+        Assert.Equal({rootFile, rootFile & ".backup", "plan__TORTERIO" & ext, "plan__TORTERIO__Bau" & ext, "plan__TORTERIO__Bau__Raeume" & ext},
+                     Directory.GetFiles(dir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f.Length).ToArray)
+
+        XMLDoc.MainXMLDoc = Nothing
+        Dim loaded As XMLDoc = XMLDoc.LoadFromXML(Path.Combine(dir, "plan.xml"), compress, True, binary)
+        XMLDoc.MainXMLDoc = loaded
+        Assert.Equal(Path.Combine(dir, rootFile), loaded.XMLPath)
+        Assert.Equal("Bau", loaded.GraphDoc.LayerManager.GetLayer("Raeume").ParentLayerID)
+        Assert.Equal("TORTERIO", loaded.GraphDoc.LayerManager.GetLayer("Raeume").ParentLayer.ParentLayerID)
+        Assert.Equal(Color.Red.ToArgb, loaded.GraphDoc.LayerManager.GetLayer("Raeume").Color.ToArgb)
+        Assert.Equal("Raeume", CType(loaded.GraphDoc.GraphObjects("R1"), ISHGBase).LayerName)
+        Assert.Equal(3, CType(loaded.GraphDoc.GraphObjects("R1"), ISHGPolyLine).Points.Length)
+        Assert.Equal({"Labor", "12"}, {Node(loaded, "R1").ThemeFieldValColl("Nutzung"), Node(loaded, "R1").ThemeFieldValColl("Flaeche")})
+        Assert.Equal("Flur", Node(loaded, "W1").ThemeFieldValColl("Nutzung"))
+        Assert.Equal({"Nutzung", "Flaeche"}, Node(loaded, "W1").Theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(TORTERIOTheme.ThemeFieldCols.Name))).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub LoadMergesDataFileToImportAndReadsViewports()
+        Dim dir As String = NewFolder()
+        Dim doc As XMLDoc = NewDoc()
+        doc.Save(Path.Combine(dir, "plan.xml"), True)
+        ' The project's main document holds the themes; the import brings a new field and replaces the objects of its layer.
+        Dim main As XMLDoc = NewDoc()
+        main.Save(Path.Combine(NewFolder(), "haupt.xml"), True)
+        Dim imp As New XMLDoc With {.ToImport = True}
+        imp.GraphDoc.LayerManager.AddLayer("TORTERIO")
+        imp.GraphDoc.LayerManager.AddLayer("Raeume", "TORTERIO")
+        imp.Themes.Add(NewTheme("Raum", "Nutzung", "Farbe"), "Raum")
+        Dim pl As ISHGPolyLine = imp.GraphDoc.AddPolyLine("W1", {New TORTERIOPoint(0, 0), New TORTERIOPoint(1, 1)})
+        pl.LayerName = "Raeume"
+        pl.AttachedObjects = New TORTERIOGraphNode With {.ImportedTheme = "Raum", .ImportedValues = New Specialized.NameValueCollection From {{"NUTZUNG", "Lager"}}}
+        imp.Save(Path.Combine(dir, "plan_import.xml"), True)
+        Dim vps As New Collection
+        vps.Add(New TORTERIOAcadViewport(New TORTERIOAcadVPPoint(0, 0), New TORTERIOAcadVPPoint(100, 50), New TORTERIOAcadVPPoint(0, 0), New TORTERIOAcadVPPoint(10, 5)) With {.ViewPName = "A3"}, "A3")
+        Using f As New FileStream(Path.Combine(dir, "plan_~Viewp~_.xml"), FileMode.Create)
+            Call New Runtime.Serialization.Formatters.Soap.SoapFormatter().Serialize(f, vps)
+        End Using
+
+        For Each pass As Integer In {1, 2} ' the second load reads what the first one saved after merging
+            XMLDoc.MainXMLDoc = main
+            Dim loaded As XMLDoc = XMLDoc.LoadFromXML(Path.Combine(dir, "plan.xml"), False, True)
+            Dim onRaeume As ISHGBase = CType(loaded.GraphDoc.GraphObjects, ArrayList).Cast(Of ISHGBase).Single(Function(g) g.LayerName = "Raeume")
+            Assert.Equal(32, onRaeume.Name.Length) ' a new name: "W1" is taken in the drawing
+            Assert.Equal("Lager", CType(onRaeume.AttachedObjects, TORTERIOGraphNode).ThemeFieldValColl("Nutzung"))
+            Assert.Null(loaded.GraphDoc.GraphObjects("R1"))
+            Assert.Equal("Flur", Node(loaded, "W1").ThemeFieldValColl("Nutzung"))
+            Assert.Equal(0.1, CType(loaded.ViewPortCol("A3"), TORTERIOAcadViewport).Scaling)
+        Next
+        Assert.NotNull(CType(main.Themes("Raum"), TORTERIOTheme).GetField("Farbe"))
+        Assert.Empty(Directory.GetFiles(dir, "plan_import*"))
+    End Sub
+
+    <Fact>
+    Public Sub SyncNodesCarriesRenamedAndDeletedFieldsIntoEveryNode()
+        Dim doc As XMLDoc = NewDoc()
+        Dim theme As TORTERIOTheme = CType(doc.Themes("Raum"), TORTERIOTheme)
+        theme.RenameField("Nutzung", "Art")
+        theme.RenameField("Art", "Zweck")
+        theme.RemoveField("Flaeche")
+        doc.SyncNodes()
+        Assert.Equal({"Zweck=Buero"}, Node(doc, "R1").ThemeFieldValColl.AllKeys.Select(Function(k) k & "=" & Node(doc, "R1").ThemeFieldValColl(k)).ToArray)
+        Assert.Equal({"Zweck=Flur"}, Node(doc, "W1").ThemeFieldValColl.AllKeys.Select(Function(k) k & "=" & Node(doc, "W1").ThemeFieldValColl(k)).ToArray)
+    End Sub
+End Class
