@@ -10,6 +10,7 @@ Imports TORTERIO.XMLStructure.XMLDocument
 Module Program
     Sub Main(args As String())
         Application.EnableVisualStyles()
+        TORTERIOTheme.CurrentCategory = "keine" ' the host's category choice: all fields
         If args.Length > 0 AndAlso File.Exists(args(0)) Then
             XMLProject.LoadProjects(args(0))
         Else
@@ -38,10 +39,24 @@ Module Program
 
         Dim form As New Form With {.Text = "TORTERIO.XMLStructure – " & XMLProject.ActiveProject.Name, .Width = 700, .Height = 600}
         Dim grid As New PropertyGrid With {.Dock = DockStyle.Fill}
-        Dim list As New ListBox With {.Dock = DockStyle.Left, .Width = 220, .DataSource = items, .Name = "lstObjects"}
+        Dim list As New ListBox With {.Dock = DockStyle.Left, .Width = 220, .FormattingEnabled = True, .DataSource = items, .Name = "lstObjects"}
+        AddHandler list.Format, Sub(sender, e) e.Value = TypeName(e.ListItem) & ": " & If(TypeOf e.ListItem Is TORTERIOTheme, e.ListItem.ThemeName, If(TypeOf e.ListItem Is TORTERIOGraphNode, e.ListItem.GElement.Name, e.ListItem.Name))
         AddHandler list.SelectedIndexChanged, Sub() grid.SelectedObject = list.SelectedItem
         form.Controls.Add(grid)
         form.Controls.Add(list)
+
+        ' The layer settings toolbar of the active project, switching the layers of its DWF (xrefs get their own settings).
+        Dim layerBar As New ToolStrip With {.Name = "tsLayerSettings"}
+        Dim dwf As New TORTERIO.HostStandIns.DWFLayerDocument("A-Wand", "A-Tuer", "M-Moebel", "Nachbar|A-Wand")
+        LayerSettingsManager.InitLayerSettings(layerBar, dwf, Path.Combine(XMLProject.ActiveProject.RootDWFPath, LayerSettingsManager.ProjectLayerSettingsFolder), New ToolTip)
+        If LayerSettingsManager.LayerSettings.Count = 0 Then
+            Dim furniture = LayerSettingsManager.AddGetSetting("Moebel")
+            furniture.Status = LayerSettingStatusEnum.Off
+            furniture.DWFLayerNames.Add("m-*")
+            LayerSettingsManager.SaveSetting(furniture)
+        End If
+        LayerSettingsManager.CreateXrefSettings(dwf.DWFLayerListCollection)
+        form.Controls.Add(layerBar)
         grid.SelectedObject = XMLProject.ActiveProject
         AddHandler form.FormClosed, Sub() doc.Save(True)
         Application.Run(form)
@@ -57,7 +72,7 @@ Module Program
         field(TORTERIOTheme.ThemeFieldCols.FieldMultiply) = 1
         field(TORTERIOTheme.ThemeFieldCols.StdValue) = ""
         theme.AddField(field)
-        doc.AddTheme(theme)
+        doc.Themes.Add(theme, theme.ThemeName)
 
         Dim line = doc.GraphDoc.AddPolyLine("Raum1", {New TORTERIOPoint(0, 0), New TORTERIOPoint(10, 0), New TORTERIOPoint(10, 5)})
         Dim node As New TORTERIOGraphNode()
