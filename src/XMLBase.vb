@@ -264,8 +264,8 @@ Public Class XLMLDocument
         For i As Integer = 0 To nodes.Count - 1
             For j As Integer = 0 To tDocuRows.Count - 1
                 ' Each template row of a node lands after the header rows. With 2 header rows and
-                ' 3 template rows, node 1, row 0 gives 1*3+0+2 = 5.
-                tRowCtr = tTable.AppendRow((i * tDocuRows.Count + j) + tStartRows.Count)
+                ' 3 template rows, node 1, row 0 gives 1*3+0+2+1 = 6.
+                tRowCtr = tTable.AppendRow((i * tDocuRows.Count + j) + tStartRows.Count + 1)
                 For k As Integer = 0 To tDocuRows.Item(j).cells.Count - 1
                     tCellCtr = tRowCtr.AppendCell(TryCast(tDocuRows.Item(j).cells(k), XLMLCell).CellIndex, "")
                     ' Attributes are cloned so the new cell gets its own copies and the template
@@ -333,7 +333,7 @@ Public Class XLMLDocument
                         ' colOffset is the index of the first appended row, and each data row
                         ' takes the next index.
                         Dim tmpMainIndex As Integer = colOffset
-                        pXLMLTable.ExpandedRowCount += 1
+                        pXLMLTable.ExpandedRowCount += DataTable.Rows.Count
                         For Each DR As DataRow In DataTable.Rows
                             Dim tmpRow As XLMLRow = pXLMLTable.AppendRow(tmpMainIndex)
                             For i As Integer = 0 To DataTable.Columns.Count - 1
@@ -351,7 +351,7 @@ Public Class XLMLDocument
                         If DataTable IsNot Nothing Then
                             Dim pXLMLTable As XLMLTable = Worksheets.Item("Tabelle1").Table
                             Dim tmpMainIndex As Integer = colOffset
-                            pXLMLTable.ExpandedRowCount += 1
+                            pXLMLTable.ExpandedRowCount += DataTable.Rows.Count
                             For Each DR As DataRow In DataTable.Rows
                                 Dim tmpRow As XLMLRow = pXLMLTable.AppendRow(tmpMainIndex)
                                 For i As Integer = 0 To DataTable.Columns.Count - 1

@@ -69,10 +69,9 @@ Public Class XLMLTable
         If TableNode.HasChildNodes Then
             For Each lNodeChild In TableNode.ChildNodes
                 If lNodeChild.NodeType = Xml.XmlNodeType.Element AndAlso lNodeChild.Name = "Row" Then
-                    lNodeRow = New XLMLRow(lNodeChild, pXLMLDoc)
-                    ' A new row wrapper starts with LastIndex 0, so an unindexed row first reports
-                    ' index 1. Only when 1 is already taken is the previous row's index used, e.g.
-                    ' two unindexed rows become 1 and 2.
+                    lNodeRow = New XLMLRow(lNodeChild, pXLMLDoc, LastNodeIndex)
+                    ' A new row wrapper starts with LastIndex of the previous row, so an unindexed
+                    ' row follows it (and its named cells are registered with that index).
                     If lNodeRow.RowIndex = 1 AndAlso Not pRows.Item(CStr(1)) Is Nothing Then
                         lNodeRow.LastIndex = LastNodeIndex
                     End If
@@ -81,8 +80,8 @@ Public Class XLMLTable
                     If lNodeRow.RowIndex > 0 Then
                         ' A second Row element with an index already listed is merged into the
                         ' existing wrapper rather than added.
-                        If pRows.Contains(lNodeRow.RowIndex) Then
-                            pRows.Item(lNodeRow.RowIndex).MergeRow(lNodeChild)
+                        If pRows.ContainsKey(lNodeRow.RowIndex) Then
+                            pRows.Item(CStr(lNodeRow.RowIndex)).MergeRow(lNodeChild)
                         Else
                             pRows.Add(lNodeRow, lNodeRow.RowIndex)
                         End If
@@ -114,14 +113,13 @@ Public Class XLMLTable
     Public Function AppendRow(ByVal Index As Integer) As XLMLRow
         ' An existing row is returned as is. A new Row element carrying ss:Index is appended at
         ' the end of the table node, whatever the indexes of the rows before it.
-        If Not pRows.Contains(Index) Then
+        If Not pRows.ContainsKey(Index) Then
             Dim loXLMLRow As XLMLRow
             Dim lrow As System.Xml.XmlNode
             Dim lIndexAttr As Xml.XmlAttribute
 
             lrow = pXLMLDoc.XMLDoc.CreateElement(Nothing, "Row", "urn:schemas-microsoft-com:office:spreadsheet")
             lIndexAttr = pXLMLDoc.XMLDoc.CreateAttribute("ss", "Index", "urn:schemas-microsoft-com:office:spreadsheet")
-            lIndexAttr.Prefix = "ss:"
             lIndexAttr.Value = Index
             lrow.Attributes.Append(lIndexAttr)
             lrow = pTableNode.AppendChild(lrow)
@@ -129,7 +127,7 @@ Public Class XLMLTable
             pRows.Add(loXLMLRow, Index)
             Return loXLMLRow
         Else
-            Return pRows.Item(Index)
+            Return pRows.Item(CStr(Index))
         End If
     End Function
 
@@ -158,15 +156,15 @@ Public Class XLMLTable
         Get
             ' -1 means the attribute is absent. The setter updates only an existing attribute and
             ' never creates it.
-            If pTableNode.Attributes.Item("ss:ExpandedColumnCount") IsNot Nothing Then
-                Return CType(pTableNode.Attributes.Item("ss:ExpandedColumnCount").Value, Integer)
+            If pTableNode.Attributes("ss:ExpandedColumnCount") IsNot Nothing Then
+                Return CType(pTableNode.Attributes("ss:ExpandedColumnCount").Value, Integer)
             Else
                 Return -1
             End If
         End Get
         Set(ByVal Val As Integer)
-            If pTableNode.Attributes.Item("ss:ExpandedColumnCount") IsNot Nothing Then
-                pTableNode.Attributes.Item("ss:ExpandedColumnCount").Value = Val
+            If pTableNode.Attributes("ss:ExpandedColumnCount") IsNot Nothing Then
+                pTableNode.Attributes("ss:ExpandedColumnCount").Value = Val
             End If
         End Set
     End Property
@@ -175,15 +173,15 @@ Public Class XLMLTable
         Get
             ' Same rule as ExpandedColCount: -1 when absent, and the setter never creates the
             ' attribute.
-            If pTableNode.Attributes.Item("ss:ExpandedRowCount") IsNot Nothing Then
-                Return CType(pTableNode.Attributes.Item("ss:ExpandedRowCount").Value, Integer)
+            If pTableNode.Attributes("ss:ExpandedRowCount") IsNot Nothing Then
+                Return CType(pTableNode.Attributes("ss:ExpandedRowCount").Value, Integer)
             Else
                 Return -1
             End If
         End Get
         Set(ByVal Val As Integer)
-            If pTableNode.Attributes.Item("ss:ExpandedRowCount") IsNot Nothing Then
-                pTableNode.Attributes.Item("ss:ExpandedRowCount").Value = Val
+            If pTableNode.Attributes("ss:ExpandedRowCount") IsNot Nothing Then
+                pTableNode.Attributes("ss:ExpandedRowCount").Value = Val
             End If
         End Set
     End Property
@@ -213,9 +211,10 @@ Public Class XLMLRow
         Return New XLMLRow(CType(pRowNodes(0).Clone(), Xml.XmlNode), pXLMLDoc)
     End Function
 
-    Public Sub New(ByVal RowNode As Xml.XmlNode, ByVal XLMLDoc As XLMLDocument)
+    Public Sub New(ByVal RowNode As Xml.XmlNode, ByVal XLMLDoc As XLMLDocument, Optional ByVal LastIndex As Integer = 0)
         pRowNodes(0) = RowNode
         pXLMLDoc = XLMLDoc
+        pLastIndex = LastIndex
         EnumCells(RowNode)
     End Sub
 
@@ -282,10 +281,10 @@ Public Class XLMLRow
             Try
                 ' Without ss:Index the row is one after LastIndex. An index that is not an integer
                 ' gives -1.
-                If pRowNodes(0).Attributes.Item("ss:Index") Is Nothing Then
+                If pRowNodes(0).Attributes("ss:Index") Is Nothing Then
                     Return pLastIndex + 1
                 Else
-                    Return CType(pRowNodes(0).Attributes.Item("ss:Index").Value, Integer)
+                    Return CType(pRowNodes(0).Attributes("ss:Index").Value, Integer)
                 End If
             Catch ex As Exception
                 Return -1
@@ -293,12 +292,12 @@ Public Class XLMLRow
         End Get
         Set(ByVal Value As Integer)
             ' The attribute is created in the spreadsheet namespace when missing, then set.
-            If pRowNodes(0).Attributes.Item("ss:Index") Is Nothing Then
+            If pRowNodes(0).Attributes("ss:Index") Is Nothing Then
                 Dim RowIndexAttr As Xml.XmlAttribute
                 RowIndexAttr = pXLMLDoc.XMLDoc.CreateAttribute("ss", "Index", "urn:schemas-microsoft-com:office:spreadsheet")
                 pRowNodes(0).Attributes.Append(RowIndexAttr)
             End If
-            pRowNodes(0).Attributes.Item("ss:Index").Value = Value
+            pRowNodes(0).Attributes("ss:Index").Value = Value
         End Set
     End Property
 
@@ -327,7 +326,7 @@ Public Class XLMLRow
 
         ' A new cell gets ss:Index and a Data child typed "String" and is appended at the end of
         ' the first row element. An existing index only has its value replaced.
-        If Not pCells.Contains(Index) Then
+        If Not pCells.ContainsKey(Index) Then
             lCellNode = pXLMLDoc.XMLDoc.CreateElement(Nothing, "Cell", "urn:schemas-microsoft-com:office:spreadsheet")
             lXLMLDataNode = pXLMLDoc.XMLDoc.CreateElement(Nothing, "Data", "urn:schemas-microsoft-com:office:spreadsheet")
             lAttribute = pXLMLDoc.XMLDoc.CreateAttribute("ss", "Index", "urn:schemas-microsoft-com:office:spreadsheet")
@@ -343,8 +342,8 @@ Public Class XLMLRow
             pCells.Add(lXLMLCell, Index)
             Return lXLMLCell
         Else
-            pCells.Item(Index).Value = Value
-            Return pCells.Item(Index)
+            pCells.Item(CStr(Index)).Value = Value
+            Return pCells.Item(CStr(Index))
         End If
     End Function
 End Class
@@ -424,7 +423,7 @@ Public Class XLMLCell
         Get
             Dim lStr As String
             Try
-                lStr = pDataNode.Attributes.Item("ss:Type").Value
+                lStr = pDataNode.Attributes("ss:Type").Value
                 ' Type names are matched case-insensitively. Any other type, or a missing Data
                 ' node, reads as None.
                 Select Case lStr.ToLower
@@ -473,7 +472,7 @@ Public Class XLMLCell
     Public ReadOnly Property CellName() As String
         Get
             Try
-                Return pNameNode.Attributes.Item("ss:Name").Value
+                Return pNameNode.Attributes("ss:Name").Value
             Catch ex As Exception
                 Return String.Empty
             End Try
@@ -485,10 +484,10 @@ Public Class XLMLCell
             Try
                 ' Without ss:Index the cell is one after LastIndex. An index that is not an
                 ' integer gives -1.
-                If pCellNode.Attributes.Item("ss:Index") Is Nothing Then
+                If pCellNode.Attributes("ss:Index") Is Nothing Then
                     Return pLastIndex + 1
                 Else
-                    Return CType(pCellNode.Attributes.Item("ss:Index").Value, Integer)
+                    Return CType(pCellNode.Attributes("ss:Index").Value, Integer)
                 End If
             Catch ex As Exception
                 Return -1
