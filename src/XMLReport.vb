@@ -200,6 +200,8 @@ Public Class XMLReport
                                 sFN = sDWF.Split("."c)(0) & TFDelimiter & sDT & TFDelimiter & "~~~LFNR~~~." & sDWF.Split("."c)(1)
                             End If
 
+                            'Wenn kein Zeitstempel --> Vorsatz eintragen
+                            If TFShowTime = False Then sFN = sCOB & TFDelimiter & sFN
                             ' The counter is only inserted when the name without it, e.g.
                             ' "A1_Report.xml", already exists. It then starts at 1 and rises until
                             ' the name is free.
@@ -212,8 +214,6 @@ Public Class XMLReport
                             Else
                                 sFN = sFN.Replace(TFDelimiter & "~~~LFNR~~~", "")
                             End If
-                            'Wenn kein Zeitstempel --> Vorsatz eintragen
-                            If TFShowTime = False Then sFN = sCOB & TFDelimiter & sFN
                             sFN = OutWML & sFN
                         Else
                             ' Without field naming the name is the time stamp, the theme pattern

@@ -6,10 +6,15 @@ Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>The Excel 2003 XML workbook fill (XLMLDocument) and the Word 2003 XML report per object (XMLReport).</summary>
 Public Class ReportTests
+    Implements IDisposable
     Private ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "rep" & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Dir, True)
     End Sub
 
     ''' <summary>A new current drawing with theme "Pump" (fields Name, Flow, Note) and layer TORTERIO.</summary>
@@ -113,5 +118,66 @@ Public Class ReportTests
             Dim tb As XLMLTable = New XLMLDocument(outFile).Worksheets("Tabelle1").Table
             Assert.True(tb.ExpandedRowCount >= tb.Rows.Count, "ExpandedRowCount " & tb.ExpandedRowCount)
         Next
+    End Sub
+
+    Private Const Wml As String = "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><w:wordDocument xmlns:w=""http://schemas.microsoft.com/office/word/2003/wordml"" xmlns:aml=""http://schemas.microsoft.com/aml/2001/core""><w:body>" & _
+        "<w:p><aml:annotation aml:id=""0"" w:type=""Word.Bookmark.Start"" w:name=""Name""/><w:r><w:t>NAME</w:t></w:r><aml:annotation aml:id=""0"" w:type=""Word.Bookmark.End""/></w:p>" & _
+        "<w:p><w:r><w:t>Flow: </w:t></w:r><aml:annotation aml:id=""1"" w:type=""Word.Bookmark.Start"" w:name=""Pump__Flow""/><w:r><w:t>FLOW</w:t></w:r><aml:annotation aml:id=""1"" w:type=""Word.Bookmark.End""/></w:p>" & _
+        "<w:p><aml:annotation aml:id=""2"" w:type=""Word.Bookmark.Start"" w:name=""Valve__Name""/><w:r><w:t>OTHER</w:t></w:r><aml:annotation aml:id=""2"" w:type=""Word.Bookmark.End""/></w:p></w:body></w:wordDocument>"
+
+    ''' <summary>Runs BuildReport into the folder outName (answering any message box) and lists "file=texts" sorted, the run's time stamp shown as T.</summary>
+    Private Function Report(outName As String, objs As XMLReport.ReportObjects, theme As String, tf As Boolean, align As Integer, showTime As Boolean) As String
+        Dim msgs As New List(Of String)
+        WriteFile("Report.xml", Wml)
+        WithDialogs(Sub() XMLReport.BuildReport(Dir & "\Report.xml", Dir & "\" & outName, objs, theme, tf, "_", align, "Name", showTime),
+                    Sub(f)
+                        msgs.Add(f.Text)
+                        Accept(f)
+                    End Sub)
+        Assert.Empty(msgs)
+        Return String.Join(" ", Directory.GetFiles(Path.Combine(Dir, outName)).OrderBy(Function(f) f, StringComparer.Ordinal).Select(Function(f)
+            Dim x As New Xml.XmlDocument
+            x.Load(f)
+            Return Text.RegularExpressions.Regex.Replace(Path.GetFileName(f), "^\d{8}_\d{4}", "T") & "=" & String.Join("|", x.GetElementsByTagName("w:t").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText))
+        End Function))
+    End Function
+
+    <Fact> Public Sub BuildReportWritesOneFilePerObjectNamedByField()
+        Dim d As XMLDoc = NewDrawing()
+        AddNode(d, "g1", "Pump", "Name=P1", "Flow=10")
+        AddNode(d, "g2", "Valve")
+        AddNode(d, "g3", "Pump", "Name=P2", "Flow=20")
+        AddNode(d, "g4", "Pump", "Flow=30")
+        AddNode(d, "g5", "Pump", "Flow=40")
+        Assert.Equal("P1_Report.xml=P1|Flow: |10|OTHER P2_Report.xml=P2|Flow: |20|OTHER kein_Feldwert_1_Report.xml=|Flow: |40|OTHER kein_Feldwert_Report.xml=|Flow: |30|OTHER",
+                     Report("a", XMLReport.ReportObjects.CurrentXMLDoc, "Pump", True, 0, True))
+        ' The time stamp prefix (TFShowTime False) is part of the name checked for a free one.
+        Assert.Equal("T_Report_P1.xml=P1|Flow: |10|OTHER T_Report_P2.xml=P2|Flow: |20|OTHER T_Report_kein_Feldwert.xml=|Flow: |30|OTHER T_Report_kein_Feldwert_1.xml=|Flow: |40|OTHER",
+                     Report("b", XMLReport.ReportObjects.CurrentXMLDoc, "P*", True, 1, False))
+    End Sub
+
+    <Fact> Public Sub BuildReportTakesTheSelectionOrAllDrawingsOfTheProject()
+        Dim d As XMLDoc = NewDrawing()
+        AddNode(d, "g1", "Pump", "Name=P1", "Flow=10").Selected = True
+        AddNode(d, "g2", "Valve").Selected = True
+        AddNode(d, "g3", "Pump", "Name=P2", "Flow=20")
+        Assert.Equal("T_Pump_Report_0001.xml=P1|Flow: |10|OTHER", Report("s", XMLReport.ReportObjects.Selected, "Pump", False, 0, True))
+
+        Dim b As New XMLDoc
+        b.GraphDoc.LayerManager.AddLayer("TORTERIO")
+        AddNode(b, "h1", "Pump", "Name=P3", "Flow=30")
+        Directory.CreateDirectory(Path.Combine(Dir, "sub"))
+        For Each f As String In {"a.dwf", "sub/b.dwf"}
+            WriteFile(f, "")
+        Next
+        Assert.True(d.Save(Path.Combine(Dir, "a.xml"), True))
+        Assert.True(b.Save(Path.Combine(Dir, "sub", "b.xml"), True))
+        XMLProject.XMLProjects = New TORTERIO.TORTERIOCollections.TORTERIOHashArrayList
+        Dim p As New XMLProject("P")
+        XMLProject.XMLProjects.Add(p, "P")
+        p.RootDWF = Dir & "\a.dwf"
+        p.Active = True
+        Assert.Equal("T_Pump_Report_0001.xml=P1|Flow: |10|OTHER T_Pump_Report_0002.xml=P2|Flow: |20|OTHER T_Pump_Report_0003.xml=P3|Flow: |30|OTHER",
+                     Report("all", XMLReport.ReportObjects.AllObjects, "Pump", False, 0, True))
     End Sub
 End Class
