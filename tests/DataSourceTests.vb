@@ -1,0 +1,342 @@
+Imports System.ComponentModel
+Imports System.Data.Common
+Imports System.Data.SqlClient
+Imports System.Drawing.Design
+Imports System.IO
+Imports System.Reflection
+Imports TORTERIO.TORTERIOGeometrics
+Imports TORTERIO.XMLStructure.XMLDocument
+
+''' <summary>One SQL Server stand-in for the class: table Kunden (Anna in Bonn, Bert in Koeln), view KundenBonn, procedures KundeVon and Buche.</summary>
+Public Class StandInFixture
+    Implements IDisposable
+    Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "ds_" & Guid.NewGuid.ToString("N"))
+    Public ReadOnly Srv As SqlServerStandIn.Server
+
+    Public Sub New()
+        Directory.CreateDirectory(Dir)
+        Srv = New SqlServerStandIn.Server(0, Path.Combine(Dir, "a.db"), "sa", "pw")
+        Srv.Start()
+        Dim ds As TORTERIOSqlServerDS = NewSource("Setup")
+        ds.ExcecuteNonQuery("CREATE TABLE Kunden (id int, name nvarchar(50), ort nvarchar(50)); INSERT INTO Kunden VALUES (1, N'Anna', N'Bonn'); " &
+                            "INSERT INTO Kunden VALUES (2, N'Bert', N'Koeln'); CREATE TABLE Buchung (id int, text nvarchar(max)); CREATE VIEW KundenBonn AS SELECT name FROM Kunden WHERE ort = 'Bonn'")
+        ds.ExcecuteNonQuery("CREATE PROCEDURE KundeVon @ort nvarchar(50) AS SELECT name FROM Kunden WHERE ort = @ort")
+        ds.ExcecuteNonQuery("CREATE PROCEDURE Buche @id int, @text nvarchar(max) AS INSERT INTO Buchung VALUES (@id, @text)")
+    End Sub
+
+    ''' <summary>A source for the stand-in listening on port (default: this one), user sa.</summary>
+    Public Function NewSource(name As String, Optional port As Integer = 0, Optional pw As String = "pw") As TORTERIOSqlServerDS
+        Return New TORTERIOSqlServerDS("127.0.0.1," & If(port = 0, Srv.Port, port), "db", "sa", pw) With {.Name = name}
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Srv.Stop()
+    End Sub
+End Class
+
+''' <summary>SQL Server data sources: the wizard, the project's source list, the data source's calls and field bindings.</summary>
+Public Class DataSourceTests
+    Implements IClassFixture(Of StandInFixture)
+    Private ReadOnly Fx As StandInFixture
+
+    Public Sub New(fx As StandInFixture)
+        Me.Fx = fx
+    End Sub
+
+    ''' <summary>The active project "P9" holding the given sources.</summary>
+    Private Shared Function Project(ParamArray sources As TORTERIODataSource()) As XMLProject
+        XMLProject.AddProjectGroup("G9")
+        XMLProject.ActiveProjectGroup = "G9"
+        XMLProject.AddProject("P9")
+        Dim p As XMLProject = CType(XMLProject.XMLProjects("P9"), XMLProject)
+        p.Active = True
+        p.DataSources = New ArrayList(sources)
+        Return p
+    End Function
+
+    ''' <summary>Runs action; each library form it opens gets the next step, run after the timer tick so that forms the
+    ''' step opens are answered too; message boxes are accepted and their texts returned.</summary>
+    Private Shared Function Drive(action As Action, ParamArray steps As Action(Of Form)()) As List(Of String)
+        Dim msgs As New List(Of String), todo As New Queue(Of Action(Of Form))(steps)
+        WithDialogs(action, Sub(f)
+                                If f.GetType.Assembly Is GetType(Form).Assembly Then
+                                    msgs.Add(CStr(f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)))
+                                    Accept(f)
+                                Else
+                                    Dim s As Action(Of Form) = todo.Dequeue()
+                                    f.BeginInvoke(New MethodInvoker(Sub() s(f)))
+                                End If
+                            End Sub)
+        Assert.Empty(todo)
+        Return msgs
+    End Function
+
+    Private Shared Sub Click(f As Form, ParamArray buttons As String())
+        For Each b As String In buttons
+            Find(Of Button)(f, b).PerformClick()
+        Next
+    End Sub
+
+    ''' <summary>Fills the wizard's SQL Server fields.</summary>
+    Private Shared Sub Fill(f As Form, name As String, port As Integer, pw As String)
+        Find(Of ComboBox)(f, "cmbDataSourceType").SelectedIndex = 1
+        Find(Of TextBox)(f, "txtConnName").Text = name
+        Find(Of TextBox)(f, "txtMDBPath").Text = "127.0.0.1," & port
+        Find(Of TextBox)(f, "txtDefDb").Text = "db"
+        Find(Of TextBox)(f, "txtUser").Text = "sa"
+        Find(Of TextBox)(f, "txtPassWd").Text = pw
+    End Sub
+
+    Private Shared Function GridItemOf(grid As PropertyGrid, label As String) As GridItem
+        Dim root As GridItem = grid.SelectedGridItem
+        While root.Parent IsNot Nothing
+            root = root.Parent
+        End While
+        Dim all As New List(Of GridItem), todo As New Stack(Of GridItem)({root})
+        While todo.Count > 0
+            Dim g As GridItem = todo.Pop()
+            all.Add(g)
+            For Each c As GridItem In g.GridItems
+                todo.Push(c)
+            Next
+        End While
+        Return all.First(Function(g) g.Label = label AndAlso g.GridItemType = GridItemType.Property)
+    End Function
+
+    ''' <summary>Opens the property's dialog editor from a property grid showing obj, as a user does. The grid lists
+    ''' alphabetically: Mono's grid drops a property whose name is also its category's (the project's "Datenquellen").</summary>
+    Private Shared Function EditInGrid(obj As Object, label As String, ParamArray steps As Action(Of Form)()) As List(Of String)
+        Using form As New Form, grid As New PropertyGrid With {.Dock = DockStyle.Fill, .PropertySort = PropertySort.Alphabetical}
+            form.Controls.Add(grid)
+            form.Show()
+            grid.SelectedObject = obj
+            Dim item As GridItem = GridItemOf(grid, label)
+            Dim editor = CType(item.PropertyDescriptor.GetEditor(GetType(UITypeEditor)), UITypeEditor)
+            Return Drive(Sub() editor.EditValue(CType(item, ITypeDescriptorContext), CType(item, IServiceProvider), item.Value), steps)
+        End Using
+    End Function
+
+    Private Shared Function Col(t As DataTable, name As String) As Object()
+        Return t.Rows.Cast(Of DataRow).Select(Function(r) r(name)).ToArray()
+    End Function
+
+    <Fact> Public Sub WizardKeepsTestedSourceWithItsFailSaveServerAndRefusesBadOnes()
+        Dim first As New SqlServerStandIn.Server(0, Path.Combine(Fx.Dir, "b.db"), "sa", "pw")
+        first.Start()
+        Dim wiz As New FDataSourceWiz
+        Dim msgs = Drive(Sub() wiz.ShowDialog(),
+                         Sub(f)
+                             Fill(f, "Haupt", first.Port, "pw")
+                             Click(f, "cmdTestConn", "cmdFailSaveServer", "cmdOK")
+                         End Sub,
+                         Sub(f)
+                             Fill(f, "Reserve", Fx.Srv.Port, "pw")
+                             Click(f, "cmdOK")
+                         End Sub)
+        Assert.Equal({"Erfolgreich!"}, msgs)
+        Assert.Equal(DialogResult.OK, wiz.DialogResult)
+        Dim ds = CType(wiz.DataSource, TORTERIOSqlServerDS)
+        Assert.Equal({"Haupt", "Ja", "127.0.0.1," & Fx.Srv.Port}, {ds.Name, ds.FailSaveConnectionAviable, ds.FailSaveConnection.ServerName})
+        ' The first server goes away (its port closed, its pooled connections dropped); the fail-save server answers instead.
+        first.Stop()
+        SqlConnection.ClearAllPools()
+        Assert.Equal({"Anna", "Bert"}, Col(ds.GetDataTable("Kunden"), "name"))
+
+        ' A wrong password, then a name with a blank: each test is reported, OK refuses, nothing is kept.
+        wiz = New FDataSourceWiz
+        msgs = Drive(Sub() wiz.ShowDialog(),
+                     Sub(f)
+                         Fill(f, "Haupt", Fx.Srv.Port, "falsch")
+                         Click(f, "cmdTestConn")
+                         Fill(f, "Haupt 2", Fx.Srv.Port, "pw")
+                         Click(f, "cmdTestConn", "cmdOK", "cmdCancel")
+                     End Sub)
+        Assert.Equal(4, msgs.Count)
+        Assert.StartsWith("Nicht Erfolgreich! " & vbCrLf & "Login failed for user 'sa'.", msgs(0))
+        Assert.StartsWith("Der angegebene Name für die Verbindung ist leider nicht gültig!", msgs(1))
+        Assert.Equal({"Nicht Erfolgreich! ", "Datenquelle konnte nicht erfolgreich getestet werden!"}, msgs.Skip(2))
+        Assert.Null(wiz.DataSource)
+    End Sub
+
+    <Fact> Public Sub ProjectGridListsAddsEditsAndDeletesSources()
+        Dim p As XMLProject = Project(Fx.NewSource("Alt"))
+        Dim listed As String() = Nothing, shown As Object = Nothing, editing As String = Nothing
+        EditInGrid(p, "Datenquellen",
+                   Sub(f)
+                       Dim tree = Find(Of TreeView)(f, "trvDataSources")
+                       listed = tree.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text).ToArray()
+                       shown = GridItemOf(Find(Of PropertyGrid)(f, "prgDSProp"), "Server Name").Value
+                       Click(f, "cmdAddDatasource")
+                       tree.SelectedNode = tree.Nodes(1)
+                       Click(f, "cmdEdit")
+                       tree.SelectedNode = tree.Nodes(0)
+                       tree.ContextMenuStrip.Items("LöschenToolStripMenuItem").PerformClick()
+                       Click(f, "cmdOK")
+                   End Sub,
+                   Sub(f)
+                       Fill(f, "Neu", Fx.Srv.Port, "pw")
+                       Click(f, "cmdOK")
+                   End Sub,
+                   Sub(f)
+                       editing = Find(Of TextBox)(f, "txtConnName").Text & "@" & Find(Of TextBox)(f, "txtMDBPath").Text
+                       Find(Of TextBox)(f, "txtDefDb").Text = "andere"
+                       Click(f, "cmdOK")
+                   End Sub)
+        Assert.Equal({"Alt"}, listed)
+        Assert.Equal("127.0.0.1," & Fx.Srv.Port, shown)
+        Assert.Equal("Neu@127.0.0.1," & Fx.Srv.Port, editing)
+        Dim kept = CType(Assert.Single(p.DataSources), TORTERIOSqlServerDS)
+        Assert.Equal({"Neu", "andere"}, {kept.Name, kept.DefaultDatabase})
+    End Sub
+
+    <Fact> Public Sub SqlServerSourceReadsCatalogTablesAndValues()
+        Dim ds = Fx.NewSource("Lesen")
+        Assert.True(ds.OpenConnection())
+        Assert.Contains("Kunden", Col(ds.GetTables(), "TABLE_NAME"))
+        Assert.DoesNotContain("KundenBonn", Col(ds.GetTables(), "TABLE_NAME"))
+        Assert.Equal({"KundenBonn"}, Col(ds.GetViews(), "TABLE_NAME"))
+        Assert.Equal({"id", "name", "ort"}, Col(ds.GetColumns("Kunden"), "COLUMN_NAME"))
+        Using rd As DbDataReader = ds("SELECT name FROM Kunden ORDER BY id")
+            Assert.True(rd.Read())
+            Assert.Equal("Anna", rd(0))
+        End Using
+        ds.CloseConnection()
+        Assert.Equal(2, ds.GetDataTable("dbo.Kunden").Rows.Count)
+        Assert.Equal({"Anna", "Bert"}, Col(ds.GetDataCol("Kunden", "name"), "name"))
+        Assert.Equal(2, ds.RunQuery("SELECT * FROM Kunden").Rows.Count)
+        Assert.Equal("Bert", ds.RunQuery("SELECT name FROM Kunden WHERE id = @id", ds.GetNewParameter("@id", 2)).Rows(0)(0))
+        Assert.Equal("Bonn", ds.GetValue("SELECT name, ort FROM Kunden ORDER BY id", "ort"))
+        Assert.Equal("Anna", ds.GetValue("SELECT name, ort FROM Kunden ORDER BY id", 0))
+        Assert.Equal(2, CInt(ds.GetValue("SELECT count(*) FROM Kunden")))
+        Assert.Equal("Koeln", ds.GetValue("SELECT ort FROM Kunden WHERE id = @id", ds.GetNewParameter("@id", 2)))
+        Assert.Equal("Bert", ds.GetFirstRow("SELECT * FROM Kunden ORDER BY id DESC")("name"))
+        Assert.Null(ds.GetFirstRow("SELECT * FROM Kunden WHERE id = 9"))
+    End Sub
+
+    <Fact> Public Sub SqlServerSourceWritesAndRunsProceduresAlsoInATransaction()
+        Dim ds = Fx.NewSource("Schreiben")
+        Dim P = Function(name As String, value As Object) ds.GetNewParameter(name, value)
+        Assert.True(ds.ExcecuteNonQuery("INSERT INTO Buchung VALUES (1, 'a')"))
+        Assert.True(ds.ExcecuteNonQuery("INSERT INTO Buchung VALUES (@id, @text)", P("@id", 2), P("@text", "b")))
+        ds.ExcecuteProcedure("Buche", P("@id", 3), P("@text", "c"))
+        Assert.Equal({"Anna"}, Col(ds.ExcecuteProcedureQuery("KundeVon", P("@ort", "Bonn")), "name"))
+        Assert.Equal("Bert", ds.ExcecuteProcedureSkalar("KundeVon", P("@ort", "Koeln")))
+
+        Assert.True(ds.OpenConnection())
+        Dim tr As DbTransaction = ds.Connection.BeginTransaction()
+        Assert.True(ds.ExcecuteNonQueryTrans("INSERT INTO Buchung VALUES (@id, 'd')", tr, P("@id", 4)))
+        ds.ExcecuteProcedure("Buche", tr, P("@id", 5), P("@text", "e"))
+        tr.Rollback()
+        tr = ds.Connection.BeginTransaction()
+        ds.ExcecuteProcedure("Buche", tr, P("@id", 6), P("@text", "f"))
+        Assert.Equal("Anna", ds.ExcecuteProcedureSkalar("KundeVon", tr, P("@ort", "Bonn")))
+        tr.Commit()
+        ' ExcecuteProcedureQuery closes the connection with its reader, which rolls the transaction back.
+        tr = ds.Connection.BeginTransaction()
+        ds.ExcecuteProcedure("Buche", tr, P("@id", 7), P("@text", "g"))
+        Assert.Equal({"Bert"}, Col(ds.ExcecuteProcedureQuery("KundeVon", tr, P("@ort", "Koeln")), "name"))
+        Assert.ThrowsAny(Of InvalidOperationException)(Sub() tr.Commit())
+        ds.CloseConnection()
+        Assert.Equal({1, 2, 3, 6}, Col(ds.RunQuery("SELECT id FROM Buchung ORDER BY id"), "id").Select(Function(v) CInt(v)))
+    End Sub
+
+    <Fact> Public Sub SqlErrorsAreReportedAndTheSourceStaysUsable()
+        Dim ds = Fx.NewSource("Fehler")
+        Dim ex = Assert.Throws(Of SqlException)(Function() ds.RunQuery("SELECT nix FROM Kunden"))
+        Assert.Equal("Invalid column name 'nix'.", ex.Errors(0).Message)
+        Assert.Throws(Of SqlException)(Function() ds.ExcecuteNonQuery("UPDATE Fehlt SET a = 1"))
+        Assert.Throws(Of SqlException)(Sub() ds.ExcecuteProcedure("Fehlt"))
+        Assert.Null(ds.GetDataTable("Fehlt"))
+        Assert.Equal(2, ds.RunQuery("SELECT * FROM Kunden").Rows.Count)
+        ' Logins refused, also with an empty password: OpenConnection says False and keeps the server's error.
+        For Each pw As String In {"falsch", ""}
+            Dim bad = Fx.NewSource("Falsch", pw:=pw)
+            Assert.False(bad.OpenConnection())
+            Assert.Equal(18456, CType(bad.LastError, SqlException).Number)
+        Next
+    End Sub
+
+    <Fact> Public Sub SelectorBindsFieldsAndNodesTakeTheirChoicesFromTheDatabase()
+        Project(Fx.NewSource("Main"))
+        Dim doc As New XMLDoc
+        XMLDoc.MainXMLDoc = doc
+        XMLDoc.CurrentXMLDoc = doc
+        TORTERIOTheme.CurrentCategory = "keine"
+        Dim theme As New TORTERIOTheme("Kunde")
+        For Each f As String() In {({"Name", TORTERIOTheme.ThemeFieldDataTyp.ChoiceField, ""}), ({"Ort", TORTERIOTheme.ThemeFieldDataTyp.VarChar, "Auswahl"})}
+            Dim r As DataRow = theme.FieldTable.NewRow
+            r(TORTERIOTheme.ThemeFieldCols.Name) = f(0)
+            r(TORTERIOTheme.ThemeFieldCols.Type) = f(1)
+            r(TORTERIOTheme.ThemeFieldCols.TypeInt) = f(1)
+            r(TORTERIOTheme.ThemeFieldCols.Editor) = f(2)
+            theme.AddField(r)
+        Next
+        doc.Themes.Add(theme, theme.ThemeName)
+
+        Dim columns As Object() = Nothing, tried As Object = Nothing
+        Dim clickCell = Sub(f As Form, field As String)
+                            Dim g = Find(Of DataGridView)(f, "dgFields")
+                            Dim row = g.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells(TORTERIOTheme.ThemeFieldCols.Name).Value) = field)
+                            Dim e As New DataGridViewCellMouseEventArgs(g.Columns(TORTERIOTheme.ThemeFieldCols.DataSource).Index, row.Index, 0, 0, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+                            GetType(DataGridView).GetMethod("OnCellMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(g, {e})
+                        End Sub
+        Dim msgs = EditInGrid(theme, "Felder",
+                   Sub(f)
+                       clickCell(f, "Name")
+                       clickCell(f, "Ort")
+                       Click(f, "cmdOK")
+                   End Sub,
+                   Sub(f)
+                       ' Einfach: source, table, column.
+                       Find(Of ComboBox)(f, "cmdDataSources").SelectedItem = "Main"
+                       Find(Of ComboBox)(f, "cmbTables").SelectedItem = "Kunden"
+                       columns = Find(Of ComboBox)(f, "cmdCols").Items.Cast(Of Object).ToArray()
+                       Find(Of ComboBox)(f, "cmdCols").SelectedItem = "name"
+                       Click(f, "cmdOK")
+                   End Sub,
+                   Sub(f)
+                       ' Abfrage: the <Name> mark gets a property for its value once the form has seen it.
+                       Dim tabs = Find(Of TabControl)(f, "tabMain")
+                       tabs.SelectedTab = tabs.TabPages("tpQuery")
+                       Find(Of TextBox)(f, "txtQuery").Text = "SELECT ort FROM Kunden WHERE name = '<Name>'"
+                       Dim grid = Find(Of PropertyGrid)(f, "prgDSConfig"), limit = Now.AddSeconds(10)
+                       Do Until TypeDescriptor.GetProperties(grid.SelectedObject)("<Name>") IsNot Nothing OrElse Now > limit
+                           Application.DoEvents()
+                           Threading.Thread.Sleep(50)
+                       Loop
+                       Dim props = TypeDescriptor.GetProperties(grid.SelectedObject)
+                       props("Datenquelle").SetValue(grid.SelectedObject, "Main")
+                       props("<Name>").SetValue(grid.SelectedObject, "Bert")
+                       Click(f, "cmdExcecuteQuery")
+                       tried = CType(Find(Of DataGridView)(f, "dgResult").DataSource, DataTable).Rows(0)(0)
+                       Click(f, "cmdOK")
+                   End Sub)
+        Assert.Empty(msgs)
+        Assert.Equal({"id", "name", "ort"}, columns)
+        Assert.Equal("Koeln", tried)
+        Dim binding As New TORTERIODataBinding
+        binding.SetBindingString(CStr(theme.GetField("Name")(TORTERIOTheme.ThemeFieldCols.DataBinding)))
+        Assert.Equal({"Main", "Main", "SELECT name FROM Kunden"}, {CStr(theme.GetField("Name")(TORTERIOTheme.ThemeFieldCols.DataSource)), binding.DSN, binding.SQL})
+        Assert.Equal(TORTERIODataBinding.TORTERIODataBindingType.Query, binding.Type)
+        binding.SetBindingString(CStr(theme.GetField("Ort")(TORTERIOTheme.ThemeFieldCols.DataBinding)))
+        Assert.Equal({"Main", "SELECT ort FROM Kunden WHERE name = '<Name>'"}, {binding.DSN, binding.SQL})
+
+        ' The bound choice field's list is filled from the database, and the node's grid offers it;
+        ' the query field's list follows the node's own Name.
+        GetType(TORTERIOTheme).GetMethod("FillDBFields", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(theme, Nothing)
+        Assert.Equal("Anna;Bert;", theme.GetField("Name")(TORTERIOTheme.ThemeFieldCols.StdValue))
+        Dim line = doc.GraphDoc.AddPolyLine("K1", {New TORTERIOPoint(0, 0), New TORTERIOPoint(1, 0)})
+        Dim node As New TORTERIOGraphNode With {.GElement = line}
+        line.AttachedObjects = node
+        node.ThemeStr = theme.ThemeName
+        node.ThemeFieldValColl("Name") = "Bert"
+        Using grid As New PropertyGrid With {.SelectedObject = node.ThemeFieldValues}
+            Dim choices = Function(label As String)
+                              Dim item = GridItemOf(grid, label)
+                              Return item.PropertyDescriptor.Converter.GetStandardValues(CType(item, ITypeDescriptorContext)).Cast(Of Object).ToArray()
+                          End Function
+            Assert.Equal({"Anna", "Bert"}, choices("Name"))
+            Assert.Equal({"Koeln"}, choices("Ort"))
+        End Using
+    End Sub
+End Class
