@@ -49,8 +49,8 @@ Public Class TORTERIOThemeFieldsValueEditor
         Using frm As New FFieldEditor
             frm.SetTORTERIOTheme(Theme)
             ShowDialog(provider, frm)
-            ' The cached data table follows added, renamed or deleted fields only when rebuilt.
-            If frm.ThemeFieldModifed Then Theme.UpdateThemeDataTable()
+            ' The cached data table and the database-filled choice lists follow the edited fields only when rebuilt.
+            Theme.UpdateThemeDataTable()
         End Using
         Return value
     End Function

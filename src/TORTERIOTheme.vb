@@ -101,6 +101,7 @@ Public Class TORTERIOTheme
                 dt.Columns.Add(FieldName, t)
             Next dr
             pThemeDataTable = dt
+            FillDBFields()
         End If
     End Sub
 

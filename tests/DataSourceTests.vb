@@ -323,7 +323,6 @@ Public Class DataSourceTests
 
         ' The bound choice field's list is filled from the database, and the node's grid offers it;
         ' the query field's list follows the node's own Name.
-        GetType(TORTERIOTheme).GetMethod("FillDBFields", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(theme, Nothing)
         Assert.Equal("Anna;Bert;", theme.GetField("Name")(TORTERIOTheme.ThemeFieldCols.StdValue))
         Dim line = doc.GraphDoc.AddPolyLine("K1", {New TORTERIOPoint(0, 0), New TORTERIOPoint(1, 0)})
         Dim node As New TORTERIOGraphNode With {.GElement = line}
