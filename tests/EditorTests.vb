@@ -1,0 +1,267 @@
+Imports System.ComponentModel
+Imports System.ComponentModel.Design
+Imports System.Drawing.Design
+Imports System.IO
+Imports System.Linq
+Imports System.Windows.Forms.Design
+Imports TORTERIO.UIEditors
+Imports TORTERIO.XMLStructure.XMLDocument
+Imports Cols = TORTERIO.XMLStructure.TORTERIOTheme.ThemeFieldCols
+Imports Typ = TORTERIO.XMLStructure.TORTERIOTheme.ThemeFieldDataTyp
+
+''' <summary>Paths, long texts, choices and flags edited in a PropertyGrid through the editors and converters the library names.</summary>
+Public Class EditorTests : Implements IDisposable
+    Private ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "ed" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly Plan As String = Path.Combine(Dir, "Plaene", "haupt.dwf")
+
+    Public Sub New()
+        ' Mono's file dialog starts at the desktop folder and refuses to work while that folder is missing.
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory))
+        Directory.CreateDirectory(Path.GetDirectoryName(Plan))
+        File.WriteAllText(Plan, "")
+        File.WriteAllText(Path.Combine(Dir, "Plaene", "liste.txt"), "")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Dir, True)
+    End Sub
+
+    ''' <summary>The backslash form of a path, as the library writes paths.</summary>
+    Private Shared Function Win(p As String) As String
+        Return p.Replace("/"c, "\"c)
+    End Function
+
+    Private Shared Iterator Function All(c As Control) As IEnumerable(Of Control)
+        For Each k As Control In c.Controls
+            Yield k
+            For Each d In All(k)
+                Yield d
+            Next
+        Next
+    End Function
+
+    Private Shared Iterator Function Rows(g As GridItem) As IEnumerable(Of GridItem)
+        For Each k As GridItem In g.GridItems
+            Yield k
+            For Each d In Rows(k)
+                Yield d
+            Next
+        Next
+    End Function
+
+    ''' <summary>Shows obj in a PropertyGrid on a form while body runs.</summary>
+    Private Shared Sub InGrid(obj As Object, body As Action(Of PropertyGrid))
+        Using frm As New Form, grid As New PropertyGrid With {.Dock = DockStyle.Fill}
+            frm.Controls.Add(grid)
+            frm.Show()
+            grid.SelectedObject = obj
+            body(grid)
+        End Using
+    End Sub
+
+    ''' <summary>The grid row of the property named name.</summary>
+    Private Shared Function Row(grid As PropertyGrid, name As String) As GridItem
+        Dim root As GridItem = grid.SelectedGridItem
+        Do While root.Parent IsNot Nothing
+            root = root.Parent
+        Loop
+        Return Rows(root).First(Function(g) g.PropertyDescriptor IsNot Nothing AndAlso g.PropertyDescriptor.Name = name)
+    End Function
+
+    ''' <summary>Runs the editor of the row as the row's button does and stores its answer; the dialogs opened meanwhile go to answer.</summary>
+    Private Shared Sub Edit(grid As PropertyGrid, name As String, answer As Action(Of Form))
+        Dim item As GridItem = Row(grid, name)
+        grid.SelectedGridItem = item
+        Dim services As New ServiceContainer
+        services.AddService(GetType(IWindowsFormsEditorService), All(grid).OfType(Of IWindowsFormsEditorService).First())
+        Dim ed = DirectCast(item.PropertyDescriptor.GetEditor(GetType(UITypeEditor)), UITypeEditor)
+        WithDialogs(Sub() item.PropertyDescriptor.SetValue(grid.SelectedObject, ed.EditValue(DirectCast(item, ITypeDescriptorContext), services, item.Value)), answer)
+    End Sub
+
+    ''' <summary>Types text into the row, as the grid takes typed text through the row's converter.</summary>
+    Private Shared Sub TypeIn(grid As PropertyGrid, name As String, text As String)
+        Dim item As GridItem = Row(grid, name)
+        item.PropertyDescriptor.SetValue(grid.SelectedObject, item.PropertyDescriptor.Converter.ConvertFromString(DirectCast(item, ITypeDescriptorContext), text))
+    End Sub
+
+    Private Shared Function StdValues(Of T)(grid As PropertyGrid, name As String) As IEnumerable(Of T)
+        Dim item As GridItem = Row(grid, name)
+        Return item.PropertyDescriptor.Converter.GetStandardValues(DirectCast(item, ITypeDescriptorContext)).Cast(Of T)
+    End Function
+
+    ''' <summary>The row's value as the grid shows it, through the row's converter.</summary>
+    Private Shared Function Shown(grid As PropertyGrid, name As String) As String
+        Dim item As GridItem = Row(grid, name)
+        Return item.PropertyDescriptor.Converter.ConvertToString(DirectCast(item, ITypeDescriptorContext), item.Value)
+    End Function
+
+    ''' <summary>Answers Mono's open-file dialog with a file typed into its file name box.</summary>
+    Private Shared Sub PickFile(f As Form, file As String)
+        All(f).OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
+        f.AcceptButton.PerformClick()
+    End Sub
+
+    ''' <summary>Answers Mono's folder dialog by opening its tree down to folder and selecting it.</summary>
+    Private Shared Sub PickFolder(f As Form, folder As String)
+        Dim tree = All(f).OfType(Of TreeView).First()
+        tree.SelectedNode = FolderNode(tree.Nodes, folder)
+        f.AcceptButton.PerformClick()
+    End Sub
+
+    Private Shared Function FolderNode(nodes As TreeNodeCollection, folder As String) As TreeNode
+        For Each n As TreeNode In nodes
+            Dim tag As String = n.Tag & ""
+            If tag = folder Then Return n
+            If tag = "Desktop://" OrElse tag = "MyComputer://" OrElse (tag.StartsWith("/") AndAlso folder.StartsWith(tag.TrimEnd("/"c) & "/")) Then
+                n.Expand()
+                Dim found As TreeNode = FolderNode(n.Nodes, folder)
+                If found IsNot Nothing Then Return found
+            End If
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>An active project whose root plan lies in Dir.</summary>
+    Private Function ActiveProject() As XMLProject
+        XMLProject.XMLProjects = Nothing
+        XMLProject.XMLProjectGroups = Nothing
+        XMLProject.AddProjectGroup("Bau")
+        XMLProject.ActiveProjectGroup = "Bau"
+        XMLProject.AddProject("Werk")
+        Dim p = DirectCast(XMLProject.XMLProjects("Werk"), XMLProject)
+        p.RootDWF = Win(Path.Combine(Dir, "root.dwf"))
+        p.Active = True
+        Return p
+    End Function
+
+    ''' <summary>A node of theme Baum, whose fields are defined the way FFieldEditor adds them.</summary>
+    Private Shared Function ThemedNode() As TORTERIOGraphNode
+        XMLDoc.MainXMLDoc = New XMLDoc
+        XMLDoc.CurrentXMLDoc = XMLDoc.MainXMLDoc
+        TORTERIOTheme.CurrentCategory = "keine"
+        Dim theme As New TORTERIOTheme("Baum")
+        For Each f In {({"Notiz", Typ.VarChar, "Langtexteditor", ""}), ({"Art", Typ.VarChar, "Auswahl", "Eiche;Buche;Linde"}),
+                       ({"Pflege", Typ.VarChar, "Mehrfachauswahl", "Schnitt;Duengung;Kontrolle"}),
+                       ({"Zustand", Typ.ChoiceField, "", "gut;mittel;schlecht"}), ({"Standort", Typ.SuggestionField, "", "Park;Strasse"})}
+            Dim r As DataRow = theme.FieldTable.NewRow
+            r(Cols.Name) = f(0)
+            r(Cols.Type) = f(1)
+            r(Cols.TypeInt) = f(1)
+            r(Cols.CreateUser) = "test"
+            r(Cols.FieldMultiply) = 1
+            r(Cols.StdValue) = f(3)
+            r(Cols.Editor) = f(2)
+            theme.AddField(r)
+        Next
+        theme.UpdateThemeDataTable()
+        XMLDoc.MainXMLDoc.Themes.Add(theme, theme.ThemeName) ' XMLDoc.AddTheme is marked not implemented and does nothing
+        Return New TORTERIOGraphNode With {.ThemeStr = "Baum"}
+    End Function
+
+    <Fact> Public Sub ProjectPathsAreChosenWithBrowseEditors()
+        Dim p As New XMLProject("Werk")
+        InGrid(p, Sub(g)
+                      Edit(g, "RootDWF", Sub(f) PickFile(f, Win(Plan)))
+                      Assert.Equal(Win(Plan), p.RootDWF)
+                      Assert.Equal(Win(Path.GetDirectoryName(Plan)) & "\", p.StartFolder)
+                      Edit(g, "StartFolder", Sub(f) PickFolder(f, Dir))
+                      Edit(g, "ReportPath", Sub(f) PickFolder(f, Path.GetDirectoryName(Plan)))
+                  End Sub)
+        Assert.Equal(Dir, p.StartFolder)
+        Assert.Equal(Path.GetDirectoryName(Plan), p.ReportPath)
+    End Sub
+
+    <Fact> Public Sub FileLinkAndReferencePathsAreChosenWithTheFileBrowser()
+        ActiveProject()
+        Dim link As New TORTERIOFileLink, ref As New XMLRef("Nachbar")
+        Dim msgs As Integer
+        InGrid(link, Sub(g)
+                         Edit(g, "Link", Sub(f) PickFile(f, Win(Plan)))
+                         ' another file than the linked one is refused
+                         Edit(g, "Link", Sub(f)
+                                             If All(f).OfType(Of ComboBox).Any() Then
+                                                 PickFile(f, Win(Path.Combine(Dir, "Plaene", "liste.txt")))
+                                             Else
+                                                 msgs += 1
+                                                 Accept(f)
+                                             End If
+                                         End Sub)
+                     End Sub)
+        Assert.Equal(1, msgs)
+        Assert.Equal(Win(Plan), link.Link)
+        Assert.Equal("Plaene\haupt.dwf", link.LinkRel)
+        InGrid(ref, Sub(g) Edit(g, "Path", Sub(f) PickFile(f, Win(Plan))))
+        Assert.Equal(Win(Plan), ref.Path)
+    End Sub
+
+    <Fact> Public Sub FileLinkFlagsGoThroughBooleanConverter()
+        ActiveProject()
+        Dim link As New TORTERIOFileLink With {.Link = Win(Plan)}
+        InGrid(link, Sub(g)
+                         Assert.IsType(Of TORTERIO.TypeConverters.BooleanConverter)(Row(g, "OpenPreview").PropertyDescriptor.Converter)
+                         Assert.Equal("Nein", Shown(g, "OpenPreview"))
+                         Assert.Equal({True, False}, StdValues(Of Boolean)(g, "OpenPreview"))
+                         TypeIn(g, "OpenPreview", "Ja")
+                         TypeIn(g, "IsForwardLink", "Ja")
+                         Assert.Equal("Ja", Shown(g, "OpenPreview"))
+                         Assert.Equal("Ja", Shown(g, "IsValid"))
+                     End Sub)
+        Assert.True(link.OpenPreview)
+        Assert.True(link.IsForwardLink)
+
+        ' only a DWF link may be a forward link
+        Dim txt As New TORTERIOFileLink With {.Link = Win(Path.Combine(Dir, "Plaene", "liste.txt"))}
+        Dim title As String = Nothing
+        InGrid(txt, Sub(g) WithDialogs(Sub() TypeIn(g, "IsForwardLink", "Ja"), Sub(f)
+                                                                             title = f.Text
+                                                                             Accept(f)
+                                                                         End Sub))
+        Assert.Equal("Verknüpfungen...", title)
+        Assert.False(txt.IsForwardLink)
+    End Sub
+
+    <Fact> Public Sub LongTextFieldIsEditedInItsEditor()
+        Dim node = ThemedNode()
+        InGrid(node.ThemeFieldValues, Sub(g)
+                                          Assert.IsType(Of LongTextEditorClass)(Row(g, "Notiz").PropertyDescriptor.GetEditor(GetType(UITypeEditor)))
+                                          Edit(g, "Notiz", Sub(f)
+                                                               Find(Of TextBox)(f, "txtValue").Text = "Krone licht" & vbCrLf & "Totholz entfernt"
+                                                               Accept(f)
+                                                           End Sub)
+                                      End Sub)
+        Assert.Equal("Krone licht" & vbCrLf & "Totholz entfernt", node.ThemeFieldValColl("Notiz"))
+    End Sub
+
+    <Fact> Public Sub ChoiceFieldsOfferTheThemesValues()
+        Dim node = ThemedNode()
+        InGrid(node.ThemeFieldValues, Sub(g)
+                                          Assert.Equal({"Eiche", "Buche", "Linde"}, StdValues(Of String)(g, "Art"))
+                                          Assert.Equal({"gut", "mittel", "schlecht"}, StdValues(Of String)(g, "Zustand"))
+                                          Assert.Equal({"Park", "Strasse"}, StdValues(Of String)(g, "Standort"))
+                                          TypeIn(g, "Art", "Buche")
+                                          TypeIn(g, "Zustand", "mittel")
+                                          TypeIn(g, "Standort", "Hinterhof") ' a suggestion field takes free text
+                                      End Sub)
+        Assert.Equal({"Buche", "mittel", "Hinterhof"}, {"Art", "Zustand", "Standort"}.Select(Function(f) node.ThemeFieldValColl(f)))
+    End Sub
+
+    <Fact> Public Sub MultiSelectFieldTakesTheCheckedValues()
+        Dim node = ThemedNode()
+        InGrid(node.ThemeFieldValues, Sub(g)
+                                          TypeIn(g, "Pflege", "Kontrolle")
+                                          Dim ed = DirectCast(Row(g, "Pflege").PropertyDescriptor.GetEditor(GetType(UITypeEditor)), MultiSelectEditorClass)
+                                          Assert.Equal({"Schnitt", "Duengung", "Kontrolle"}, ed.AllValues)
+                                          ' the user's clicks in the list dropped down below the row, run by the drop-down's message loop
+                                          Dim checkedBefore As String() = Nothing
+                                          g.BeginInvoke(Sub()
+                                                            Dim lst = Application.OpenForms.Cast(Of Form).SelectMany(Function(f) All(f)).OfType(Of CheckedListBox).First()
+                                                            checkedBefore = lst.CheckedItems.Cast(Of String).ToArray()
+                                                            lst.SetItemChecked(0, True)
+                                                            All(g).OfType(Of IWindowsFormsEditorService).First().CloseDropDown()
+                                                        End Sub)
+                                          Edit(g, "Pflege", Sub(f) f.Close())
+                                          Assert.Equal({"Kontrolle"}, checkedBefore)
+                                      End Sub)
+        Assert.Equal("Schnitt;Kontrolle", node.ThemeFieldValColl("Pflege"))
+    End Sub
+End Class
