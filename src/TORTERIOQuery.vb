@@ -166,8 +166,9 @@ Imports System.Data.Common
             Dim Query As TORTERIOQuery = Nothing
             Dim QName As String = Nothing
             ' A double underscore escapes a literal underscore. "adr_plz__alt" gives query "adr"
-            ' and field "plz_alt". Without a single underscore, the theme's first query is used.
-            FieldName = FieldName.Replace("__", "~")
+            ' and field "plz_alt"; "adr.plz" (as the grid binds it) gives query "adr" and field "plz".
+            ' Without a single underscore or dot, the theme's first query is used.
+            FieldName = FieldName.Replace("__", "~").Replace(".", "_")
             If FieldName.Contains("_") Then
                 QName = FieldName.Substring(0, FieldName.IndexOf("_")).ToLower
                 FieldName = Mid(FieldName, FieldName.IndexOf("_") + 2).ToLower

@@ -1,0 +1,192 @@
+Imports System.ComponentModel
+Imports System.Drawing.Design
+Imports System.IO
+Imports System.Linq
+Imports TORTERIO.TORTERIOGeometrics
+Imports TORTERIO.XMLStructure.XMLDocument
+
+''' <summary>A theme's queries against the SQL Server stand-in: kept in FQueryEditor, run for a node, written back from its grid.</summary>
+Public Class QueryTests
+    Implements IDisposable
+    Private ReadOnly DbFile As String = Path.GetTempFileName()
+    Private ReadOnly Server As New SqlServerStandIn.Server(0, DbFile, "sa", "pw")
+    Private ReadOnly DS As TORTERIOSqlServerDS
+    Private ReadOnly Theme As New TORTERIOTheme("Adresse")
+    Private ReadOnly Node As New TORTERIOGraphNode()
+    ' Select tokens in lower case: the stand-in matches parameter names case-sensitively (SQL Server does not).
+    Private ReadOnly Adr As New TORTERIOQuery("adr", "SELECT id, plz FROM adr WHERE id = [@nr]") With
+        {.UpdateSql = "UPDATE adr SET <CurrentPropertyName> = <CurrentPropertyValue> WHERE id = [@Nr]"}
+
+    ''' <summary>Project "Abfragen" with the data source (table adr: ids 1-3), theme "Adresse" (Nr, DB field Plz bound to adr.plz,
+    ''' queries kd and adr; kd comes first and also has a plz column) and one node with Nr 2.</summary>
+    Public Sub New()
+        Server.Start()
+        DS = New TORTERIOSqlServerDS("127.0.0.1," & Server.Port, "Kunden", "sa", "pw") With {.Name = "Kunden"}
+        DS.ExcecuteNonQuery("CREATE TABLE adr (id int PRIMARY KEY, plz nvarchar(10), ort nvarchar(40))")
+        DS.ExcecuteNonQuery("INSERT INTO adr VALUES (1, '10115', 'Berlin'), (2, '20095', 'Hamburg'), (3, '22761', 'Hamburg')")
+        XMLProject.AddProjectGroup("Gruppe")
+        XMLProject.ActiveProjectGroup = "Gruppe"
+        XMLProject.AddProject("Abfragen")
+        Dim p = CType(XMLProject.XMLProjects("Abfragen"), XMLProject)
+        p.DataSources = New ArrayList From {DS}
+        p.Active = True
+        Dim doc As New XMLDoc()
+        XMLDoc.MainXMLDoc = doc
+        XMLDoc.CurrentXMLDoc = doc
+        TORTERIOTheme.CurrentCategory = "keine"
+        For Each f As String() In {({"Nr", "Zahl", ""}), ({"Plz", "Datenbankfeld", "adr.plz"})}
+            Dim row As DataRow = Theme.FieldTable.NewRow
+            row(TORTERIOTheme.ThemeFieldCols.Name) = f(0)
+            row(TORTERIOTheme.ThemeFieldCols.Type) = f(1)
+            row(TORTERIOTheme.ThemeFieldCols.TypeInt) = f(1)
+            row(TORTERIOTheme.ThemeFieldCols.FieldMultiply) = 1
+            row(TORTERIOTheme.ThemeFieldCols.StdValue) = ""
+            row(TORTERIOTheme.ThemeFieldCols.ThemeDataFieldName) = f(2)
+            Theme.AddField(row)
+        Next
+        Theme.Queries = New ArrayList From {New TORTERIOQuery("kd", "SELECT '99999' AS plz"), Adr}
+        doc.Themes.Add(Theme, Theme.ThemeName)
+        Dim line = doc.GraphDoc.AddPolyLine("Haus2", {New TORTERIOPoint(0, 0), New TORTERIOPoint(3, 0)})
+        Node.GElement = line
+        line.AttachedObjects = Node
+        Node.ThemeStr = Theme.ThemeName
+        Node.ThemeFieldValColl("Nr") = "2"
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        DS.CloseConnection()
+        Server.Stop()
+        File.Delete(DbFile)
+        CType(XMLProject.XMLProjects("Abfragen"), XMLProject).DataSources = Nothing
+    End Sub
+
+    Private Function GridItemOf(grid As PropertyGrid, label As String) As GridItem
+        Dim all As Func(Of GridItem, IEnumerable(Of GridItem)) = Function(g) {g}.Concat(g.GridItems.Cast(Of GridItem).SelectMany(Function(c) all(c)))
+        Dim root = grid.SelectedGridItem
+        While root.Parent IsNot Nothing : root = root.Parent : End While
+        Return all(root).First(Function(g) g.Label = label)
+    End Function
+
+    ''' <summary>Shows obj in a property grid on a form and hands use the grid item with that label.</summary>
+    Private Sub InGrid(obj As Object, label As String, use As Action(Of GridItem))
+        Using form As New Form, grid As New PropertyGrid With {.Dock = DockStyle.Fill}
+            form.Controls.Add(grid)
+            form.Show()
+            grid.SelectedObject = obj
+            use(GridItemOf(grid, label))
+        End Using
+    End Sub
+
+    ''' <summary>Opens the theme's "Abfragen" editor from its property grid and hands the query form to drive.</summary>
+    Private Sub EditQueries(drive As Action(Of Form))
+        Dim editor = CType(TypeDescriptor.GetProperties(Theme)("QueriesEdit").GetEditor(GetType(UITypeEditor)), UITypeEditor)
+        InGrid(Theme, "Abfragen", Sub(item) WithDialogs(Sub() editor.EditValue(CType(item, ITypeDescriptorContext), CType(item, IServiceProvider), item.Value), drive))
+    End Sub
+
+    ''' <summary>Clicks the button; each InputBox it opens gets the next answer, every MsgBox is accepted.</summary>
+    Private Shared Sub Click(f As Form, button As String, ParamArray answers As String())
+        Dim q As New Queue(Of String)(answers)
+        WithDialogs(Sub() Find(Of Button)(f, button).PerformClick(),
+                    Sub(d)
+                        Dim box = d.Controls.OfType(Of TextBox).FirstOrDefault()
+                        If box IsNot Nothing Then box.Text = q.Dequeue()
+                        Accept(d)
+                    End Sub)
+    End Sub
+
+    Private Shared Function Names(list As IEnumerable) As String
+        Return String.Join(",", list.Cast(Of Object).Select(Function(o) If(TypeOf o Is ListViewItem, o.Text, o.Name)))
+    End Function
+
+    ''' <summary>Ends a label edit of the selected first item as the list view does: AfterLabelEdit, then the new text unless cancelled.</summary>
+    Private Shared Sub Rename(lst As ListView, label As String)
+        Dim e As New LabelEditEventArgs(0, label)
+        WithDialogs(Sub() GetType(ListView).GetMethod("OnAfterLabelEdit", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lst, {e}), AddressOf Accept)
+        If Not e.CancelEdit Then lst.Items(0).Text = label
+    End Sub
+
+    <Fact> Public Sub EditorAddsRenamesMovesAndDeletesQueries()
+        Dim shown As String = Nothing
+        EditQueries(Sub(f)
+                        Dim lst = Find(Of ListView)(f, "lstQueries")
+                        Click(f, "cmdNew", "ort")
+                        Click(f, "cmdNew", "1x") ' refused with a message
+                        lst.Items(0).Selected = True
+                        Rename(lst, "kunde")
+                        Rename(lst, "k-d") ' refused with a message, the label stays
+                        lst.Items(2).Selected = True
+                        Click(f, "cmdUp")
+                        shown = Names(lst.Items)
+                        Click(f, "cmdDown")
+                        lst.Items(0).Selected = True
+                        Click(f, "cmdDelete")
+                        Find(Of Button)(f, "OK_Button").PerformClick()
+                    End Sub)
+        Assert.Equal("kunde,ort,adr", shown)
+        Assert.Equal("adr,ort", Names(Theme.Queries))
+        Assert.Same(Adr, Theme.Queries(0))
+    End Sub
+
+    <Fact> Public Sub DesignerOpensWithQuerySqlAndSavesItBack()
+        Dim texts As New List(Of String)
+        EditQueries(Sub(f)
+                        Find(Of ListView)(f, "lstQueries").Items(1).Selected = True
+                        For Each b In {"cmdEdit", "cmdUpdate"}
+                            Find(Of Button)(f, b).PerformClick()
+                            Dim designer = Application.OpenForms.OfType(Of QueryBrowserCore.FMain).Single()
+                            Dim box = Find(Of TextBox)(designer, "txtQuery")
+                            texts.Add(box.Text)
+                            box.Text = b & " [@Nr]"
+                            Find(Of Button)(designer, "cmdSave").PerformClick()
+                            designer.Close()
+                        Next
+                        Find(Of Button)(f, "OK_Button").PerformClick()
+                    End Sub)
+        Assert.Equal({"SELECT id, plz FROM adr WHERE id = [@nr]", "UPDATE adr SET <CurrentPropertyName> = <CurrentPropertyValue> WHERE id = [@Nr]"}, texts)
+        Assert.Equal("cmdEdit [@Nr]", Adr.SelectSql)
+        Assert.Equal("cmdUpdate [@Nr]", Adr.UpdateSql)
+    End Sub
+
+    <Fact> Public Sub RunQueryTakesTokensFromNodeAndGridShowsBoundField()
+        Dim q As New TORTERIOQuery("hh", "SELECT id FROM adr WHERE ort = (SELECT ort FROM adr WHERE id = [@nr]) OR id = [@nr] - 1 ORDER BY id")
+        Dim rows = q.RunQuery(Node.ThemeFieldValues).Rows.Cast(Of DataRow).Select(Function(r) CInt(r("id")))
+        Assert.Equal({1, 2, 3}, rows)
+        InGrid(Node.ThemeFieldValues, "Plz", Sub(item) Assert.Equal("20095", item.Value)) ' from query adr, not the first query kd
+    End Sub
+
+    ''' <summary>Sets the node's Plz in its grid, as the user types it.</summary>
+    Private Sub SetPlz(nr As String, plz As String)
+        Node.ThemeFieldValColl("Nr") = nr
+        Dim values = Node.ThemeFieldValues
+        InGrid(values, "Plz", Sub(item) item.PropertyDescriptor.SetValue(values, plz))
+    End Sub
+
+    Private Function Plz(id As Integer) As Object
+        Return DS.GetValue("SELECT plz FROM adr WHERE id = " & id)
+    End Function
+
+    <Fact> Public Sub GridChangeUpdatesRowOrInsertsNewKey()
+        SetPlz("2", "20099")
+        Assert.Equal("20099", Plz(2))
+        SetPlz("7", "70173")
+        Assert.Equal("70173", Plz(7))
+        Assert.Equal(4, CInt(DS.GetValue("SELECT COUNT(*) FROM adr")))
+        Adr.UpdateSql = ""
+        SetPlz("3", "11111") ' without update SQL the query is read-only: nothing is written
+        Assert.Equal("22761", Plz(3))
+    End Sub
+
+    <Fact> Public Sub DatabaseErrorsLeaveFieldEmptyOrAreReported()
+        Adr.SelectSql = "SELECT plz FROM fehlt WHERE id = [@nr]"
+        Assert.Null(Adr.RunQuery(Node.ThemeFieldValues))
+        Assert.Equal("", TypeDescriptor.GetProperties(Node.ThemeFieldValues)("Plz").GetValue(Node.ThemeFieldValues))
+        Adr.UpdateSql = "UPDATE adr SET <CurrentPropertyName> = <CurrentPropertyValue> WHERE nr = [@Nr]"
+        Dim messages As Integer
+        WithDialogs(Sub() SetPlz("2", "20099"), Sub(d)
+                                                     messages += 1
+                                                     Accept(d)
+                                                 End Sub)
+        Assert.Equal(1, messages)
+        Assert.Equal("20095", Plz(2))
+    End Sub
+End Class
