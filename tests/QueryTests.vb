@@ -14,7 +14,7 @@ Public Class QueryTests
     Private ReadOnly Theme As New TORTERIOTheme("Adresse")
     Private ReadOnly Node As New TORTERIOGraphNode()
     ' Select tokens in lower case: the stand-in matches parameter names case-sensitively (SQL Server does not).
-    Private ReadOnly Adr As New TORTERIOQuery("adr", "SELECT id, plz FROM adr WHERE id = [@nr]") With
+    Private ReadOnly Adr As New TORTERIOQuery("adr", "SELECT id, plz FROM adr WHERE id = [@Nr]") With
         {.UpdateSql = "UPDATE adr SET <CurrentPropertyName> = <CurrentPropertyValue> WHERE id = [@Nr]"}
 
     ''' <summary>Project "Abfragen" with the data source (table adr: ids 1-3), theme "Adresse" (Nr, DB field Plz bound to adr.plz,
@@ -142,7 +142,7 @@ Public Class QueryTests
                         Next
                         Find(Of Button)(f, "OK_Button").PerformClick()
                     End Sub)
-        Assert.Equal({"SELECT id, plz FROM adr WHERE id = [@nr]", "UPDATE adr SET <CurrentPropertyName> = <CurrentPropertyValue> WHERE id = [@Nr]"}, texts)
+        Assert.Equal({"SELECT id, plz FROM adr WHERE id = [@Nr]", "UPDATE adr SET <CurrentPropertyName> = <CurrentPropertyValue> WHERE id = [@Nr]"}, texts)
         Assert.Equal("cmdEdit [@Nr]", Adr.SelectSql)
         Assert.Equal("cmdUpdate [@Nr]", Adr.UpdateSql)
     End Sub

@@ -67,9 +67,16 @@ Partial Friend Class Session
     Private Function Cmd(sql As String, ps As Dictionary(Of String, Object)) As SqliteCommand
         Dim c = db.CreateCommand()
         c.CommandText = sql
+        ' SQL Server matches parameter names without regard to case; SQLite binds them as the SQL spells them.
+        Dim spelled As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        For Each m As Match In Regex.Matches(sql, "@\w+")
+            spelled(m.Value) = m.Value
+        Next
         For Each kv In ps
             Dim v = If(TypeOf kv.Value Is Decimal, CDbl(kv.Value), kv.Value)
-            c.Parameters.Add(New SqliteParameter(If(kv.Key.StartsWith("@"), kv.Key, "@" & kv.Key), v))
+            Dim name = If(kv.Key.StartsWith("@"), kv.Key, "@" & kv.Key)
+            If spelled.ContainsKey(name) Then name = spelled(name)
+            c.Parameters.Add(New SqliteParameter(name, v))
         Next
         Return c
     End Function
