@@ -76,8 +76,7 @@ Public Class FFieldEditor
                 ' Type and TypeInt both receive the combo text.
                 tRow(TORTERIOTheme.ThemeFieldCols.TypeInt) = cmbFieldType.Text
                 tRow(TORTERIOTheme.ThemeFieldCols.CreateUser) = My.User.Name
-                ' Uses a 12-hour clock through "hh", so 15:00 is stored as "03".
-                tRow(TORTERIOTheme.ThemeFieldCols.CreateTime) = Format(Now, "yyyyMMddhhmmss")
+                tRow(TORTERIOTheme.ThemeFieldCols.CreateTime) = Format(Now, "yyyyMMddHHmmss")
                 tRow(TORTERIOTheme.ThemeFieldCols.FieldMultiply) = 1
                 ' An empty string rather than DBNull, so string concatenation on the row (as in
                 ' the CSV export) gets text.

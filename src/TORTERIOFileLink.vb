@@ -308,15 +308,14 @@ Public Class TORTERIOFileLink
     Public Sub SetAEInfo() Implements IObjectSyncInfo.SetAEInfo
         ' While suspended, setters still change values but leave the last change stamp as it was.
         If Not _AESuspended Then
-            ' "hh" is the 12-hour clock hour, so 14:05 and 02:05 both give hour digits "02".
-            _AEDateTime = Format(Now, "yyyyMMddhhmmss")
+            _AEDateTime = Format(Now, "yyyyMMddHHmmss")
             _AEUser = My.User.Name
             _AEComputer = My.Computer.Name
         End If
     End Sub
 
     Public Sub SetCreateInfo() Implements IObjectSyncInfo.SetCreateInfo
-        _CreateDateTime = Format(Now, "yyyyMMddhhmmss")
+        _CreateDateTime = Format(Now, "yyyyMMddHHmmss")
         _CreateUser = My.User.Name
         _CreateComputer = My.Computer.Name
     End Sub

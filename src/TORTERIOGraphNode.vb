@@ -872,8 +872,7 @@ Public Class TORTERIOGraphNode
     Public Sub SetAEInfo() Implements IObjectSyncInfo.SetAEInfo
         ' While suspended, no change stamp is written, including the one inside SetCreateInfo.
         If Not _AESuspended Then
-            ' "hh" gives a 12-hour hour with no AM/PM marker.
-            _AEDateTime = Format(Now, "yyyyMMddhhmmss")
+            _AEDateTime = Format(Now, "yyyyMMddHHmmss")
             _AEUser = My.User.Name
             _AEComputer = My.Computer.Name
             ' Every change stamp is passed on to the current document as well.
@@ -884,7 +883,7 @@ Public Class TORTERIOGraphNode
     End Sub
 
     Public Sub SetCreateInfo() Implements IObjectSyncInfo.SetCreateInfo
-        _CreateDateTime = Format(Now, "yyyyMMddhhmmss")
+        _CreateDateTime = Format(Now, "yyyyMMddHHmmss")
         _CreateUser = My.User.Name
         _CreateComputer = My.Computer.Name
         ' A new node also carries a change stamp equal to its creation time.

@@ -9,7 +9,7 @@ Imports System.Runtime.Serialization
     Implements IDeserializationCallback
 
     ''' <summary>
-    ''' Creation and last-change stamps are strings in the yyyyMMddhhmmss layout, so
+    ''' Creation and last-change stamps are strings in the yyyyMMddHHmmss layout, so
     ''' TORTERIODate2VBDate can turn them back into a Date.
     ''' </summary>
     Private _CreateDateTime As String
@@ -51,7 +51,7 @@ Imports System.Runtime.Serialization
         If Not _AESuspended Then
             ' Gives a 14-character stamp with the four-digit year first. This is the layout
             ' TORTERIODate2VBDate slices.
-            _AEDateTime = Format(Now, "yyyyMMddhhmmss")
+            _AEDateTime = Format(Now, "yyyyMMddHHmmss")
             _AEUser = My.User.Name
             _AEComputer = My.Computer.Name
         End If
@@ -62,7 +62,7 @@ Imports System.Runtime.Serialization
     Public Sub SetCreateInfo() Implements IObjectSyncInfo.SetCreateInfo
         ' Only the two ordinary constructors call this. The deserialization constructor does not,
         ' so stored creation data survives loading.
-        _CreateDateTime = Format(Now, "yyyyMMddhhmmss")
+        _CreateDateTime = Format(Now, "yyyyMMddHHmmss")
         _CreateUser = My.User.Name
         _CreateComputer = My.Computer.Name
     End Sub

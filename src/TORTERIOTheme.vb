@@ -1097,14 +1097,14 @@ Public Class TORTERIOTheme
     ''' </summary>
     Public Sub SetAEInfo() Implements IObjectSyncInfo.SetAEInfo
         If Not _AESuspended Then
-            _AEDateTime = Format(Now, "yyyyMMddhhmmss")
+            _AEDateTime = Format(Now, "yyyyMMddHHmmss")
             _AEUser = My.User.Name
             _AEComputer = My.Computer.Name
         End If
     End Sub
 
     Public Sub SetCreateInfo() Implements IObjectSyncInfo.SetCreateInfo
-        _CreateDateTime = Format(Now, "yyyyMMddhhmmss")
+        _CreateDateTime = Format(Now, "yyyyMMddHHmmss")
         _CreateUser = My.User.Name
         _CreateComputer = My.Computer.Name
         SetAEInfo()

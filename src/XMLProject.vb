@@ -897,7 +897,7 @@ Public Class XMLProject : Implements ISerializable, IDeserializationCallback, IO
     'Methode um Infos über den Akt. Benutzer, Computer und Zeitpunkt des Auftretens der Änderung zu setzten
     Public Overloads Sub SetAEInfo() Implements IObjectSyncInfo.SetAEInfo
         If Not _AESuspended Then
-            _AEDateTime = Format(Now, "yyyyMMddhhmmss")
+            _AEDateTime = Format(Now, "yyyyMMddHHmmss")
             _AEUser = My.User.Name
             _AEComputer = My.Computer.Name
         End If
@@ -905,7 +905,7 @@ Public Class XMLProject : Implements ISerializable, IDeserializationCallback, IO
 
     'Methode um Infos über Benutzer, Computer und Zeitpunkt des Erstellens abzuspeichern
     Public Overloads Sub SetCreateInfo() Implements IObjectSyncInfo.SetCreateInfo
-        _CreateDateTime = Format(Now, "yyyyMMddhhmmss")
+        _CreateDateTime = Format(Now, "yyyyMMddHHmmss")
         _CreateUser = My.User.Name
         _CreateComputer = My.Computer.Name
         SetAEInfo()
