@@ -111,10 +111,10 @@ Public Class TORTERIOFileLink
                 End If
 
                 If XMLProject.ActiveProject IsNot Nothing Then
-                    If pLink.Contains(XMLProject.ActiveProject.RootDWFPath) Then
+                    If value.Contains(XMLProject.ActiveProject.RootDWFPath) Then
                         ' The root is removed and one leading backslash dropped, e.g. root
                         ' "C:\Proj" and "C:\Proj\a\x.dwf" give "a\x.dwf".
-                        pLinkRel = pLink.Replace(XMLProject.ActiveProject.RootDWFPath, "")
+                        pLinkRel = value.Replace(XMLProject.ActiveProject.RootDWFPath, "")
                         If pLinkRel.StartsWith("\") Then pLinkRel = Right(pLinkRel, pLinkRel.Length - 1)
                     End If
 

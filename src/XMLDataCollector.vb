@@ -98,8 +98,10 @@ Public Class XMLDataCollector
     ' is skipped.
     If pSync AndAlso tmpXMLDoc IsNot Nothing Then
      tmpXMLDoc.SyncNodes()
-     tmpXMLDoc.Save(tmpXML, pCompress)
+     tmpXMLDoc.Compress = pCompress
+     tmpXMLDoc.Save(tmpXML)
     End If
+    If tmpXMLDoc IsNot Nothing Then FileLinkWalkerCollector(RVal, tmpXMLDoc)
    Next
 
    Return RVal
@@ -151,7 +153,7 @@ Public Class XMLDataCollector
      For Each EditRow As DataRow In Node.Theme.FieldTable.Rows
       ' A field value with no matching column in the theme table is silently dropped.
       Try
-       tmpRow.Item(EditRow(TORTERIOTheme.ThemeFieldCols.Name).ToString) = EditRow(TORTERIOTheme.ThemeFieldCols.Value).ToString
+       tmpRow.Item(EditRow(TORTERIOTheme.ThemeFieldCols.Name).ToString) = Node.ThemeFieldValColl(EditRow(TORTERIOTheme.ThemeFieldCols.Name).ToString)
       Catch ex As Exception
       End Try
      Next
@@ -175,7 +177,8 @@ Public Class XMLDataCollector
     If pSync Then
      tmpXMLDoc2.SyncNodes()
      FileLinkWalkerCollector(ds, tmpXMLDoc2, CFileLink.ID)
-     tmpXMLDoc2.Save(tmpStr, pCompress)
+     tmpXMLDoc2.Compress = pCompress
+     tmpXMLDoc2.Save(tmpStr)
     End If
    End If
   Next

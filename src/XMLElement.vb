@@ -22,7 +22,7 @@ Public Class FileDataProvider
         AddHandler m_AsyncFileWorker.ProgressChanged, AddressOf Me.ReadDataProgess
         AddHandler m_AsyncFileWorker.RunWorkerCompleted, AddressOf Me.ReadDataCompleted
         If XMLDocument.XMLDoc.CurrentXMLDoc IsNot Nothing AndAlso Not m_Documents.ContainsKey(XMLDocument.XMLDoc.CurrentXMLDoc.XMLPath.ToLower) Then
-            m_Documents.Add(XMLDocument.XMLDoc.CurrentXMLDoc.XMLPath, XMLDocument.XMLDoc.CurrentXMLDoc)
+            m_Documents.Add(XMLDocument.XMLDoc.CurrentXMLDoc.XMLPath.ToLower, XMLDocument.XMLDoc.CurrentXMLDoc)
         End If
     End Sub
 
@@ -132,7 +132,7 @@ Public Class FileDataProvider
     Public Function ReadData(ByVal Doc As XMLDocument.XMLDoc, ByVal OnlySelected As Boolean, ByVal publishData As Boolean) As Object Implements IFileDataProvider.ReadData
         Me.m_OnlySelected = OnlySelected
         Me.m_PublishData = publishData
-        m_Documents.Add(Doc.XMLPath, Doc)
+        m_Documents.Add(Doc.XMLPath.ToLower, Doc)
         Me.m_AsyncFileWorker.RunWorkerAsync()
         Return True
     End Function

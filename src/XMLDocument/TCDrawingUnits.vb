@@ -18,7 +18,7 @@ Namespace XMLDocument
             GetStandardValues = Nothing
             If Not context Is Nothing Then
                 If Not context.Instance Is Nothing Then
-                    Dim Units(6) As String
+                    Dim Units(5) As String
                     Units(0) = cUnits.sMillimeter
                     Units(1) = cUnits.sZentimeter
                     Units(2) = cUnits.sMeter
