@@ -770,9 +770,11 @@ Public Class TORTERIOGraphNode
             Dim tDirInfo As New System.IO.DirectoryInfo(pAutoLinkDir)
             Dim tFiles() As System.IO.FileInfo = tDirInfo.GetFiles
             For Each tFileInfo As System.IO.FileInfo In tFiles
-                If Not FileLinkExisits(tFileInfo.FullName) Then
+                ' Links are written with backslashes, also where the platform's separator is "/".
+                Dim tPath As String = tFileInfo.FullName.Replace(System.IO.Path.DirectorySeparatorChar, "\"c)
+                If Not FileLinkExisits(tPath) Then
                     tLink = New TORTERIOFileLink
-                    tLink.Link = tFileInfo.FullName
+                    tLink.Link = tPath
                     FileLinks.Add(tLink)
                 End If
             Next

@@ -33,9 +33,9 @@ Public Class FileLinkTests
         NewLink("auto/deeper/c.txt")
         Dim node As New TORTERIOGraphNode
         node.AutoLinkDir = (Root & "/auto").Replace("/", "\")
-        ' Only the files directly in the folder. (Under Mono FileInfo.FullName has "/" only, which the
-        ' Link setter ignores, so the link paths themselves cannot be checked here.)
-        Assert.Equal(2, node.FileLinks.Count)
+        ' Only the files directly in the folder, each once.
+        node.UpdateAutoLinks()
+        Assert.Equal({"a.txt", "b.pdf"}, node.FileLinks.Cast(Of TORTERIOFileLink).Select(Function(l) l.FileName).OrderBy(Function(n) n).ToArray())
         node.AutoLinkDir = (Root & "/missing").Replace("/", "\")
         Assert.Equal(2, node.FileLinks.Count)
     End Sub
