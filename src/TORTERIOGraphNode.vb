@@ -127,7 +127,7 @@ Public Class TORTERIOGraphNode
                 If Not pGElement Is Nothing Then
                     Dim tRow As DataRow
                     For Each tRow In Theme.FieldTable.Rows
-                        Dim tStr As String = TryCast(tRow(ThemeFieldCols.Value), String)
+                        Dim tStr As String = pThemeFieldsVals(CStr(tRow(ThemeFieldCols.Name)))
                         If Not tRow(ThemeFieldCols.Annotation) Is DBNull.Value AndAlso tRow(ThemeFieldCols.Annotation) = True Then
                             If tStr Is Nothing Then
                                 tStr = ""
@@ -770,9 +770,11 @@ Public Class TORTERIOGraphNode
             Dim tDirInfo As New System.IO.DirectoryInfo(pAutoLinkDir)
             Dim tFiles() As System.IO.FileInfo = tDirInfo.GetFiles
             For Each tFileInfo As System.IO.FileInfo In tFiles
-                If Not FileLinkExisits(tFileInfo.FullName) Then
+                ' Links are written with backslashes, also where the platform's separator is "/".
+                Dim tPath As String = tFileInfo.FullName.Replace(System.IO.Path.DirectorySeparatorChar, "\"c)
+                If Not FileLinkExisits(tPath) Then
                     tLink = New TORTERIOFileLink
-                    tLink.Link = tFileInfo.FullName
+                    tLink.Link = tPath
                     FileLinks.Add(tLink)
                 End If
             Next
@@ -872,8 +874,7 @@ Public Class TORTERIOGraphNode
     Public Sub SetAEInfo() Implements IObjectSyncInfo.SetAEInfo
         ' While suspended, no change stamp is written, including the one inside SetCreateInfo.
         If Not _AESuspended Then
-            ' "hh" gives a 12-hour hour with no AM/PM marker.
-            _AEDateTime = Format(Now, "yyyyMMddhhmmss")
+            _AEDateTime = Format(Now, "yyyyMMddHHmmss")
             _AEUser = My.User.Name
             _AEComputer = My.Computer.Name
             ' Every change stamp is passed on to the current document as well.
@@ -884,7 +885,7 @@ Public Class TORTERIOGraphNode
     End Sub
 
     Public Sub SetCreateInfo() Implements IObjectSyncInfo.SetCreateInfo
-        _CreateDateTime = Format(Now, "yyyyMMddhhmmss")
+        _CreateDateTime = Format(Now, "yyyyMMddHHmmss")
         _CreateUser = My.User.Name
         _CreateComputer = My.Computer.Name
         ' A new node also carries a change stamp equal to its creation time.
