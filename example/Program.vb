@@ -38,7 +38,7 @@ Module Program
         items.AddRange(doc.GraphNodes.Cast(Of Object))
 
         Dim form As New Form With {.Text = "TORTERIO.XMLStructure – " & XMLProject.ActiveProject.Name, .Width = 700, .Height = 600}
-        Dim grid As New PropertyGrid With {.Dock = DockStyle.Fill}
+        Dim grid As New PropertyGrid With {.Dock = DockStyle.Fill, .PropertySort = PropertySort.Alphabetical} ' Mono's categorized view drops a property named as its category (Datenquellen)
         Dim list As New ListBox With {.Dock = DockStyle.Left, .Width = 220, .FormattingEnabled = True, .DataSource = items, .Name = "lstObjects"}
         AddHandler list.Format, Sub(sender, e) e.Value = TypeName(e.ListItem) & ": " & If(TypeOf e.ListItem Is TORTERIOTheme, e.ListItem.ThemeName, If(TypeOf e.ListItem Is TORTERIOGraphNode, e.ListItem.GElement.Name, e.ListItem.Name))
         AddHandler list.SelectedIndexChanged, Sub() grid.SelectedObject = list.SelectedItem
