@@ -5,25 +5,23 @@ Public Class AppointmentTests
         Dim whenD As New Date(2024, 3, 5, 14, 5, 30), remind As New Date(2024, 3, 4, 9, 15, 0)
         Dim box As Form = Nothing
         Dim t As TORTERIOTermin = Nothing
-        ' BeginInvoke: the message box of the first click is answered on a later tick.
         WithDialogs(Sub() t = New TORTERIOTermin(New Collection),
                     Sub(f)
-                        If TypeOf f IsNot FTermin Then box = f : Accept(f) : Exit Sub
-                        f.BeginInvoke(New Action(
-                            Sub()
-                                ' Saving without a subject is refused with a message.
-                                Find(Of Button)(f, "cmdSave").PerformClick()
-                                Find(Of TextBox)(f, "txtBetreff").Text = "Abnahme Halle"
-                                Find(Of TextBox)(f, "txtOrt").Text = "Halle 3"
-                                Find(Of TextBox)(f, "txtPriority").Text = "70"
-                                Find(Of TextBox)(f, "txtKommentar").Text = "mit Plan"
-                                Find(Of ComboBox)(f, "cmdType").Text = "Abnahme"
-                                Find(Of DateTimePicker)(f, "datTermin").Value = whenD
-                                Find(Of DateTimePicker)(f, "timeTermin").Value = whenD
-                                Find(Of DateTimePicker)(f, "datErinnerung").Value = remind
-                                Find(Of DateTimePicker)(f, "TimeErinnerung").Value = remind
-                                Find(Of Button)(f, "cmdSave").PerformClick()
-                            End Sub))
+                        ' Saving without a subject is refused with a message.
+                        WithDialogs(Sub() Find(Of Button)(f, "cmdSave").PerformClick(), Sub(m)
+                                                                                          box = m
+                                                                                          Accept(m)
+                                                                                      End Sub)
+                        Find(Of TextBox)(f, "txtBetreff").Text = "Abnahme Halle"
+                        Find(Of TextBox)(f, "txtOrt").Text = "Halle 3"
+                        Find(Of TextBox)(f, "txtPriority").Text = "70"
+                        Find(Of TextBox)(f, "txtKommentar").Text = "mit Plan"
+                        Find(Of ComboBox)(f, "cmdType").Text = "Abnahme"
+                        Find(Of DateTimePicker)(f, "datTermin").Value = whenD
+                        Find(Of DateTimePicker)(f, "timeTermin").Value = whenD
+                        Find(Of DateTimePicker)(f, "datErinnerung").Value = remind
+                        Find(Of DateTimePicker)(f, "TimeErinnerung").Value = remind
+                        Find(Of Button)(f, "cmdSave").PerformClick()
                     End Sub)
         Assert.Equal("Kein Betreff angegeben", box.Text)
         ' Under Mono a message box left to its finalizer while owned by a dialog crashes the finalizer thread.

@@ -43,12 +43,12 @@ Public Class DialogTests
                                           Next
                                           EditCell(dg, 2, "FieldName", "Breite")
                                           dg.CurrentCell = dg.Rows(0).Cells("FieldName")
-                                          Nested(Sub() Find(Of Button)(f, "cmdDelete").PerformClick(), AddressOf Accept)
+                                          WithDialogs(Sub() Find(Of Button)(f, "cmdDelete").PerformClick(), AddressOf Accept)
                                           dg.CurrentCell = dg.Rows(2).Cells("FieldName")
                                           Find(Of Button)(f, "cmdUp").PerformClick()
                                           dg.CurrentCell = dg.Rows(0).Cells("FieldName")
                                           Find(Of Button)(f, "cmdDown").PerformClick()
-                                          Nested(Sub() Find(Of Button)(f, "cmdExportFields").PerformClick(), Sub(d) SaveAs(d, csv))
+                                          WithDialogs(Sub() Find(Of Button)(f, "cmdExportFields").PerformClick(), Sub(d) SaveAs(d, csv))
                                           Dim ae = Application.OpenForms.OfType(Of FAEList).Last()
                                           changes = Find(Of ListView)(ae, "lstAEList").Items.Cast(Of ListViewItem).Select(Function(i) i.Text & " " & i.SubItems(2).Text).ToArray()
                                           Find(Of Button)(f, "cmdOK").PerformClick()
@@ -71,10 +71,10 @@ Public Class DialogTests
         Edit(theme, "FieldTableEdit", Sub(f)
                                           For Each n As String In {"BEZEICHNUNG", "Neu"}
                                               Find(Of TextBox)(f, "txtFieldName").Text = n
-                                              Nested(Sub() Find(Of Button)(f, "cmdNewField").PerformClick(), Sub(m)
-                                                                                                                     said.Add(m.Text)
-                                                                                                                     Accept(m)
-                                                                                                                 End Sub)
+                                              WithDialogs(Sub() Find(Of Button)(f, "cmdNewField").PerformClick(), Sub(m)
+                                                                                                                      said.Add(m.Text)
+                                                                                                                      Accept(m)
+                                                                                                                  End Sub)
                                           Next
                                           Find(Of Button)(f, "cmdCancel").PerformClick()
                                       End Sub)
@@ -92,7 +92,7 @@ Public Class DialogTests
                                             Find(Of Button)(f, "cmdAddCategory").PerformClick()
                                         Next
                                         Raise(lst, "OnAfterLabelEdit", New LabelEditEventArgs(0, "Allgemein"))
-                                        Nested(Sub() Raise(lst, "OnAfterLabelEdit", New LabelEditEventArgs(2, "Allgemein")), AddressOf Accept)
+                                        WithDialogs(Sub() Raise(lst, "OnAfterLabelEdit", New LabelEditEventArgs(2, "Allgemein")), AddressOf Accept)
                                         Raise(lst, "OnAfterLabelEdit", New LabelEditEventArgs(2, "Masse"))
                                         lst.Items(1).Selected = True
                                         Find(Of Button)(f, "cmdDelCategory").PerformClick()
@@ -127,7 +127,7 @@ Public Class DialogTests
                                          Next
                                          EditCell(dg, 0, "FieldName", "Buero")
                                          Dim color As Integer = dg.Columns("FieldColor").Index
-                                         Nested(Sub() Raise(dg, "OnCellMouseClick", New DataGridViewCellMouseEventArgs(color, 0, 1, 1, New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))), AddressOf PickRed)
+                                         WithDialogs(Sub() Raise(dg, "OnCellMouseClick", New DataGridViewCellMouseEventArgs(color, 0, 1, 1, New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))), AddressOf PickRed)
                                          dg.CurrentCell = dg.Rows(1).Cells("FieldName")
                                          Find(Of Button)(f, "cmdDelThematics").PerformClick()
                                          Find(Of Button)(f, "cmdOK").PerformClick()
@@ -152,14 +152,6 @@ Public Class DialogTests
                                      End Sub)
         Assert.Contains("MessageBoxForm", said)
         Assert.Same(table, theme.Thematics)
-    End Sub
-
-    ''' <summary>WithDialogs for a dialog opened from a handled one: the forms open before are left alone.</summary>
-    Private Shared Sub Nested(action As Action, handler As Action(Of Form))
-        Dim before As List(Of Form) = Application.OpenForms.Cast(Of Form).ToList()
-        WithDialogs(action, Sub(f)
-                                If Not before.Contains(f) Then handler(f)
-                            End Sub)
     End Sub
 
     ''' <summary>A new main document holding one theme "Raeume" with the given text fields.</summary>

@@ -2,9 +2,12 @@ Imports System.Linq
 
 ''' <summary>Answers the modal dialogs (forms, MsgBox) that the library opens while a test runs.</summary>
 Public Module UiDriver
-    ''' <summary>Runs action; each modal form that opens meanwhile is handed once to handler, which must close it.</summary>
+    ''' <summary>
+    ''' Runs action; each modal form that opens meanwhile is handed once to handler, which must close it. Forms open before
+    ''' are left alone, so a handler may call WithDialogs again for the dialogs its own clicks open.
+    ''' </summary>
     Public Sub WithDialogs(action As Action, handler As Action(Of Form))
-        Dim seen As New HashSet(Of Form)
+        Dim seen As New HashSet(Of Form)(Application.OpenForms.Cast(Of Form))
         Dim t As New Timer With {.Interval = 100}
         AddHandler t.Tick, Sub()
                                For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
