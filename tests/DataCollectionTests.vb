@@ -187,11 +187,7 @@ Public Class DataCollectionTests
 
     <Fact> Public Sub DrawingUnitsOfferTheUnitNames()
         Using grid As New PropertyGrid With {.SelectedObject = New XMLDoc}
-            Dim item As GridItem = grid.SelectedGridItem
-            Do Until item.Parent Is Nothing
-                item = item.Parent
-            Loop
-            Dim units As GridItem = item.GridItems.Cast(Of GridItem).SelectMany(Function(c) c.GridItems.Cast(Of GridItem)).Single(Function(g) g.Label = "Zeichnungseinheiten")
+            Dim units As GridItem = GridRow(grid, "Zeichnungseinheiten")
             Dim values = units.PropertyDescriptor.Converter.GetStandardValues(CType(units, ITypeDescriptorContext))
             Assert.Equal({cUnits.sMillimeter, cUnits.sZentimeter, cUnits.sMeter, cUnits.sKilometer, cUnits.sInch, cUnits.sMile}, values.Cast(Of String).ToArray())
             Assert.Equal(cUnits.sMeter, units.Value)

@@ -54,19 +54,19 @@ Public Class DataSourceTests
         Return p
     End Function
 
-    ''' <summary>Runs action; each library form it opens gets the next step, run after the timer tick so that forms the
-    ''' step opens are answered too; message boxes are accepted and their texts returned.</summary>
-    Private Shared Function Drive(action As Action, ParamArray steps As Action(Of Form)()) As List(Of String)
+    ''' <summary>Runs run with a dialog handler; each library form it opens gets the next step, run after the timer tick so that
+    ''' forms the step opens are answered too; message boxes are accepted and their texts returned.</summary>
+    Private Shared Function Drive(run As Action(Of Action(Of Form)), ParamArray steps As Action(Of Form)()) As List(Of String)
         Dim msgs As New List(Of String), todo As New Queue(Of Action(Of Form))(steps)
-        WithDialogs(action, Sub(f)
-                                If f.GetType.Assembly Is GetType(Form).Assembly Then
-                                    msgs.Add(CStr(f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)))
-                                    Accept(f)
-                                Else
-                                    Dim s As Action(Of Form) = todo.Dequeue()
-                                    f.BeginInvoke(New MethodInvoker(Sub() s(f)))
-                                End If
-                            End Sub)
+        run(Sub(f)
+                If f.GetType.Assembly Is GetType(Form).Assembly Then
+                    msgs.Add(CStr(f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)))
+                    Accept(f)
+                Else
+                    Dim s As Action(Of Form) = todo.Dequeue()
+                    f.BeginInvoke(New MethodInvoker(Sub() s(f)))
+                End If
+            End Sub)
         Assert.Empty(todo)
         Return msgs
     End Function
@@ -87,35 +87,6 @@ Public Class DataSourceTests
         Find(Of TextBox)(f, "txtPassWd").Text = pw
     End Sub
 
-    Private Shared Function GridItemOf(grid As PropertyGrid, label As String) As GridItem
-        Dim root As GridItem = grid.SelectedGridItem
-        While root.Parent IsNot Nothing
-            root = root.Parent
-        End While
-        Dim all As New List(Of GridItem), todo As New Stack(Of GridItem)({root})
-        While todo.Count > 0
-            Dim g As GridItem = todo.Pop()
-            all.Add(g)
-            For Each c As GridItem In g.GridItems
-                todo.Push(c)
-            Next
-        End While
-        Return all.First(Function(g) g.Label = label AndAlso g.GridItemType = GridItemType.Property)
-    End Function
-
-    ''' <summary>Opens the property's dialog editor from a property grid showing obj, as a user does. The grid lists
-    ''' alphabetically: Mono's grid drops a property whose name is also its category's (the project's "Datenquellen").</summary>
-    Private Shared Function EditInGrid(obj As Object, label As String, ParamArray steps As Action(Of Form)()) As List(Of String)
-        Using form As New Form, grid As New PropertyGrid With {.Dock = DockStyle.Fill, .PropertySort = PropertySort.Alphabetical}
-            form.Controls.Add(grid)
-            form.Show()
-            grid.SelectedObject = obj
-            Dim item As GridItem = GridItemOf(grid, label)
-            Dim editor = CType(item.PropertyDescriptor.GetEditor(GetType(UITypeEditor)), UITypeEditor)
-            Return Drive(Sub() editor.EditValue(CType(item, ITypeDescriptorContext), CType(item, IServiceProvider), item.Value), steps)
-        End Using
-    End Function
-
     Private Shared Function Col(t As DataTable, name As String) As Object()
         Return t.Rows.Cast(Of DataRow).Select(Function(r) r(name)).ToArray()
     End Function
@@ -124,7 +95,7 @@ Public Class DataSourceTests
         Dim first As New SqlServerStandIn.Server(0, Path.Combine(Fx.Dir, "b.db"), "sa", "pw")
         first.Start()
         Dim wiz As New FDataSourceWiz
-        Dim msgs = Drive(Sub() wiz.ShowDialog(),
+        Dim msgs = Drive(Sub(h) WithDialogs(Sub() wiz.ShowDialog(), h),
                          Sub(f)
                              Fill(f, "Haupt", first.Port, "pw")
                              Click(f, "cmdTestConn", "cmdFailSaveServer", "cmdOK")
@@ -144,7 +115,7 @@ Public Class DataSourceTests
 
         ' A wrong password, then a name with a blank: each test is reported, OK refuses, nothing is kept.
         wiz = New FDataSourceWiz
-        msgs = Drive(Sub() wiz.ShowDialog(),
+        msgs = Drive(Sub(h) WithDialogs(Sub() wiz.ShowDialog(), h),
                      Sub(f)
                          Fill(f, "Haupt", Fx.Srv.Port, "falsch")
                          Click(f, "cmdTestConn")
@@ -161,27 +132,27 @@ Public Class DataSourceTests
     <Fact> Public Sub ProjectGridListsAddsEditsAndDeletesSources()
         Dim p As XMLProject = Project(Fx.NewSource("Alt"))
         Dim listed As String() = Nothing, shown As Object = Nothing, editing As String = Nothing
-        EditInGrid(p, "Datenquellen",
-                   Sub(f)
-                       Dim tree = Find(Of TreeView)(f, "trvDataSources")
-                       listed = tree.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text).ToArray()
-                       shown = GridItemOf(Find(Of PropertyGrid)(f, "prgDSProp"), "Server Name").Value
-                       Click(f, "cmdAddDatasource")
-                       tree.SelectedNode = tree.Nodes(1)
-                       Click(f, "cmdEdit")
-                       tree.SelectedNode = tree.Nodes(0)
-                       tree.ContextMenuStrip.Items("LöschenToolStripMenuItem").PerformClick()
-                       Click(f, "cmdOK")
-                   End Sub,
-                   Sub(f)
-                       Fill(f, "Neu", Fx.Srv.Port, "pw")
-                       Click(f, "cmdOK")
-                   End Sub,
-                   Sub(f)
-                       editing = Find(Of TextBox)(f, "txtConnName").Text & "@" & Find(Of TextBox)(f, "txtMDBPath").Text
-                       Find(Of TextBox)(f, "txtDefDb").Text = "andere"
-                       Click(f, "cmdOK")
-                   End Sub)
+        Drive(Sub(h) Edit(p, "Datenquellen", h),
+              Sub(f)
+                  Dim tree = Find(Of TreeView)(f, "trvDataSources")
+                  listed = tree.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text).ToArray()
+                  shown = GridRow(Find(Of PropertyGrid)(f, "prgDSProp"), "Server Name").Value
+                  Click(f, "cmdAddDatasource")
+                  tree.SelectedNode = tree.Nodes(1)
+                  Click(f, "cmdEdit")
+                  tree.SelectedNode = tree.Nodes(0)
+                  tree.ContextMenuStrip.Items("LöschenToolStripMenuItem").PerformClick()
+                  Click(f, "cmdOK")
+              End Sub,
+              Sub(f)
+                  Fill(f, "Neu", Fx.Srv.Port, "pw")
+                  Click(f, "cmdOK")
+              End Sub,
+              Sub(f)
+                  editing = Find(Of TextBox)(f, "txtConnName").Text & "@" & Find(Of TextBox)(f, "txtMDBPath").Text
+                  Find(Of TextBox)(f, "txtDefDb").Text = "andere"
+                  Click(f, "cmdOK")
+              End Sub)
         Assert.Equal({"Alt"}, listed)
         Assert.Equal("127.0.0.1," & Fx.Srv.Port, shown)
         Assert.Equal("Neu@127.0.0.1," & Fx.Srv.Port, editing)
@@ -280,37 +251,37 @@ Public Class DataSourceTests
                             Dim e As New DataGridViewCellMouseEventArgs(g.Columns(TORTERIOTheme.ThemeFieldCols.DataSource).Index, row.Index, 0, 0, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
                             GetType(DataGridView).GetMethod("OnCellMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(g, {e})
                         End Sub
-        Dim msgs = EditInGrid(theme, "Felder",
-                   Sub(f)
-                       clickCell(f, "Name")
-                       clickCell(f, "Ort")
-                       Click(f, "cmdOK")
-                   End Sub,
-                   Sub(f)
-                       ' Einfach: source, table, column.
-                       Find(Of ComboBox)(f, "cmdDataSources").SelectedItem = "Main"
-                       Find(Of ComboBox)(f, "cmbTables").SelectedItem = "Kunden"
-                       columns = Find(Of ComboBox)(f, "cmdCols").Items.Cast(Of Object).ToArray()
-                       Find(Of ComboBox)(f, "cmdCols").SelectedItem = "name"
-                       Click(f, "cmdOK")
-                   End Sub,
-                   Sub(f)
-                       ' Abfrage: the <Name> mark gets a property for its value once the form has seen it.
-                       Dim tabs = Find(Of TabControl)(f, "tabMain")
-                       tabs.SelectedTab = tabs.TabPages("tpQuery")
-                       Find(Of TextBox)(f, "txtQuery").Text = "SELECT ort FROM Kunden WHERE name = '<Name>'"
-                       Dim grid = Find(Of PropertyGrid)(f, "prgDSConfig"), limit = Now.AddSeconds(10)
-                       Do Until TypeDescriptor.GetProperties(grid.SelectedObject)("<Name>") IsNot Nothing OrElse Now > limit
-                           Application.DoEvents()
-                           Threading.Thread.Sleep(50)
-                       Loop
-                       Dim props = TypeDescriptor.GetProperties(grid.SelectedObject)
-                       props("Datenquelle").SetValue(grid.SelectedObject, "Main")
-                       props("<Name>").SetValue(grid.SelectedObject, "Bert")
-                       Click(f, "cmdExcecuteQuery")
-                       tried = CType(Find(Of DataGridView)(f, "dgResult").DataSource, DataTable).Rows(0)(0)
-                       Click(f, "cmdOK")
-                   End Sub)
+        Dim msgs = Drive(Sub(h) Edit(theme, "Felder", h),
+                         Sub(f)
+                             clickCell(f, "Name")
+                             clickCell(f, "Ort")
+                             Click(f, "cmdOK")
+                         End Sub,
+                         Sub(f)
+                             ' Einfach: source, table, column.
+                             Find(Of ComboBox)(f, "cmdDataSources").SelectedItem = "Main"
+                             Find(Of ComboBox)(f, "cmbTables").SelectedItem = "Kunden"
+                             columns = Find(Of ComboBox)(f, "cmdCols").Items.Cast(Of Object).ToArray()
+                             Find(Of ComboBox)(f, "cmdCols").SelectedItem = "name"
+                             Click(f, "cmdOK")
+                         End Sub,
+                         Sub(f)
+                             ' Abfrage: the <Name> mark gets a property for its value once the form has seen it.
+                             Dim tabs = Find(Of TabControl)(f, "tabMain")
+                             tabs.SelectedTab = tabs.TabPages("tpQuery")
+                             Find(Of TextBox)(f, "txtQuery").Text = "SELECT ort FROM Kunden WHERE name = '<Name>'"
+                             Dim grid = Find(Of PropertyGrid)(f, "prgDSConfig"), limit = Now.AddSeconds(10)
+                             Do Until TypeDescriptor.GetProperties(grid.SelectedObject)("<Name>") IsNot Nothing OrElse Now > limit
+                                 Application.DoEvents()
+                                 Threading.Thread.Sleep(50)
+                             Loop
+                             Dim props = TypeDescriptor.GetProperties(grid.SelectedObject)
+                             props("Datenquelle").SetValue(grid.SelectedObject, "Main")
+                             props("<Name>").SetValue(grid.SelectedObject, "Bert")
+                             Click(f, "cmdExcecuteQuery")
+                             tried = CType(Find(Of DataGridView)(f, "dgResult").DataSource, DataTable).Rows(0)(0)
+                             Click(f, "cmdOK")
+                         End Sub)
         Assert.Empty(msgs)
         Assert.Equal({"id", "name", "ort"}, columns)
         Assert.Equal("Koeln", tried)
@@ -331,7 +302,7 @@ Public Class DataSourceTests
         node.ThemeFieldValColl("Name") = "Bert"
         Using grid As New PropertyGrid With {.SelectedObject = node.ThemeFieldValues}
             Dim choices = Function(label As String)
-                              Dim item = GridItemOf(grid, label)
+                              Dim item = GridRow(grid, label)
                               Return item.PropertyDescriptor.Converter.GetStandardValues(CType(item, ITypeDescriptorContext)).Cast(Of Object).ToArray()
                           End Function
             Assert.Equal({"Anna", "Bert"}, choices("Name"))

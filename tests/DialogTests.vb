@@ -21,8 +21,8 @@ Public Class DialogTests
                                             Find(Of TextBox)(f, "txtValue").Text = "Function Main() As Integer" & vbCrLf & "Return 1" & vbCrLf & "End Function"
                                             Accept(f)
                                         End Sub
-        Edit(New XMLProject("P"), "DataSourcesEditor", answer)
-        For Each p As String In {"FieldTableEdit", "ThematicsEdit", "CategoryEdit", "QueriesEdit", "UserDefinedFunctionsEdit"}
+        Edit(New XMLProject("P"), "Datenquellen", answer)
+        For Each p As String In {"Felder", "Thematiken", "Kategorien", "Abfragen", "Benutzerdefinierte Funktionen"}
             Edit(theme, p, answer)
         Next
         Assert.Equal({"FDataSource", "FFieldEditor", "FThematicsEditor", "FCategoryEditor", "FQueryEditor", "LongTextEditorForm"}, opened)
@@ -33,7 +33,7 @@ Public Class DialogTests
         Dim theme As TORTERIOTheme = NewTheme("Bezeichnung")
         Dim csv As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".csv")
         Dim changes As String() = Nothing
-        Edit(theme, "FieldTableEdit", Sub(f)
+        Edit(theme, "Felder", Sub(f)
                                           Dim dg = Find(Of DataGridView)(f, "dgFields")
                                           Find(Of Button)(f, "cmdShowAEList").PerformClick()
                                           For Each t As String In {"Zahl", "Kommazahl", "Zeichenfolge"}
@@ -68,7 +68,7 @@ Public Class DialogTests
     <Fact> Public Sub FieldEditorRefusesATakenNameAndCancelRevertsTheTable()
         Dim theme As TORTERIOTheme = NewTheme("Bezeichnung")
         Dim said As New List(Of String)
-        Edit(theme, "FieldTableEdit", Sub(f)
+        Edit(theme, "Felder", Sub(f)
                                           For Each n As String In {"BEZEICHNUNG", "Neu"}
                                               Find(Of TextBox)(f, "txtFieldName").Text = n
                                               WithDialogs(Sub() Find(Of Button)(f, "cmdNewField").PerformClick(), Sub(m)
@@ -86,7 +86,7 @@ Public Class DialogTests
     <Fact> Public Sub CategoriesAreEditedAndFilterTheNodeGrid()
         Dim theme As TORTERIOTheme = NewTheme("Bezeichnung", "Breite", "Hoehe")
         Dim node As TORTERIOGraphNode = NewNode(theme)
-        Edit(theme, "CategoryEdit", Sub(f)
+        Edit(theme, "Kategorien", Sub(f)
                                         Dim lst = Find(Of ListView)(f, "lstFields")
                                         For i As Integer = 1 To 3
                                             Find(Of Button)(f, "cmdAddCategory").PerformClick()
@@ -98,7 +98,7 @@ Public Class DialogTests
                                         Find(Of Button)(f, "cmdDelCategory").PerformClick()
                                         lst.SelectedItems.Clear()
                                         lst.Items(1).Selected = True
-                                        Edit(Find(Of PropertyGrid)(f, "prgCategory"), "ReletedFieldEditor", Sub(d)
+                                        Edit(Find(Of PropertyGrid)(f, "prgCategory"), "Zugewiesene Felder", Sub(d)
                                                                                                                 For Each n As String In {"Breite", "Hoehe"}
                                                                                                                     Find(Of TreeView)(d, "trvFields").Nodes(n).Checked = True
                                                                                                                 Next
@@ -120,7 +120,7 @@ Public Class DialogTests
 
     <Fact> Public Sub ThematicsAreEditedWithTheirLayers()
         Dim theme As TORTERIOTheme = NewTheme("Nutzung")
-        Edit(theme, "ThematicsEdit", Sub(f)
+        Edit(theme, "Thematiken", Sub(f)
                                          Dim dg = Find(Of DataGridView)(f, "dgThematics")
                                          For i As Integer = 1 To 3
                                              Find(Of Button)(f, "cmdAddThematics").PerformClick()
@@ -146,7 +146,7 @@ Public Class DialogTests
         Dim theme As TORTERIOTheme = NewTheme()
         Dim table As DataTable = theme.Thematics
         Dim said As New List(Of String)
-        Edit(theme, "ThematicsEdit", Sub(f)
+        Edit(theme, "Thematiken", Sub(f)
                                          said.Add(f.GetType().Name)
                                          Accept(f)
                                      End Sub)
@@ -180,63 +180,11 @@ Public Class DialogTests
         Return node
     End Function
 
-    ''' <summary>
-    ''' Shows obj in a PropertyGrid of its own and opens the editor of prop there. The grid lists alphabetically: Mono's
-    ''' categorized view drops a property whose name equals its category (XMLProject's "Datenquellen").
-    ''' </summary>
-    Private Shared Sub Edit(obj As Object, prop As String, handler As Action(Of Form))
-        Using host As New Form, grid As New PropertyGrid With {.Dock = DockStyle.Fill, .PropertySort = PropertySort.Alphabetical}
-            host.Controls.Add(grid)
-            host.Show()
-            Application.DoEvents()
-            grid.SelectedObject = obj
-            Edit(grid, prop, handler)
-        End Using
-    End Sub
-
-    ''' <summary>
-    ''' Opens the editor of prop as the grid does (Mono's GridEntry.EditValue): the grid item is the context,
-    ''' the provider holds the grid's view as IWindowsFormsEditorService. A drop-down is handed to handler in its form, then
-    ''' closed; Mono runs timers only inside a modal loop, so a drop-down is opened from a dialog's grid.
-    ''' </summary>
-    Private Shared Sub Edit(grid As PropertyGrid, prop As String, handler As Action(Of Form))
-        Dim item As GridItem = Items(grid).First(Function(g) g.PropertyDescriptor.Name = prop)
-        grid.SelectedGridItem = item
-        Dim svc = All(grid).OfType(Of IWindowsFormsEditorService).First()
-        Dim sp As New ServiceContainer
-        sp.AddService(GetType(IWindowsFormsEditorService), svc)
-        Dim ed = CType(item.PropertyDescriptor.GetEditor(GetType(UITypeEditor)), UITypeEditor)
-        Dim t As New Timer With {.Interval = 100, .Enabled = ed.GetEditStyle(CType(item, ITypeDescriptorContext)) = UITypeEditorEditStyle.DropDown}
-        AddHandler t.Tick, Sub()
-                               t.Stop()
-                               handler(Application.OpenForms.Cast(Of Form).Last(Function(f) f.Visible AndAlso f.Controls.OfType(Of CategoryFieldUIEditor).Any))
-                               svc.CloseDropDown()
-                           End Sub
-        WithDialogs(Sub() ed.EditValue(CType(item, ITypeDescriptorContext), sp, item.Value), handler)
-        t.Dispose()
-    End Sub
-
-    Private Shared Function All(c As Control) As IEnumerable(Of Control)
-        Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(All(x)))
-    End Function
-
-    ''' <summary>The property rows of the grid, below their category rows.</summary>
-    Private Shared Function Items(grid As PropertyGrid) As IEnumerable(Of GridItem)
-        Dim root As GridItem = grid.SelectedGridItem
-        Do While root.Parent IsNot Nothing
-            root = root.Parent
-        Loop
-        Return root.GridItems.Cast(Of GridItem).SelectMany(Function(c) If(c.GridItemType = GridItemType.Category, c.GridItems.Cast(Of GridItem), {c}))
-    End Function
-
     ''' <summary>The sorted labels a PropertyGrid shows for obj.</summary>
     Private Shared Function Labels(obj As Object) As String()
-        Using host As New Form, grid As New PropertyGrid With {.Dock = DockStyle.Fill}
-            host.Controls.Add(grid)
-            host.Show()
-            grid.SelectedObject = obj
-            Return Items(grid).Select(Function(g) g.Label).OrderBy(Function(s) s).ToArray()
-        End Using
+        Dim shown As String() = Nothing
+        InGrid(obj, Sub(g) shown = GridRows(g).Select(Function(r) r.Label).OrderBy(Function(s) s).ToArray())
+        Return shown
     End Function
 
     ''' <summary>Types value into a grid cell and leaves it, as a user does.</summary>

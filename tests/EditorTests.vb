@@ -31,67 +31,20 @@ Public Class EditorTests : Implements IDisposable
         Return p.Replace("/"c, "\"c)
     End Function
 
-    Private Shared Iterator Function All(c As Control) As IEnumerable(Of Control)
-        For Each k As Control In c.Controls
-            Yield k
-            For Each d In All(k)
-                Yield d
-            Next
-        Next
-    End Function
-
-    Private Shared Iterator Function Rows(g As GridItem) As IEnumerable(Of GridItem)
-        For Each k As GridItem In g.GridItems
-            Yield k
-            For Each d In Rows(k)
-                Yield d
-            Next
-        Next
-    End Function
-
-    ''' <summary>Shows obj in a PropertyGrid on a form while body runs.</summary>
-    Private Shared Sub InGrid(obj As Object, body As Action(Of PropertyGrid))
-        Using frm As New Form, grid As New PropertyGrid With {.Dock = DockStyle.Fill}
-            frm.Controls.Add(grid)
-            frm.Show()
-            grid.SelectedObject = obj
-            body(grid)
-        End Using
-    End Sub
-
-    ''' <summary>The grid row of the property named name.</summary>
-    Private Shared Function Row(grid As PropertyGrid, name As String) As GridItem
-        Dim root As GridItem = grid.SelectedGridItem
-        Do While root.Parent IsNot Nothing
-            root = root.Parent
-        Loop
-        Return Rows(root).First(Function(g) g.PropertyDescriptor IsNot Nothing AndAlso g.PropertyDescriptor.Name = name)
-    End Function
-
-    ''' <summary>Runs the editor of the row as the row's button does and stores its answer; the dialogs opened meanwhile go to answer.</summary>
-    Private Shared Sub Edit(grid As PropertyGrid, name As String, answer As Action(Of Form))
-        Dim item As GridItem = Row(grid, name)
-        grid.SelectedGridItem = item
-        Dim services As New ServiceContainer
-        services.AddService(GetType(IWindowsFormsEditorService), All(grid).OfType(Of IWindowsFormsEditorService).First())
-        Dim ed = DirectCast(item.PropertyDescriptor.GetEditor(GetType(UITypeEditor)), UITypeEditor)
-        WithDialogs(Sub() item.PropertyDescriptor.SetValue(grid.SelectedObject, ed.EditValue(DirectCast(item, ITypeDescriptorContext), services, item.Value)), answer)
-    End Sub
-
     ''' <summary>Types text into the row, as the grid takes typed text through the row's converter.</summary>
-    Private Shared Sub TypeIn(grid As PropertyGrid, name As String, text As String)
-        Dim item As GridItem = Row(grid, name)
+    Private Shared Sub TypeIn(grid As PropertyGrid, label As String, text As String)
+        Dim item As GridItem = GridRow(grid, label)
         item.PropertyDescriptor.SetValue(grid.SelectedObject, item.PropertyDescriptor.Converter.ConvertFromString(DirectCast(item, ITypeDescriptorContext), text))
     End Sub
 
-    Private Shared Function StdValues(Of T)(grid As PropertyGrid, name As String) As IEnumerable(Of T)
-        Dim item As GridItem = Row(grid, name)
+    Private Shared Function StdValues(Of T)(grid As PropertyGrid, label As String) As IEnumerable(Of T)
+        Dim item As GridItem = GridRow(grid, label)
         Return item.PropertyDescriptor.Converter.GetStandardValues(DirectCast(item, ITypeDescriptorContext)).Cast(Of T)
     End Function
 
     ''' <summary>The row's value as the grid shows it, through the row's converter.</summary>
-    Private Shared Function Shown(grid As PropertyGrid, name As String) As String
-        Dim item As GridItem = Row(grid, name)
+    Private Shared Function Shown(grid As PropertyGrid, label As String) As String
+        Dim item As GridItem = GridRow(grid, label)
         Return item.PropertyDescriptor.Converter.ConvertToString(DirectCast(item, ITypeDescriptorContext), item.Value)
     End Function
 
@@ -161,11 +114,11 @@ Public Class EditorTests : Implements IDisposable
     <Fact> Public Sub ProjectPathsAreChosenWithBrowseEditors()
         Dim p As New XMLProject("Werk")
         InGrid(p, Sub(g)
-                      Edit(g, "RootDWF", Sub(f) PickFile(f, Win(Plan)))
+                      Edit(g, "Projektstammplan", Sub(f) PickFile(f, Win(Plan)))
                       Assert.Equal(Win(Plan), p.RootDWF)
                       Assert.Equal(Win(Path.GetDirectoryName(Plan)) & "\", p.StartFolder)
-                      Edit(g, "StartFolder", Sub(f) PickFolder(f, Dir))
-                      Edit(g, "ReportPath", Sub(f) PickFolder(f, Path.GetDirectoryName(Plan)))
+                      Edit(g, "Explorer Stammordner", Sub(f) PickFolder(f, Dir))
+                      Edit(g, "Berichtstammordner", Sub(f) PickFolder(f, Path.GetDirectoryName(Plan)))
                   End Sub)
         Assert.Equal(Dir, p.StartFolder)
         Assert.Equal(Path.GetDirectoryName(Plan), p.ReportPath)
@@ -176,9 +129,9 @@ Public Class EditorTests : Implements IDisposable
         Dim link As New TORTERIOFileLink, ref As New XMLRef("Nachbar")
         Dim msgs As Integer
         InGrid(link, Sub(g)
-                         Edit(g, "Link", Sub(f) PickFile(f, Win(Plan)))
+                         Edit(g, "Dateipfad", Sub(f) PickFile(f, Win(Plan)))
                          ' another file than the linked one is refused
-                         Edit(g, "Link", Sub(f)
+                         Edit(g, "Dateipfad", Sub(f)
                                              If All(f).OfType(Of ComboBox).Any() Then
                                                  PickFile(f, Win(Path.Combine(Dir, "Plaene", "liste.txt")))
                                              Else
@@ -190,7 +143,7 @@ Public Class EditorTests : Implements IDisposable
         Assert.Equal(1, msgs)
         Assert.Equal(Win(Plan), link.Link)
         Assert.Equal("Plaene\haupt.dwf", link.LinkRel)
-        InGrid(ref, Sub(g) Edit(g, "Path", Sub(f) PickFile(f, Win(Plan))))
+        InGrid(ref, Sub(g) Edit(g, "Verweisfad", Sub(f) PickFile(f, Win(Plan))))
         Assert.Equal(Win(Plan), ref.Path)
     End Sub
 
@@ -198,13 +151,13 @@ Public Class EditorTests : Implements IDisposable
         ActiveProject()
         Dim link As New TORTERIOFileLink With {.Link = Win(Plan)}
         InGrid(link, Sub(g)
-                         Assert.IsType(Of TORTERIO.TypeConverters.BooleanConverter)(Row(g, "OpenPreview").PropertyDescriptor.Converter)
-                         Assert.Equal("Nein", Shown(g, "OpenPreview"))
-                         Assert.Equal({True, False}, StdValues(Of Boolean)(g, "OpenPreview"))
-                         TypeIn(g, "OpenPreview", "Ja")
-                         TypeIn(g, "IsForwardLink", "Ja")
-                         Assert.Equal("Ja", Shown(g, "OpenPreview"))
-                         Assert.Equal("Ja", Shown(g, "IsValid"))
+                         Assert.IsType(Of TORTERIO.TypeConverters.BooleanConverter)(GridRow(g, "Vorschau anzeigen").PropertyDescriptor.Converter)
+                         Assert.Equal("Nein", Shown(g, "Vorschau anzeigen"))
+                         Assert.Equal({True, False}, StdValues(Of Boolean)(g, "Vorschau anzeigen"))
+                         TypeIn(g, "Vorschau anzeigen", "Ja")
+                         TypeIn(g, "Weiterführend", "Ja")
+                         Assert.Equal("Ja", Shown(g, "Vorschau anzeigen"))
+                         Assert.Equal("Ja", Shown(g, "Link gültig"))
                      End Sub)
         Assert.True(link.OpenPreview)
         Assert.True(link.IsForwardLink)
@@ -212,7 +165,7 @@ Public Class EditorTests : Implements IDisposable
         ' only a DWF link may be a forward link
         Dim txt As New TORTERIOFileLink With {.Link = Win(Path.Combine(Dir, "Plaene", "liste.txt"))}
         Dim title As String = Nothing
-        InGrid(txt, Sub(g) WithDialogs(Sub() TypeIn(g, "IsForwardLink", "Ja"), Sub(f)
+        InGrid(txt, Sub(g) WithDialogs(Sub() TypeIn(g, "Weiterführend", "Ja"), Sub(f)
                                                                              title = f.Text
                                                                              Accept(f)
                                                                          End Sub))
@@ -223,7 +176,7 @@ Public Class EditorTests : Implements IDisposable
     <Fact> Public Sub LongTextFieldIsEditedInItsEditor()
         Dim node = ThemedNode()
         InGrid(node.ThemeFieldValues, Sub(g)
-                                          Assert.IsType(Of LongTextEditorClass)(Row(g, "Notiz").PropertyDescriptor.GetEditor(GetType(UITypeEditor)))
+                                          Assert.IsType(Of LongTextEditorClass)(GridRow(g, "Notiz").PropertyDescriptor.GetEditor(GetType(UITypeEditor)))
                                           Edit(g, "Notiz", Sub(f)
                                                                Find(Of TextBox)(f, "txtValue").Text = "Krone licht" & vbCrLf & "Totholz entfernt"
                                                                Accept(f)
@@ -249,17 +202,15 @@ Public Class EditorTests : Implements IDisposable
         Dim node = ThemedNode()
         InGrid(node.ThemeFieldValues, Sub(g)
                                           TypeIn(g, "Pflege", "Kontrolle")
-                                          Dim ed = DirectCast(Row(g, "Pflege").PropertyDescriptor.GetEditor(GetType(UITypeEditor)), MultiSelectEditorClass)
+                                          Dim ed = DirectCast(GridRow(g, "Pflege").PropertyDescriptor.GetEditor(GetType(UITypeEditor)), MultiSelectEditorClass)
                                           Assert.Equal({"Schnitt", "Duengung", "Kontrolle"}, ed.AllValues)
-                                          ' the user's clicks in the list dropped down below the row, run by the drop-down's message loop
+                                          ' the user's clicks in the list dropped down below the row
                                           Dim checkedBefore As String() = Nothing
-                                          g.BeginInvoke(Sub()
-                                                            Dim lst = Application.OpenForms.Cast(Of Form).SelectMany(Function(f) All(f)).OfType(Of CheckedListBox).First()
-                                                            checkedBefore = lst.CheckedItems.Cast(Of String).ToArray()
-                                                            lst.SetItemChecked(0, True)
-                                                            All(g).OfType(Of IWindowsFormsEditorService).First().CloseDropDown()
-                                                        End Sub)
-                                          Edit(g, "Pflege", Sub(f) f.Close())
+                                          Edit(g, "Pflege", Sub(d)
+                                                                Dim lst = All(d).OfType(Of CheckedListBox).First()
+                                                                checkedBefore = lst.CheckedItems.Cast(Of String).ToArray()
+                                                                lst.SetItemChecked(0, True)
+                                                            End Sub)
                                           Assert.Equal({"Kontrolle"}, checkedBefore)
                                       End Sub)
         Assert.Equal("Schnitt;Kontrolle", node.ThemeFieldValColl("Pflege"))

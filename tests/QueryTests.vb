@@ -60,29 +60,6 @@ Public Class QueryTests
         CType(XMLProject.XMLProjects("Abfragen"), XMLProject).DataSources = Nothing
     End Sub
 
-    Private Function GridItemOf(grid As PropertyGrid, label As String) As GridItem
-        Dim all As Func(Of GridItem, IEnumerable(Of GridItem)) = Function(g) {g}.Concat(g.GridItems.Cast(Of GridItem).SelectMany(Function(c) all(c)))
-        Dim root = grid.SelectedGridItem
-        While root.Parent IsNot Nothing : root = root.Parent : End While
-        Return all(root).First(Function(g) g.Label = label)
-    End Function
-
-    ''' <summary>Shows obj in a property grid on a form and hands use the grid item with that label.</summary>
-    Private Sub InGrid(obj As Object, label As String, use As Action(Of GridItem))
-        Using form As New Form, grid As New PropertyGrid With {.Dock = DockStyle.Fill}
-            form.Controls.Add(grid)
-            form.Show()
-            grid.SelectedObject = obj
-            use(GridItemOf(grid, label))
-        End Using
-    End Sub
-
-    ''' <summary>Opens the theme's "Abfragen" editor from its property grid and hands the query form to drive.</summary>
-    Private Sub EditQueries(drive As Action(Of Form))
-        Dim editor = CType(TypeDescriptor.GetProperties(Theme)("QueriesEdit").GetEditor(GetType(UITypeEditor)), UITypeEditor)
-        InGrid(Theme, "Abfragen", Sub(item) WithDialogs(Sub() editor.EditValue(CType(item, ITypeDescriptorContext), CType(item, IServiceProvider), item.Value), drive))
-    End Sub
-
     ''' <summary>Clicks the button; each InputBox it opens gets the next answer, every MsgBox is accepted.</summary>
     Private Shared Sub Click(f As Form, button As String, ParamArray answers As String())
         Dim q As New Queue(Of String)(answers)
@@ -107,21 +84,21 @@ Public Class QueryTests
 
     <Fact> Public Sub EditorAddsRenamesMovesAndDeletesQueries()
         Dim shown As String = Nothing
-        EditQueries(Sub(f)
-                        Dim lst = Find(Of ListView)(f, "lstQueries")
-                        Click(f, "cmdNew", "ort")
-                        Click(f, "cmdNew", "1x") ' refused with a message
-                        lst.Items(0).Selected = True
-                        Rename(lst, "kunde")
-                        Rename(lst, "k-d") ' refused with a message, the label stays
-                        lst.Items(2).Selected = True
-                        Click(f, "cmdUp")
-                        shown = Names(lst.Items)
-                        Click(f, "cmdDown")
-                        lst.Items(0).Selected = True
-                        Click(f, "cmdDelete")
-                        Find(Of Button)(f, "OK_Button").PerformClick()
-                    End Sub)
+        Edit(Theme, "Abfragen", Sub(f)
+                                    Dim lst = Find(Of ListView)(f, "lstQueries")
+                                    Click(f, "cmdNew", "ort")
+                                    Click(f, "cmdNew", "1x") ' refused with a message
+                                    lst.Items(0).Selected = True
+                                    Rename(lst, "kunde")
+                                    Rename(lst, "k-d") ' refused with a message, the label stays
+                                    lst.Items(2).Selected = True
+                                    Click(f, "cmdUp")
+                                    shown = Names(lst.Items)
+                                    Click(f, "cmdDown")
+                                    lst.Items(0).Selected = True
+                                    Click(f, "cmdDelete")
+                                    Find(Of Button)(f, "OK_Button").PerformClick()
+                                End Sub)
         Assert.Equal("kunde,ort,adr", shown)
         Assert.Equal("adr,ort", Names(Theme.Queries))
         Assert.Same(Adr, Theme.Queries(0))
@@ -129,19 +106,19 @@ Public Class QueryTests
 
     <Fact> Public Sub DesignerOpensWithQuerySqlAndSavesItBack()
         Dim texts As New List(Of String)
-        EditQueries(Sub(f)
-                        Find(Of ListView)(f, "lstQueries").Items(1).Selected = True
-                        For Each b In {"cmdEdit", "cmdUpdate"}
-                            Find(Of Button)(f, b).PerformClick()
-                            Dim designer = Application.OpenForms.OfType(Of QueryBrowserCore.FMain).Single()
-                            Dim box = Find(Of TextBox)(designer, "txtQuery")
-                            texts.Add(box.Text)
-                            box.Text = b & " [@Nr]"
-                            Find(Of Button)(designer, "cmdSave").PerformClick()
-                            designer.Close()
-                        Next
-                        Find(Of Button)(f, "OK_Button").PerformClick()
-                    End Sub)
+        Edit(Theme, "Abfragen", Sub(f)
+                                    Find(Of ListView)(f, "lstQueries").Items(1).Selected = True
+                                    For Each b In {"cmdEdit", "cmdUpdate"}
+                                        Find(Of Button)(f, b).PerformClick()
+                                        Dim designer = Application.OpenForms.OfType(Of QueryBrowserCore.FMain).Single()
+                                        Dim box = Find(Of TextBox)(designer, "txtQuery")
+                                        texts.Add(box.Text)
+                                        box.Text = b & " [@Nr]"
+                                        Find(Of Button)(designer, "cmdSave").PerformClick()
+                                        designer.Close()
+                                    Next
+                                    Find(Of Button)(f, "OK_Button").PerformClick()
+                                End Sub)
         Assert.Equal({"SELECT id, plz FROM adr WHERE id = [@Nr]", "UPDATE adr SET <CurrentPropertyName> = <CurrentPropertyValue> WHERE id = [@Nr]"}, texts)
         Assert.Equal("cmdEdit [@Nr]", Adr.SelectSql)
         Assert.Equal("cmdUpdate [@Nr]", Adr.UpdateSql)
@@ -151,14 +128,14 @@ Public Class QueryTests
         Dim q As New TORTERIOQuery("hh", "SELECT id FROM adr WHERE ort = (SELECT ort FROM adr WHERE id = [@nr]) OR id = [@nr] - 1 ORDER BY id")
         Dim rows = q.RunQuery(Node.ThemeFieldValues).Rows.Cast(Of DataRow).Select(Function(r) CInt(r("id")))
         Assert.Equal({1, 2, 3}, rows)
-        InGrid(Node.ThemeFieldValues, "Plz", Sub(item) Assert.Equal("20095", item.Value)) ' from query adr, not the first query kd
+        InGrid(Node.ThemeFieldValues, Sub(g) Assert.Equal("20095", GridRow(g, "Plz").Value)) ' from query adr, not the first query kd
     End Sub
 
     ''' <summary>Sets the node's Plz in its grid, as the user types it.</summary>
     Private Sub SetPlz(nr As String, plz As String)
         Node.ThemeFieldValColl("Nr") = nr
         Dim values = Node.ThemeFieldValues
-        InGrid(values, "Plz", Sub(item) item.PropertyDescriptor.SetValue(values, plz))
+        InGrid(values, Sub(g) GridRow(g, "Plz").PropertyDescriptor.SetValue(values, plz))
     End Sub
 
     Private Function Plz(id As Integer) As Object

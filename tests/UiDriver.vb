@@ -1,6 +1,10 @@
+Imports System.ComponentModel
+Imports System.ComponentModel.Design
+Imports System.Drawing.Design
 Imports System.Linq
+Imports System.Windows.Forms.Design
 
-''' <summary>Answers the modal dialogs (forms, MsgBox) that the library opens while a test runs.</summary>
+''' <summary>Answers the modal dialogs (forms, MsgBox) that the library opens while a test runs, and drives a PropertyGrid as a user does.</summary>
 Public Module UiDriver
     ''' <summary>
     ''' Runs action; each modal form that opens meanwhile is handed once to handler, which must close it. Forms open before
@@ -31,5 +35,66 @@ Public Module UiDriver
     ''' <summary>Closes a MsgBox or any other dialog with its accept (OK/Yes) button.</summary>
     Public Sub Accept(f As Form)
         If f.AcceptButton IsNot Nothing Then f.AcceptButton.PerformClick() Else f.DialogResult = DialogResult.OK
+    End Sub
+
+    ''' <summary>Every control inside c, at any depth.</summary>
+    Public Function All(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(All(x)))
+    End Function
+
+    ''' <summary>
+    ''' Shows obj in a PropertyGrid on a form of its own while body runs. The grid lists alphabetically: Mono's
+    ''' categorized view drops a property whose name equals its category (XMLProject's "Datenquellen").
+    ''' </summary>
+    Public Sub InGrid(obj As Object, body As Action(Of PropertyGrid))
+        Using host As New Form, grid As New PropertyGrid With {.Dock = DockStyle.Fill, .PropertySort = PropertySort.Alphabetical}
+            host.Controls.Add(grid)
+            host.Show()
+            Application.DoEvents()
+            grid.SelectedObject = obj
+            body(grid)
+        End Using
+    End Sub
+
+    ''' <summary>The property rows of the grid, below its category rows (their own sub-rows left unread).</summary>
+    Public Function GridRows(grid As PropertyGrid) As IEnumerable(Of GridItem)
+        Dim root As GridItem = grid.SelectedGridItem
+        Do While root.Parent IsNot Nothing
+            root = root.Parent
+        Loop
+        Return root.GridItems.Cast(Of GridItem).SelectMany(Function(c) If(c.GridItemType = GridItemType.Category, c.GridItems.Cast(Of GridItem), {c}))
+    End Function
+
+    ''' <summary>The one property row of the grid labelled label.</summary>
+    Public Function GridRow(grid As PropertyGrid, label As String) As GridItem
+        Return GridRows(grid).Single(Function(g) g.Label = label)
+    End Function
+
+    ''' <summary>Shows obj in a PropertyGrid of its own (InGrid) and opens the editor of its row labelled label there.</summary>
+    Public Sub Edit(obj As Object, label As String, handler As Action(Of Form))
+        InGrid(obj, Sub(g) Edit(g, label, handler))
+    End Sub
+
+    ''' <summary>
+    ''' Opens the editor of the row labelled label as the grid does (Mono's GridEntry.EditValue) and stores its answer: the row
+    ''' is the context, the provider holds the grid's view as IWindowsFormsEditorService. The modal dialogs opened meanwhile
+    ''' go to handler; so does a drop-down's form, which is closed after. The drop-down runs its own message loop, where
+    ''' Mono runs no timers, so its turn is posted before it opens.
+    ''' </summary>
+    Public Sub Edit(grid As PropertyGrid, label As String, handler As Action(Of Form))
+        Dim item As GridItem = GridRow(grid, label)
+        grid.SelectedGridItem = item
+        Dim svc = All(grid).OfType(Of IWindowsFormsEditorService).First()
+        Dim services As New ServiceContainer
+        services.AddService(GetType(IWindowsFormsEditorService), svc)
+        Dim context = CType(item, ITypeDescriptorContext)
+        Dim ed = CType(item.PropertyDescriptor.GetEditor(GetType(UITypeEditor)), UITypeEditor)
+        If ed.GetEditStyle(context) = UITypeEditorEditStyle.DropDown Then
+            grid.BeginInvoke(Sub()
+                                 handler(Application.OpenForms.Cast(Of Form).Last(Function(f) f.Visible))
+                                 svc.CloseDropDown()
+                             End Sub)
+        End If
+        WithDialogs(Sub() item.PropertyDescriptor.SetValue(grid.SelectedObject, ed.EditValue(context, services, item.Value)), handler)
     End Sub
 End Module

@@ -40,49 +40,25 @@ Public Class UserFunctionTests
         Return TypeDescriptor.GetProperties(values)(name).GetValue(values)
     End Function
 
-    ''' <summary>All items below the grid's root.</summary>
-    Private Iterator Function Items(item As GridItem) As IEnumerable(Of GridItem)
-        Yield item
-        For Each child As GridItem In item.GridItems
-            For Each g As GridItem In Items(child)
-                Yield g
-            Next
-        Next
-    End Function
-
-    Private Function GridItemOf(grid As PropertyGrid, label As String) As GridItem
-        Dim root As GridItem = grid.SelectedGridItem
-        While root.Parent IsNot Nothing
-            root = root.Parent
-        End While
-        Return Items(root).First(Function(g) g.Label = label)
-    End Function
-
     <Fact> Public Sub GridShowsFunctionResultAndFollowsEditedSource()
         Theme.UserDefinedFunctions = "Function Mal(a, b)" & vbLf & "Return a * b" & vbLf & "End Function"
-        Using form As New Form, grid As New PropertyGrid With {.Dock = DockStyle.Fill}
-            form.Controls.Add(grid)
-            form.Show()
-            grid.SelectedObject = Node.ThemeFieldValues
-            Assert.Equal("12", GridItemOf(grid, "Flaeche").Value)
+        InGrid(Node.ThemeFieldValues, Sub(grid)
+                                          Assert.Equal("12", GridRow(grid, "Flaeche").Value)
 
-            ' The theme's "Benutzerdefinierte Funktionen" opens the long-text form; OK takes the new source.
-            Dim source As String = "Function Mal(a, b)" & vbLf & "Return a * b * 10" & vbLf & "End Function"
-            grid.SelectedObject = Theme
-            Dim item As GridItem = GridItemOf(grid, "Benutzerdefinierte Funktionen")
-            Dim editor = CType(TypeDescriptor.GetProperties(Theme)("UserDefinedFunctionsEdit").GetEditor(GetType(UITypeEditor)), UITypeEditor)
-            Dim shown As String = Nothing
-            WithDialogs(Sub() editor.EditValue(CType(item, ITypeDescriptorContext), CType(item, IServiceProvider), item.Value),
-                        Sub(f)
-                            shown = Find(Of TextBox)(f, "txtValue").Text
-                            Find(Of TextBox)(f, "txtValue").Text = source
-                            Find(Of Button)(f, "cmdOK").PerformClick()
-                        End Sub)
-            Assert.Contains("Return a * b" & vbLf, shown)
-            Assert.Equal(source, Theme.UserDefinedFunctions)
-            grid.SelectedObject = Node.ThemeFieldValues
-            Assert.Equal("120", GridItemOf(grid, "Flaeche").Value)
-        End Using
+                                          ' The theme's "Benutzerdefinierte Funktionen" opens the long-text form; OK takes the new source.
+                                          Dim source As String = "Function Mal(a, b)" & vbLf & "Return a * b * 10" & vbLf & "End Function"
+                                          grid.SelectedObject = Theme
+                                          Dim shown As String = Nothing
+                                          Edit(grid, "Benutzerdefinierte Funktionen", Sub(f)
+                                                                                          shown = Find(Of TextBox)(f, "txtValue").Text
+                                                                                          Find(Of TextBox)(f, "txtValue").Text = source
+                                                                                          Find(Of Button)(f, "cmdOK").PerformClick()
+                                                                                      End Sub)
+                                          Assert.Contains("Return a * b" & vbLf, shown)
+                                          Assert.Equal(source, Theme.UserDefinedFunctions)
+                                          grid.SelectedObject = Node.ThemeFieldValues
+                                          Assert.Equal("120", GridRow(grid, "Flaeche").Value)
+                                      End Sub)
     End Sub
 
     <Fact> Public Sub FunctionsReadNodeAndProject()
