@@ -83,17 +83,17 @@ Public Class AppointmentTests
 
     <Fact> Public Sub GetTermineCollectsFromNodesAndFileLinks()
         Dim main As XMLDoc = NewProject()
-        Dim r1 As TORTERIOGraphNode = AddNode(main, "R1", "1", "a")
+        Dim r1 As TORTERIOGraphNode = AddNode(main, "R1", "Raum", "TORTERIO", {"Nr=1", "Art=a"})
         r1.Termine = Col("Begehung")
         Dim link As TORTERIOFileLink = NewLink("docs/R1.pdf")
         link.Termine = Col("Pruefung", "Reinigung")
         r1.AddFileLink(link)
-        Dim r2 As TORTERIOGraphNode = AddNode(main, "R2", "2", "b")
+        Dim r2 As TORTERIOGraphNode = AddNode(main, "R2", "Raum", "TORTERIO", {"Nr=2", "Art=b"})
         r2.Termine = Col("Wartung")
         r2.GElement.Selected = True
         main.Save(True)
         Dim haus As XMLDoc = NewDrawing("sub/Haus")
-        AddNode(haus, "H1", "3", "c").Termine = Col("Abnahme")
+        AddNode(haus, "H1", "Raum", "TORTERIO", {"Nr=3", "Art=c"}).Termine = Col("Abnahme")
         haus.Save(True)
 
         Assert.Equal({"Begehung", "Pruefung", "Reinigung", "Wartung"}, Names(XMLDoc.GetTermine(XMLReport.ReportObjects.CurrentXMLDoc)))

@@ -2,85 +2,21 @@ Imports System.ComponentModel
 Imports System.IO
 Imports System.Runtime.Serialization
 Imports System.Runtime.Serialization.Formatters.Binary
-Imports TORTERIO.TORTERIOGeometrics
 Imports TORTERIO.XMLStructure.XMLDocument
 
-''' <summary>A project as the host sets one up: a temp root folder, drawings (.dwf with their .xml data file) and the theme Raum.</summary>
-Friend Module ProjectSetup
-    ''' <summary>The root folder of the last project made, with forward slashes.</summary>
-    Friend Root As String
-
-    ''' <summary>A new active project with its root drawing Plan as MainXMLDoc and CurrentXMLDoc, holding the theme Raum (fields Nr, Art).</summary>
-    Function NewProject() As XMLDoc
-        Root = Path.Combine(Path.GetTempPath(), "i12_" & Guid.NewGuid.ToString("N"))
-        XMLProject.AddProjectGroup("Tests")
-        XMLProject.ActiveProjectGroup = "Tests"
-        XMLProject.AddProject(Root)
-        Dim p As XMLProject = CType(XMLProject.XMLProjects(Root), XMLProject)
-        p.RootDWF = (Root & "/Plan.dwf").Replace("/", "\")
-        p.Active = True
-        TORTERIOTheme.CurrentCategory = "keine"
-        Dim doc As XMLDoc = NewDrawing("Plan")
-        XMLDoc.MainXMLDoc = doc
-        XMLDoc.CurrentXMLDoc = doc
-        Dim theme As New TORTERIOTheme("Raum")
-        For Each f As String In {"Nr", "Art"}
-            Dim r As DataRow = theme.FieldTable.NewRow
-            r(TORTERIOTheme.ThemeFieldCols.Name) = f
-            r(TORTERIOTheme.ThemeFieldCols.Type) = "Zeichenfolge"
-            r(TORTERIOTheme.ThemeFieldCols.TypeInt) = "Zeichenfolge"
-            r(TORTERIOTheme.ThemeFieldCols.FieldMultiply) = 1
-            r(TORTERIOTheme.ThemeFieldCols.StdValue) = ""
-            theme.AddField(r)
-        Next
-        doc.Themes.Add(theme, theme.ThemeName)
-        Return doc
-    End Function
-
-    ''' <summary>A drawing file name.dwf (name may hold a subfolder) in the project root and its empty data document.</summary>
-    Function NewDrawing(name As String) As XMLDoc
-        Dim dwf As String = Path.Combine(Root, name & ".dwf")
-        Directory.CreateDirectory(Path.GetDirectoryName(dwf))
-        File.WriteAllText(dwf, "")
-        Dim d As New XMLDoc With {.XMLPath = Path.ChangeExtension(dwf, ".xml")}
-        d.GraphDoc.LayerManager.AddLayer("TORTERIO")
-        Return d
-    End Function
-
-    ''' <summary>A polyline gid on layer TORTERIO carrying a node of theme Raum with the values Nr and Art.</summary>
-    Function AddNode(d As XMLDoc, gid As String, nr As String, art As String) As TORTERIOGraphNode
-        Dim line = d.GraphDoc.AddPolyLine(gid, {New TORTERIOPoint(0, 0), New TORTERIOPoint(4, 3)})
-        line.LayerName = "TORTERIO"
-        Dim n As New TORTERIOGraphNode With {.GElement = line}
-        line.AttachedObjects = n
-        n.ThemeStr = "Raum"
-        n.ThemeFieldValColl("Nr") = nr
-        n.ThemeFieldValColl("Art") = art
-        Return n
-    End Function
-
-    ''' <summary>A file link to a new file rel (below the project root) with the given text.</summary>
-    Function NewLink(rel As String, Optional text As String = "") As TORTERIOFileLink
-        Dim f As String = Path.Combine(Root, rel)
-        Directory.CreateDirectory(Path.GetDirectoryName(f))
-        File.WriteAllText(f, text)
-        Return New TORTERIOFileLink With {.Name = Path.GetFileName(f), .Link = f.Replace("/", "\")}
-    End Function
-
+Public Class DataCollectionTests
     ''' <summary>Root drawing Plan (R1 with a link to docs/R1.pdf, R2) and drawing sub/Haus (H1), both saved.</summary>
-    Function TwoDrawings() As XMLDoc
+    Private Shared Function TwoDrawings() As XMLDoc
         Dim main As XMLDoc = NewProject()
-        AddNode(main, "R1", "1.01", "Buero").AddFileLink(NewLink("docs/R1.pdf"))
-        AddNode(main, "R2", "1.02", "Flur")
+        AddNode(main, "R1", "Raum", "TORTERIO", {"Nr=1.01", "Art=Buero"}).AddFileLink(NewLink("docs/R1.pdf"))
+        AddNode(main, "R2", "Raum", "TORTERIO", {"Nr=1.02", "Art=Flur"})
         main.Save(True)
         Dim haus As XMLDoc = NewDrawing("sub/Haus")
-        AddNode(haus, "H1", "2.01", "Lager")
+        AddNode(haus, "H1", "Raum", "TORTERIO", {"Nr=2.01", "Art=Lager"})
         haus.Save(True)
         Return main
     End Function
-End Module
 
-Public Class DataCollectionTests
     <Fact> Public Sub CollectDataGathersEveryDrawingOfTheProject()
         Dim main As XMLDoc = TwoDrawings()
         Dim ds As DataSet = XMLDataCollector.CollectData(main, False, False)

@@ -1,10 +1,8 @@
 Imports System.ComponentModel
 Imports System.Data.Common
 Imports System.Data.SqlClient
-Imports System.Drawing.Design
 Imports System.IO
 Imports System.Reflection
-Imports TORTERIO.TORTERIOGeometrics
 Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>One SQL Server stand-in for the class: table Kunden (Anna in Bonn, Bert in Koeln), view KundenBonn, procedures KundeVon and Buche.</summary>
@@ -42,17 +40,6 @@ Public Class DataSourceTests
     Public Sub New(fx As StandInFixture)
         Me.Fx = fx
     End Sub
-
-    ''' <summary>The active project "P9" holding the given sources.</summary>
-    Private Shared Function Project(ParamArray sources As TORTERIODataSource()) As XMLProject
-        XMLProject.AddProjectGroup("G9")
-        XMLProject.ActiveProjectGroup = "G9"
-        XMLProject.AddProject("P9")
-        Dim p As XMLProject = CType(XMLProject.XMLProjects("P9"), XMLProject)
-        p.Active = True
-        p.DataSources = New ArrayList(sources)
-        Return p
-    End Function
 
     ''' <summary>Runs run with a dialog handler; each library form it opens gets the next step, run after the timer tick so that
     ''' forms the step opens are answered too; message boxes are accepted and their texts returned.</summary>
@@ -130,7 +117,8 @@ Public Class DataSourceTests
     End Sub
 
     <Fact> Public Sub ProjectGridListsAddsEditsAndDeletesSources()
-        Dim p As XMLProject = Project(Fx.NewSource("Alt"))
+        Dim p As XMLProject = ActiveProject("G9", "P9")
+        p.DataSources = New ArrayList From {Fx.NewSource("Alt")}
         Dim listed As String() = Nothing, shown As Object = Nothing, editing As String = Nothing
         Drive(Sub(h) Edit(p, "Datenquellen", h),
               Sub(f)
@@ -228,21 +216,11 @@ Public Class DataSourceTests
     End Sub
 
     <Fact> Public Sub SelectorBindsFieldsAndNodesTakeTheirChoicesFromTheDatabase()
-        Project(Fx.NewSource("Main"))
-        Dim doc As New XMLDoc
-        XMLDoc.MainXMLDoc = doc
-        XMLDoc.CurrentXMLDoc = doc
-        TORTERIOTheme.CurrentCategory = "keine"
-        Dim theme As New TORTERIOTheme("Kunde")
-        For Each f As String() In {({"Name", TORTERIOTheme.ThemeFieldDataTyp.ChoiceField, ""}), ({"Ort", TORTERIOTheme.ThemeFieldDataTyp.VarChar, "Auswahl"})}
-            Dim r As DataRow = theme.FieldTable.NewRow
-            r(TORTERIOTheme.ThemeFieldCols.Name) = f(0)
-            r(TORTERIOTheme.ThemeFieldCols.Type) = f(1)
-            r(TORTERIOTheme.ThemeFieldCols.TypeInt) = f(1)
-            r(TORTERIOTheme.ThemeFieldCols.Editor) = f(2)
-            theme.AddField(r)
-        Next
-        doc.Themes.Add(theme, theme.ThemeName)
+        ActiveProject("G9", "P9").DataSources = New ArrayList From {Fx.NewSource("Main")}
+        Dim doc As XMLDoc = UseDoc()
+        Dim theme As TORTERIOTheme = NewTheme(doc, "Kunde")
+        AddField(theme, "Name", TORTERIOTheme.ThemeFieldDataTyp.ChoiceField)
+        AddField(theme, "Ort", editor:="Auswahl")
 
         Dim columns As Object() = Nothing, tried As Object = Nothing
         Dim clickCell = Sub(f As Form, field As String)
@@ -295,11 +273,7 @@ Public Class DataSourceTests
         ' The bound choice field's list is filled from the database, and the node's grid offers it;
         ' the query field's list follows the node's own Name.
         Assert.Equal("Anna;Bert;", theme.GetField("Name")(TORTERIOTheme.ThemeFieldCols.StdValue))
-        Dim line = doc.GraphDoc.AddPolyLine("K1", {New TORTERIOPoint(0, 0), New TORTERIOPoint(1, 0)})
-        Dim node As New TORTERIOGraphNode With {.GElement = line}
-        line.AttachedObjects = node
-        node.ThemeStr = theme.ThemeName
-        node.ThemeFieldValColl("Name") = "Bert"
+        Dim node As TORTERIOGraphNode = AddNode(doc, "K1", "Kunde", values:={"Name=Bert"})
         Using grid As New PropertyGrid With {.SelectedObject = node.ThemeFieldValues}
             Dim choices = Function(label As String)
                               Dim item = GridRow(grid, label)

@@ -1,19 +1,14 @@
-Imports System.ComponentModel
-Imports System.ComponentModel.Design
 Imports System.Drawing
-Imports System.Drawing.Design
 Imports System.IO
 Imports System.Linq
 Imports System.Reflection
-Imports System.Windows.Forms.Design
-Imports TORTERIO.TORTERIOGeometrics
 Imports TORTERIO.XMLStructure
 Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>The library's dialogs, opened from a PropertyGrid as the host program shows them.</summary>
 Public Class DialogTests
     <Fact> Public Sub EachEditorOpensItsDialogFromThePropertyGrid()
-        Dim theme As TORTERIOTheme = NewTheme("Bezeichnung")
+        Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Bezeichnung")
         Dim opened As New List(Of String)
         Dim answer As Action(Of Form) = Sub(f)
                                             opened.Add(f.Name)
@@ -30,7 +25,7 @@ Public Class DialogTests
     End Sub
 
     <Fact> Public Sub FieldEditorAddsRenamesDeletesMovesAndExports()
-        Dim theme As TORTERIOTheme = NewTheme("Bezeichnung")
+        Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Bezeichnung")
         Dim csv As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".csv")
         Dim changes As String() = Nothing
         Edit(theme, "Felder", Sub(f)
@@ -66,7 +61,7 @@ Public Class DialogTests
     End Sub
 
     <Fact> Public Sub FieldEditorRefusesATakenNameAndCancelRevertsTheTable()
-        Dim theme As TORTERIOTheme = NewTheme("Bezeichnung")
+        Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Bezeichnung")
         Dim said As New List(Of String)
         Edit(theme, "Felder", Sub(f)
                                           For Each n As String In {"BEZEICHNUNG", "Neu"}
@@ -84,8 +79,8 @@ Public Class DialogTests
     End Sub
 
     <Fact> Public Sub CategoriesAreEditedAndFilterTheNodeGrid()
-        Dim theme As TORTERIOTheme = NewTheme("Bezeichnung", "Breite", "Hoehe")
-        Dim node As TORTERIOGraphNode = NewNode(theme)
+        Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Bezeichnung", "Breite", "Hoehe")
+        Dim node As TORTERIOGraphNode = AddNode(XMLDoc.MainXMLDoc, "Raum1", theme.ThemeName)
         Edit(theme, "Kategorien", Sub(f)
                                         Dim lst = Find(Of ListView)(f, "lstFields")
                                         For i As Integer = 1 To 3
@@ -119,7 +114,7 @@ Public Class DialogTests
     End Sub
 
     <Fact> Public Sub ThematicsAreEditedWithTheirLayers()
-        Dim theme As TORTERIOTheme = NewTheme("Nutzung")
+        Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Nutzung")
         Edit(theme, "Thematiken", Sub(f)
                                          Dim dg = Find(Of DataGridView)(f, "dgThematics")
                                          For i As Integer = 1 To 3
@@ -143,7 +138,7 @@ Public Class DialogTests
     End Sub
 
     <Fact> Public Sub ThematicsEditorWithoutFieldsKeepsTheTable()
-        Dim theme As TORTERIOTheme = NewTheme()
+        Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume")
         Dim table As DataTable = theme.Thematics
         Dim said As New List(Of String)
         Edit(theme, "Thematiken", Sub(f)
@@ -153,32 +148,6 @@ Public Class DialogTests
         Assert.Contains("MessageBoxForm", said)
         Assert.Same(table, theme.Thematics)
     End Sub
-
-    ''' <summary>A new main document holding one theme "Raeume" with the given text fields.</summary>
-    Private Shared Function NewTheme(ParamArray fields As String()) As TORTERIOTheme
-        XMLDoc.MainXMLDoc = New XMLDoc
-        XMLDoc.CurrentXMLDoc = XMLDoc.MainXMLDoc
-        Dim theme As New TORTERIOTheme("Raeume")
-        For Each n As String In fields
-            Dim r As DataRow = theme.FieldTable.NewRow
-            r("FieldName") = n
-            r("FieldType") = "Zeichenfolge"
-            r("FieldTypeInt") = "Zeichenfolge"
-            r("FieldMultiply") = 1
-            r("FieldStdValue") = ""
-            theme.AddField(r)
-        Next
-        XMLDoc.MainXMLDoc.Themes.Add(theme, theme.ThemeName)
-        Return theme
-    End Function
-
-    Private Shared Function NewNode(theme As TORTERIOTheme) As TORTERIOGraphNode
-        Dim line = XMLDoc.MainXMLDoc.GraphDoc.AddPolyLine("Raum1", {New TORTERIOPoint(0, 0), New TORTERIOPoint(10, 0), New TORTERIOPoint(10, 5)})
-        Dim node As New TORTERIOGraphNode With {.GElement = line}
-        line.AttachedObjects = node
-        node.ThemeStr = theme.ThemeName
-        Return node
-    End Function
 
     ''' <summary>The sorted labels a PropertyGrid shows for obj.</summary>
     Private Shared Function Labels(obj As Object) As String()

@@ -1,12 +1,9 @@
 Imports System.ComponentModel
-Imports System.ComponentModel.Design
 Imports System.Drawing.Design
 Imports System.IO
 Imports System.Linq
-Imports System.Windows.Forms.Design
 Imports TORTERIO.UIEditors
 Imports TORTERIO.XMLStructure.XMLDocument
-Imports Cols = TORTERIO.XMLStructure.TORTERIOTheme.ThemeFieldCols
 Imports Typ = TORTERIO.XMLStructure.TORTERIOTheme.ThemeFieldDataTyp
 
 ''' <summary>Paths, long texts, choices and flags edited in a PropertyGrid through the editors and converters the library names.</summary>
@@ -74,40 +71,15 @@ Public Class EditorTests : Implements IDisposable
         Return Nothing
     End Function
 
-    ''' <summary>An active project whose root plan lies in Dir.</summary>
-    Private Function ActiveProject() As XMLProject
-        XMLProject.XMLProjects = Nothing
-        XMLProject.XMLProjectGroups = Nothing
-        XMLProject.AddProjectGroup("Bau")
-        XMLProject.ActiveProjectGroup = "Bau"
-        XMLProject.AddProject("Werk")
-        Dim p = DirectCast(XMLProject.XMLProjects("Werk"), XMLProject)
-        p.RootDWF = Win(Path.Combine(Dir, "root.dwf"))
-        p.Active = True
-        Return p
-    End Function
-
     ''' <summary>A node of theme Baum, whose fields are defined the way FFieldEditor adds them.</summary>
     Private Shared Function ThemedNode() As TORTERIOGraphNode
-        XMLDoc.MainXMLDoc = New XMLDoc
-        XMLDoc.CurrentXMLDoc = XMLDoc.MainXMLDoc
-        TORTERIOTheme.CurrentCategory = "keine"
-        Dim theme As New TORTERIOTheme("Baum")
-        For Each f In {({"Notiz", Typ.VarChar, "Langtexteditor", ""}), ({"Art", Typ.VarChar, "Auswahl", "Eiche;Buche;Linde"}),
-                       ({"Pflege", Typ.VarChar, "Mehrfachauswahl", "Schnitt;Duengung;Kontrolle"}),
-                       ({"Zustand", Typ.ChoiceField, "", "gut;mittel;schlecht"}), ({"Standort", Typ.SuggestionField, "", "Park;Strasse"})}
-            Dim r As DataRow = theme.FieldTable.NewRow
-            r(Cols.Name) = f(0)
-            r(Cols.Type) = f(1)
-            r(Cols.TypeInt) = f(1)
-            r(Cols.CreateUser) = "test"
-            r(Cols.FieldMultiply) = 1
-            r(Cols.StdValue) = f(3)
-            r(Cols.Editor) = f(2)
-            theme.AddField(r)
-        Next
+        Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Baum")
+        AddField(theme, "Notiz", Typ.VarChar, editor:="Langtexteditor")
+        AddField(theme, "Art", Typ.VarChar, "Eiche;Buche;Linde", "Auswahl")
+        AddField(theme, "Pflege", Typ.VarChar, "Schnitt;Duengung;Kontrolle", "Mehrfachauswahl")
+        AddField(theme, "Zustand", Typ.ChoiceField, "gut;mittel;schlecht")
+        AddField(theme, "Standort", Typ.SuggestionField, "Park;Strasse")
         theme.UpdateThemeDataTable()
-        XMLDoc.MainXMLDoc.Themes.Add(theme, theme.ThemeName) ' XMLDoc.AddTheme is marked not implemented and does nothing
         Return New TORTERIOGraphNode With {.ThemeStr = "Baum"}
     End Function
 
@@ -125,7 +97,7 @@ Public Class EditorTests : Implements IDisposable
     End Sub
 
     <Fact> Public Sub FileLinkAndReferencePathsAreChosenWithTheFileBrowser()
-        ActiveProject()
+        ActiveProject("Bau", "Werk", Win(Path.Combine(Dir, "root.dwf")))
         Dim link As New TORTERIOFileLink, ref As New XMLRef("Nachbar")
         Dim msgs As Integer
         InGrid(link, Sub(g)
@@ -148,7 +120,7 @@ Public Class EditorTests : Implements IDisposable
     End Sub
 
     <Fact> Public Sub FileLinkFlagsGoThroughBooleanConverter()
-        ActiveProject()
+        ActiveProject("Bau", "Werk", Win(Path.Combine(Dir, "root.dwf")))
         Dim link As New TORTERIOFileLink With {.Link = Win(Plan)}
         InGrid(link, Sub(g)
                          Assert.IsType(Of TORTERIO.TypeConverters.BooleanConverter)(GridRow(g, "Vorschau anzeigen").PropertyDescriptor.Converter)

@@ -108,12 +108,7 @@ Public Class LayerSettingTests
         Dim sub1 = Path.Combine(proj, "Geschosse", "OG1"), empty = Path.Combine(m_Root, "Leer", "Geschosse")
         Directory.CreateDirectory(sub1)
         Directory.CreateDirectory(empty)
-        XMLProject.AddProjectGroup("LSTest")
-        XMLProject.ActiveProjectGroup = "LSTest"
-        XMLProject.AddProject("LSTest")
-        Dim p = CType(XMLProject.XMLProjects("LSTest"), XMLProject)
-        p.RootDWF = Path.Combine(proj, "Plan.dwf").Replace("/", "\")
-        p.Active = True
+        ActiveProject("LSTest", "LSTest", Path.Combine(proj, "Plan.dwf").Replace("/", "\"))
         LayerSettingsManager.InitLayerSettings(m_Bar, m_Dwf, Path.Combine(proj, LayerSettingsManager.ProjectLayerSettingsFolder), Nothing)
         NewSetting("Projektlayer", LayerSettingStatusEnum.Off)
         LayerSettingsManager.SaveSettings()

@@ -1,8 +1,6 @@
 Imports System.ComponentModel
-Imports System.Drawing.Design
 Imports System.IO
 Imports System.Linq
-Imports TORTERIO.TORTERIOGeometrics
 Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>A theme's queries against the SQL Server stand-in: kept in FQueryEditor, run for a node, written back from its grid.</summary>
@@ -11,8 +9,8 @@ Public Class QueryTests
     Private ReadOnly DbFile As String = Path.GetTempFileName()
     Private ReadOnly Server As New SqlServerStandIn.Server(0, DbFile, "sa", "pw")
     Private ReadOnly DS As TORTERIOSqlServerDS
-    Private ReadOnly Theme As New TORTERIOTheme("Adresse")
-    Private ReadOnly Node As New TORTERIOGraphNode()
+    Private ReadOnly Theme As TORTERIOTheme
+    Private ReadOnly Node As TORTERIOGraphNode
     ' Select tokens in lower case: the stand-in matches parameter names case-sensitively (SQL Server does not).
     Private ReadOnly Adr As New TORTERIOQuery("adr", "SELECT id, plz FROM adr WHERE id = [@Nr]") With
         {.UpdateSql = "UPDATE adr SET <CurrentPropertyName> = <CurrentPropertyValue> WHERE id = [@Nr]"}
@@ -24,33 +22,13 @@ Public Class QueryTests
         DS = New TORTERIOSqlServerDS("127.0.0.1," & Server.Port, "Kunden", "sa", "pw") With {.Name = "Kunden"}
         DS.ExcecuteNonQuery("CREATE TABLE adr (id int PRIMARY KEY, plz nvarchar(10), ort nvarchar(40))")
         DS.ExcecuteNonQuery("INSERT INTO adr VALUES (1, '10115', 'Berlin'), (2, '20095', 'Hamburg'), (3, '22761', 'Hamburg')")
-        XMLProject.AddProjectGroup("Gruppe")
-        XMLProject.ActiveProjectGroup = "Gruppe"
-        XMLProject.AddProject("Abfragen")
-        Dim p = CType(XMLProject.XMLProjects("Abfragen"), XMLProject)
-        p.DataSources = New ArrayList From {DS}
-        p.Active = True
-        Dim doc As New XMLDoc()
-        XMLDoc.MainXMLDoc = doc
-        XMLDoc.CurrentXMLDoc = doc
-        TORTERIOTheme.CurrentCategory = "keine"
-        For Each f As String() In {({"Nr", "Zahl", ""}), ({"Plz", "Datenbankfeld", "adr.plz"})}
-            Dim row As DataRow = Theme.FieldTable.NewRow
-            row(TORTERIOTheme.ThemeFieldCols.Name) = f(0)
-            row(TORTERIOTheme.ThemeFieldCols.Type) = f(1)
-            row(TORTERIOTheme.ThemeFieldCols.TypeInt) = f(1)
-            row(TORTERIOTheme.ThemeFieldCols.FieldMultiply) = 1
-            row(TORTERIOTheme.ThemeFieldCols.StdValue) = ""
-            row(TORTERIOTheme.ThemeFieldCols.ThemeDataFieldName) = f(2)
-            Theme.AddField(row)
-        Next
+        ActiveProject("Gruppe", "Abfragen").DataSources = New ArrayList From {DS}
+        Dim doc As XMLDoc = UseDoc()
+        Theme = NewTheme(doc, "Adresse")
+        AddField(Theme, "Nr", "Zahl")
+        AddField(Theme, "Plz", "Datenbankfeld")(TORTERIOTheme.ThemeFieldCols.ThemeDataFieldName) = "adr.plz"
         Theme.Queries = New ArrayList From {New TORTERIOQuery("kd", "SELECT '99999' AS plz"), Adr}
-        doc.Themes.Add(Theme, Theme.ThemeName)
-        Dim line = doc.GraphDoc.AddPolyLine("Haus2", {New TORTERIOPoint(0, 0), New TORTERIOPoint(3, 0)})
-        Node.GElement = line
-        line.AttachedObjects = Node
-        Node.ThemeStr = Theme.ThemeName
-        Node.ThemeFieldValColl("Nr") = "2"
+        Node = AddNode(doc, "Haus2", "Adresse", values:={"Nr=2"})
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

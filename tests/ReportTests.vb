@@ -1,7 +1,5 @@
 Imports System.IO
 Imports System.Linq
-Imports TORTERIO.TORTERIOGeometrics
-Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
 Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>The Excel 2003 XML workbook fill (XLMLDocument) and the Word 2003 XML report per object (XMLReport).</summary>
@@ -17,36 +15,13 @@ Public Class ReportTests
         Directory.Delete(Dir, True)
     End Sub
 
-    ''' <summary>A new current drawing with theme "Pump" (fields Name, Flow, Note) and layer TORTERIO.</summary>
-    Private Shared Function NewDrawing() As XMLDoc
-        Dim d As New XMLDoc
-        XMLDoc.MainXMLDoc = d
-        XMLDoc.CurrentXMLDoc = d
-        Dim t As New TORTERIOTheme("Pump")
-        For Each f As String In {"Name", "Flow", "Note"}
-            Dim r As DataRow = t.FieldTable.NewRow
-            r(TORTERIOTheme.ThemeFieldCols.Name) = f
-            r(TORTERIOTheme.ThemeFieldCols.TypeInt) = TORTERIOTheme.ThemeFieldDataTyp.VarChar
-            t.AddField(r)
-        Next
-        d.Themes.Add(t, t.ThemeName)
-        d.Themes.Add(New TORTERIOTheme("Valve"), "Valve")
+    ''' <summary>A new main drawing with themes "Pump" (fields Name, Flow, Note) and "Valve", and layer TORTERIO.</summary>
+    Private Shared Function PumpDrawing() As XMLDoc
+        Dim d As XMLDoc = UseDoc()
+        NewTheme(d, "Pump", "Name", "Flow", "Note")
+        NewTheme(d, "Valve")
         d.GraphDoc.LayerManager.AddLayer("TORTERIO")
         Return d
-    End Function
-
-    ''' <summary>A polyline on layer TORTERIO carrying a node of the theme with the values "field=value".</summary>
-    Private Shared Function AddNode(d As XMLDoc, name As String, theme As String, ParamArray vals() As String) As ISHGPolyLine
-        Dim g As ISHGPolyLine = d.GraphDoc.AddPolyLine(name, {New TORTERIOPoint(0, 0), New TORTERIOPoint(1, 1)})
-        g.LayerName = "TORTERIO"
-        Dim n As New TORTERIOGraphNode
-        n.ThemeStr = theme
-        For Each v As String In vals
-            n.ThemeFieldValColl(v.Split("="c)(0)) = v.Split("="c)(1)
-        Next
-        g.AttachedObjects = n
-        n.GElement = g
-        Return g
     End Function
 
     Private Function WriteFile(name As String, text As String) As String
@@ -78,10 +53,10 @@ Public Class ReportTests
     End Function
 
     <Fact> Public Sub FillXMLWithNodesRepeatsTheTemplateRowsPerNode()
-        Dim d As XMLDoc = NewDrawing()
-        AddNode(d, "g1", "Pump", "Name=P1", "Flow=10", "Note=n1")
-        AddNode(d, "g2", "Valve")
-        AddNode(d, "g3", "Pump", "Name=P2", "Flow=20", "Note=n2")
+        Dim d As XMLDoc = PumpDrawing()
+        AddNode(d, "g1", "Pump", "TORTERIO", {"Name=P1", "Flow=10", "Note=n1"})
+        AddNode(d, "g2", "Valve", "TORTERIO")
+        AddNode(d, "g3", "Pump", "TORTERIO", {"Name=P2", "Flow=20", "Note=n2"})
         Dim src As String = WriteFile("t.xml", String.Format(Wb, 7, Row("Pumps") & Row("Name", "Flow") & Row("=START") & Row("=Name", "=Flow") & _
                                       Row("@2:=Note") & Row("=END") & Row("Total", "", "x")))
         Dim x As New XLMLDocument(src)
@@ -143,12 +118,12 @@ Public Class ReportTests
     End Function
 
     <Fact> Public Sub BuildReportWritesOneFilePerObjectNamedByField()
-        Dim d As XMLDoc = NewDrawing()
-        AddNode(d, "g1", "Pump", "Name=P1", "Flow=10")
-        AddNode(d, "g2", "Valve")
-        AddNode(d, "g3", "Pump", "Name=P2", "Flow=20")
-        AddNode(d, "g4", "Pump", "Flow=30")
-        AddNode(d, "g5", "Pump", "Flow=40")
+        Dim d As XMLDoc = PumpDrawing()
+        AddNode(d, "g1", "Pump", "TORTERIO", {"Name=P1", "Flow=10"})
+        AddNode(d, "g2", "Valve", "TORTERIO")
+        AddNode(d, "g3", "Pump", "TORTERIO", {"Name=P2", "Flow=20"})
+        AddNode(d, "g4", "Pump", "TORTERIO", {"Flow=30"})
+        AddNode(d, "g5", "Pump", "TORTERIO", {"Flow=40"})
         Assert.Equal("P1_Report.xml=P1|Flow: |10|OTHER P2_Report.xml=P2|Flow: |20|OTHER kein_Feldwert_1_Report.xml=|Flow: |40|OTHER kein_Feldwert_Report.xml=|Flow: |30|OTHER",
                      Report("a", XMLReport.ReportObjects.CurrentXMLDoc, "Pump", True, 0, True))
         ' The time stamp prefix (TFShowTime False) is part of the name checked for a free one.
@@ -157,15 +132,15 @@ Public Class ReportTests
     End Sub
 
     <Fact> Public Sub BuildReportTakesTheSelectionOrAllDrawingsOfTheProject()
-        Dim d As XMLDoc = NewDrawing()
-        AddNode(d, "g1", "Pump", "Name=P1", "Flow=10").Selected = True
-        AddNode(d, "g2", "Valve").Selected = True
-        AddNode(d, "g3", "Pump", "Name=P2", "Flow=20")
+        Dim d As XMLDoc = PumpDrawing()
+        AddNode(d, "g1", "Pump", "TORTERIO", {"Name=P1", "Flow=10"}).GElement.Selected = True
+        AddNode(d, "g2", "Valve", "TORTERIO").GElement.Selected = True
+        AddNode(d, "g3", "Pump", "TORTERIO", {"Name=P2", "Flow=20"})
         Assert.Equal("T_Pump_Report_0001.xml=P1|Flow: |10|OTHER", Report("s", XMLReport.ReportObjects.Selected, "Pump", False, 0, True))
 
         Dim b As New XMLDoc
         b.GraphDoc.LayerManager.AddLayer("TORTERIO")
-        AddNode(b, "h1", "Pump", "Name=P3", "Flow=30")
+        AddNode(b, "h1", "Pump", "TORTERIO", {"Name=P3", "Flow=30"})
         Directory.CreateDirectory(Path.Combine(Dir, "sub"))
         For Each f As String In {"a.dwf", "sub/b.dwf"}
             WriteFile(f, "")

@@ -45,8 +45,7 @@ Public Class ThematicsTests
         Dim file As String = Path.Combine(NewFolder(), "plan.xml")
         doc.Save(file, True)
         Dim loaded As XMLDoc = XMLDoc.LoadFromXML(file, False, True)
-        XMLDoc.MainXMLDoc = loaded
-        XMLDoc.CurrentXMLDoc = loaded
+        UseDoc(loaded)
         CType(loaded.Themes("Raum"), TORTERIOTheme).UpdateThematics()
         Assert.Equal({"BR1", "GrossR1", "KleinW1"}, CType(loaded.GraphDoc.GraphObjects, ArrayList).Cast(Of ISHGBase).Select(Function(g) g.Name).Where(Function(g) g.Length > 2).OrderBy(Function(g) g).ToArray)
     End Sub

@@ -1,37 +1,19 @@
 Imports System.ComponentModel
-Imports System.Drawing.Design
-Imports TORTERIO.TORTERIOGeometrics
 Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>A theme's user-defined functions compute its calculated fields (Berechnungsfeld) in a node's property grid.</summary>
 Public Class UserFunctionTests
     Private ReadOnly Theme As TORTERIOTheme
-    Private ReadOnly Node As New TORTERIOGraphNode()
+    Private ReadOnly Node As TORTERIOGraphNode
 
     ''' <summary>A document with theme "Raum" (Laenge, Breite, calculated field Flaeche) and one polyline with its node, Laenge 3 and Breite 4.</summary>
     Public Sub New()
-        Dim doc As New XMLDoc()
-        XMLDoc.MainXMLDoc = doc
-        XMLDoc.CurrentXMLDoc = doc
-        TORTERIOTheme.CurrentCategory = "keine" ' the host's category choice: all fields
-        Theme = New TORTERIOTheme("Raum")
-        For Each f As String() In {({"Laenge", "Zahl", ""}), ({"Breite", "Zahl", ""}), ({"Flaeche", "Berechnungsfeld", "Mal(Laenge,Breite)"})}
-            Dim row As DataRow = Theme.FieldTable.NewRow
-            row(TORTERIOTheme.ThemeFieldCols.Name) = f(0)
-            row(TORTERIOTheme.ThemeFieldCols.Type) = f(1)
-            row(TORTERIOTheme.ThemeFieldCols.TypeInt) = f(1)
-            row(TORTERIOTheme.ThemeFieldCols.FieldMultiply) = 1
-            row(TORTERIOTheme.ThemeFieldCols.StdValue) = f(2)
-            Theme.AddField(row)
-        Next
-        doc.AddTheme(Theme)
-        doc.Themes.Add(Theme, Theme.ThemeName) ' AddTheme is left unimplemented in XMLDoc
-        Dim line = doc.GraphDoc.AddPolyLine("Raum1", {New TORTERIOPoint(0, 0), New TORTERIOPoint(3, 0), New TORTERIOPoint(3, 4)})
-        Node.GElement = line
-        line.AttachedObjects = Node
-        Node.ThemeStr = Theme.ThemeName
-        Node.ThemeFieldValColl("Laenge") = "3"
-        Node.ThemeFieldValColl("Breite") = "4"
+        Dim doc As XMLDoc = UseDoc()
+        Theme = NewTheme(doc, "Raum")
+        AddField(Theme, "Laenge", "Zahl")
+        AddField(Theme, "Breite", "Zahl")
+        AddField(Theme, "Flaeche", "Berechnungsfeld", "Mal(Laenge,Breite)")
+        Node = AddNode(doc, "Raum1", "Raum", values:={"Laenge=3", "Breite=4"})
     End Sub
 
     ''' <summary>The calculated field as the property grid reads it from the node's descriptor.</summary>
@@ -62,10 +44,7 @@ Public Class UserFunctionTests
     End Sub
 
     <Fact> Public Sub FunctionsReadNodeAndProject()
-        XMLProject.AddProjectGroup("Gruppe")
-        XMLProject.ActiveProjectGroup = "Gruppe"
-        XMLProject.AddProject("Projekt7")
-        CType(XMLProject.XMLProjects("Projekt7"), XMLProject).Active = True
+        ActiveProject("Gruppe", "Projekt7")
         Theme.FieldTable.Rows(2)(TORTERIOTheme.ThemeFieldCols.StdValue) = "Info()"
         Theme.UserDefinedFunctions = "Function Info()" & vbLf & "Return PROJECT.Name & "":"" & NODE.ThemeStr & "":"" & NODE.ThemeFieldValColl(""Laenge"") & "":"" & GBASE.Name" & vbLf & "End Function"
         Assert.Equal("Projekt7:Raum:3:Raum1", Calculated())

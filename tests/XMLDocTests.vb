@@ -7,8 +7,6 @@ Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>Drawing data files: XMLDoc.Save in its four formats, LoadFromXML with imports and viewports, SyncNodes.</summary>
 Public Class XMLDocTests
-    Private Shared ReadOnly Fields As String() = {"Nutzung", "Flaeche"}
-
     ''' <summary>A new empty folder for data files.</summary>
     Friend Shared Function NewFolder() As String
         Dim d As String = Path.Combine(Path.GetTempPath(), "xmldoc_" & Guid.NewGuid.ToString("N"))
@@ -16,45 +14,15 @@ Public Class XMLDocTests
         Return d
     End Function
 
-    ''' <summary>A theme with text fields, built as the field editor does.</summary>
-    Friend Shared Function NewTheme(name As String, ParamArray fields As String()) As TORTERIOTheme
-        Dim t As New TORTERIOTheme(name)
-        For Each f As String In fields
-            Dim r As DataRow = t.FieldTable.NewRow
-            r(TORTERIOTheme.ThemeFieldCols.Name) = f
-            r(TORTERIOTheme.ThemeFieldCols.Type) = TORTERIOTheme.ThemeFieldDataTyp.VarChar
-            r(TORTERIOTheme.ThemeFieldCols.TypeInt) = TORTERIOTheme.ThemeFieldDataTyp.VarChar
-            t.AddField(r)
-        Next
-        t.UpdateThemeDataTable()
-        Return t
-    End Function
-
-    ''' <summary>A polyline on the layer carrying a graph node of the theme with the given field values.</summary>
-    Friend Shared Function AddNode(doc As XMLDoc, name As String, layer As String, theme As String, ParamArray values As String()) As TORTERIOGraphNode
-        Dim pl As ISHGPolyLine = doc.GraphDoc.AddPolyLine(name, {New TORTERIOPoint(1, 2), New TORTERIOPoint(5, 2), New TORTERIOPoint(5, 6)})
-        pl.LayerName = layer
-        Dim node As New TORTERIOGraphNode With {.GElement = pl}
-        pl.AttachedObjects = node
-        node.ThemeStr = theme
-        For i As Integer = 0 To values.Length - 1
-            node.ThemeFieldValColl(Fields(i)) = values(i)
-        Next
-        Return node
-    End Function
-
     ''' <summary>The main document: layers TORTERIO > Bau > Raeume, theme "Raum" and two objects.</summary>
     Friend Shared Function NewDoc() As XMLDoc
-        Dim doc As New XMLDoc
-        XMLDoc.MainXMLDoc = doc
-        XMLDoc.CurrentXMLDoc = doc
+        Dim doc As XMLDoc = UseDoc()
         doc.GraphDoc.LayerManager.AddLayer("TORTERIO").SystemLayer = True
         doc.GraphDoc.LayerManager.AddLayer("Bau", "TORTERIO")
         doc.GraphDoc.LayerManager.AddLayer("Raeume", "Bau").Color = Color.Red
-        Dim theme As TORTERIOTheme = NewTheme("Raum", Fields)
-        doc.Themes.Add(theme, theme.ThemeName)
-        AddNode(doc, "R1", "Raeume", "Raum", "Buero", "12")
-        AddNode(doc, "W1", "Bau", "Raum", "Flur")
+        NewTheme(doc, "Raum", "Nutzung", "Flaeche").UpdateThemeDataTable()
+        AddNode(doc, "R1", "Raum", "Raeume", {"Nutzung=Buero", "Flaeche=12"})
+        AddNode(doc, "W1", "Raum", "Bau", {"Nutzung=Flur"})
         Return doc
     End Function
 
@@ -104,7 +72,7 @@ Public Class XMLDocTests
         Dim imp As New XMLDoc With {.ToImport = True}
         imp.GraphDoc.LayerManager.AddLayer("TORTERIO")
         imp.GraphDoc.LayerManager.AddLayer("Raeume", "TORTERIO")
-        imp.Themes.Add(NewTheme("Raum", "Nutzung", "Farbe"), "Raum")
+        NewTheme(imp, "Raum", "Nutzung", "Farbe").UpdateThemeDataTable()
         Dim pl As ISHGPolyLine = imp.GraphDoc.AddPolyLine("W1", {New TORTERIOPoint(0, 0), New TORTERIOPoint(1, 1)})
         pl.LayerName = "Raeume"
         pl.AttachedObjects = New TORTERIOGraphNode With {.ImportedTheme = "Raum", .ImportedValues = New Specialized.NameValueCollection From {{"NUTZUNG", "Lager"}}}
