@@ -54,11 +54,7 @@ Public Class DataCollectionTests
     <Fact> Public Sub StartAsyncCollectionSyncsInTheBackground()
         Dim main As XMLDoc = TwoDrawings()
         Assert.True(XMLDataCollector.StartAsyncCollection(main, True, True))
-        Dim t As Date = Now
-        Do While XMLDataCollector.IsBusy AndAlso (Now - t).TotalSeconds < 30
-            Application.DoEvents()
-            Threading.Thread.Sleep(50)
-        Loop
+        Pump(Function() Not XMLDataCollector.IsBusy)
         Assert.False(XMLDataCollector.IsBusy)
         Assert.True(File.Exists(Path.Combine(Root, "sub/Haus.xml.gzip")))
     End Sub

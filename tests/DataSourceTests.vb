@@ -8,11 +8,10 @@ Imports TORTERIO.XMLStructure.XMLDocument
 ''' <summary>One SQL Server stand-in for the class: table Kunden (Anna in Bonn, Bert in Koeln), view KundenBonn, procedures KundeVon and Buche.</summary>
 Public Class StandInFixture
     Implements IDisposable
-    Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "ds_" & Guid.NewGuid.ToString("N"))
+    Public ReadOnly Dir As String = NewFolder()
     Public ReadOnly Srv As SqlServerStandIn.Server
 
     Public Sub New()
-        Directory.CreateDirectory(Dir)
         Srv = New SqlServerStandIn.Server(0, Path.Combine(Dir, "a.db"), "sa", "pw")
         Srv.Start()
         Dim ds As TORTERIOSqlServerDS = NewSource("Setup")
@@ -227,7 +226,7 @@ Public Class DataSourceTests
                             Dim g = Find(Of DataGridView)(f, "dgFields")
                             Dim row = g.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells(TORTERIOTheme.ThemeFieldCols.Name).Value) = field)
                             Dim e As New DataGridViewCellMouseEventArgs(g.Columns(TORTERIOTheme.ThemeFieldCols.DataSource).Index, row.Index, 0, 0, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
-                            GetType(DataGridView).GetMethod("OnCellMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(g, {e})
+                            Raise(g, "OnCellMouseClick", e)
                         End Sub
         Dim msgs = Drive(Sub(h) Edit(theme, "Felder", h),
                          Sub(f)
@@ -248,11 +247,8 @@ Public Class DataSourceTests
                              Dim tabs = Find(Of TabControl)(f, "tabMain")
                              tabs.SelectedTab = tabs.TabPages("tpQuery")
                              Find(Of TextBox)(f, "txtQuery").Text = "SELECT ort FROM Kunden WHERE name = '<Name>'"
-                             Dim grid = Find(Of PropertyGrid)(f, "prgDSConfig"), limit = Now.AddSeconds(10)
-                             Do Until TypeDescriptor.GetProperties(grid.SelectedObject)("<Name>") IsNot Nothing OrElse Now > limit
-                                 Application.DoEvents()
-                                 Threading.Thread.Sleep(50)
-                             Loop
+                             Dim grid = Find(Of PropertyGrid)(f, "prgDSConfig")
+                             Pump(Function() TypeDescriptor.GetProperties(grid.SelectedObject)("<Name>") IsNot Nothing)
                              Dim props = TypeDescriptor.GetProperties(grid.SelectedObject)
                              props("Datenquelle").SetValue(grid.SelectedObject, "Main")
                              props("<Name>").SetValue(grid.SelectedObject, "Bert")

@@ -1,8 +1,5 @@
 Imports System.Drawing
 Imports System.IO
-Imports System.Linq
-Imports System.Reflection
-Imports TORTERIO.XMLStructure
 Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>The library's dialogs, opened from a PropertyGrid as the host program shows them.</summary>
@@ -66,10 +63,7 @@ Public Class DialogTests
         Edit(theme, "Felder", Sub(f)
                                           For Each n As String In {"BEZEICHNUNG", "Neu"}
                                               Find(Of TextBox)(f, "txtFieldName").Text = n
-                                              WithDialogs(Sub() Find(Of Button)(f, "cmdNewField").PerformClick(), Sub(m)
-                                                                                                                      said.Add(m.Text)
-                                                                                                                      Accept(m)
-                                                                                                                  End Sub)
+                                              WithDialogs(Sub() Find(Of Button)(f, "cmdNewField").PerformClick(), Noted(said))
                                           Next
                                           Find(Of Button)(f, "cmdCancel").PerformClick()
                                       End Sub)
@@ -162,11 +156,6 @@ Public Class DialogTests
         dg.BeginEdit(True)
         dg.EditingControl.Text = value
         dg.CurrentCell = dg.Rows(If(row = 0, 1, 0)).Cells(col)
-    End Sub
-
-    ''' <summary>Raises a control's event that only user input triggers, through its protected On... method.</summary>
-    Private Shared Sub Raise(c As Control, method As String, e As EventArgs)
-        c.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {e})
     End Sub
 
     ''' <summary>Answers Mono's save dialog with a file name.</summary>

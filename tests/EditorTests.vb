@@ -1,22 +1,20 @@
 Imports System.ComponentModel
 Imports System.Drawing.Design
 Imports System.IO
-Imports System.Linq
 Imports TORTERIO.UIEditors
 Imports TORTERIO.XMLStructure.XMLDocument
 Imports Typ = TORTERIO.XMLStructure.TORTERIOTheme.ThemeFieldDataTyp
 
 ''' <summary>Paths, long texts, choices and flags edited in a PropertyGrid through the editors and converters the library names.</summary>
 Public Class EditorTests : Implements IDisposable
-    Private ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "ed" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly Dir As String = NewFolder()
     Private ReadOnly Plan As String = Path.Combine(Dir, "Plaene", "haupt.dwf")
 
     Public Sub New()
         ' Mono's file dialog starts at the desktop folder and refuses to work while that folder is missing.
         Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory))
-        Directory.CreateDirectory(Path.GetDirectoryName(Plan))
-        File.WriteAllText(Plan, "")
-        File.WriteAllText(Path.Combine(Dir, "Plaene", "liste.txt"), "")
+        NewFile(Plan)
+        NewFile(Path.Combine(Dir, "Plaene", "liste.txt"))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -47,10 +47,7 @@ Public Class FileLinkTests
         Dim link As TORTERIOFileLink = NewLink("tools/open.sh", "#!/bin/sh" & vbLf & "echo ok > '" & marker & "'" & vbLf)
         Process.Start("chmod", "+x """ & Path.Combine(Root, "tools/open.sh") & """").WaitForExit()
         link.OpenLink()
-        Dim t As Date = Now
-        Do Until File.Exists(marker) OrElse (Now - t).TotalSeconds > 10
-            Threading.Thread.Sleep(50)
-        Loop
+        Pump(Function() File.Exists(marker))
         Assert.True(File.Exists(marker))
 
         ' A link to a missing file starts nothing.

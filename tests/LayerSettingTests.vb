@@ -48,14 +48,6 @@ Public Class LayerSettingTests
         Pump(Function() s.Status <> before)
     End Sub
 
-    Private Shared Sub Pump(done As Func(Of Boolean))
-        Dim sw = Diagnostics.Stopwatch.StartNew()
-        Do Until done() OrElse sw.ElapsedMilliseconds > 5000
-            Application.DoEvents()
-            Thread.Sleep(10)
-        Loop
-    End Sub
-
     Private Function NewSetting(name As String, status As LayerSettingStatusEnum, ParamArray dwf As String()) As LayerSetting
         Dim s = LayerSettingsManager.AddGetSetting(name)
         s.Status = status

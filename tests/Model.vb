@@ -67,9 +67,23 @@ Public Module Model
         Return p
     End Function
 
+    ''' <summary>A new empty folder below the temp folder.</summary>
+    Public Function NewFolder() As String
+        Dim d As String = Path.Combine(Path.GetTempPath(), "t_" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(d)
+        Return d
+    End Function
+
+    ''' <summary>The file at path (its folders made as needed) with the given text; its path.</summary>
+    Public Function NewFile(path As String, Optional text As String = "") As String
+        Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
+        File.WriteAllText(path, text)
+        Return path
+    End Function
+
     ''' <summary>A new active project in a temp Root with its root drawing Plan as the main drawing, holding the theme Raum (fields Nr, Art).</summary>
     Public Function NewProject() As XMLDoc
-        Root = Path.Combine(Path.GetTempPath(), "i12_" & Guid.NewGuid.ToString("N"))
+        Root = NewFolder()
         ActiveProject("Tests", Root, (Root & "/Plan.dwf").Replace("/", "\"))
         Dim doc As XMLDoc = UseDoc(NewDrawing("Plan"))
         NewTheme(doc, "Raum", "Nr", "Art")
@@ -78,19 +92,14 @@ Public Module Model
 
     ''' <summary>A drawing file name.dwf (name may hold a subfolder) in the project root and its empty data document with layer TORTERIO.</summary>
     Public Function NewDrawing(name As String) As XMLDoc
-        Dim dwf As String = Path.Combine(Root, name & ".dwf")
-        Directory.CreateDirectory(Path.GetDirectoryName(dwf))
-        File.WriteAllText(dwf, "")
-        Dim d As New XMLDoc With {.XMLPath = Path.ChangeExtension(dwf, ".xml")}
+        Dim d As New XMLDoc With {.XMLPath = Path.ChangeExtension(NewFile(Path.Combine(Root, name & ".dwf")), ".xml")}
         d.GraphDoc.LayerManager.AddLayer("TORTERIO")
         Return d
     End Function
 
     ''' <summary>A file link to a new file rel (below the project root) with the given text.</summary>
     Public Function NewLink(rel As String, Optional text As String = "") As TORTERIOFileLink
-        Dim f As String = Path.Combine(Root, rel)
-        Directory.CreateDirectory(Path.GetDirectoryName(f))
-        File.WriteAllText(f, text)
+        Dim f As String = NewFile(Path.Combine(Root, rel), text)
         Return New TORTERIOFileLink With {.Name = Path.GetFileName(f), .Link = f.Replace("/", "\")}
     End Function
 End Module

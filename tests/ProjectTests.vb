@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Linq
 
 ''' <summary>Projects and project groups (XMLProject) as a host program manages, saves and loads them.</summary>
 Public Class ProjectTests : Implements IDisposable
@@ -72,11 +71,7 @@ Public Class ProjectTests : Implements IDisposable
                         Prj("Halle").Name = "Turm"
                         Grp("Nord").GroupName = "1Nord"
                         Grp("Nord").GroupName = "Nord Ost"
-                    End Sub,
-                    Sub(f)
-                        shown.Add(f.Text)
-                        Accept(f)
-                    End Sub)
+                    End Sub, Noted(shown))
         Assert.Equal({"Projektverwaltung...", "Namensprüfung...", "Namensprüfung..."}, shown)
         Assert.Equal("Halle", Prj("Halle").Name)
         Assert.Equal("Nord", Prj("Halle").GroupName)

@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.IO
-Imports System.Linq
 Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>A theme's queries against the SQL Server stand-in: kept in FQueryEditor, run for a node, written back from its grid.</summary>
@@ -56,7 +55,7 @@ Public Class QueryTests
     ''' <summary>Ends a label edit of the selected first item as the list view does: AfterLabelEdit, then the new text unless cancelled.</summary>
     Private Shared Sub Rename(lst As ListView, label As String)
         Dim e As New LabelEditEventArgs(0, label)
-        WithDialogs(Sub() GetType(ListView).GetMethod("OnAfterLabelEdit", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lst, {e}), AddressOf Accept)
+        WithDialogs(Sub() Raise(lst, "OnAfterLabelEdit", e), AddressOf Accept)
         If Not e.CancelEdit Then lst.Items(0).Text = label
     End Sub
 

@@ -1,15 +1,10 @@
 Imports System.IO
-Imports System.Linq
 Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>The Excel 2003 XML workbook fill (XLMLDocument) and the Word 2003 XML report per object (XMLReport).</summary>
 Public Class ReportTests
     Implements IDisposable
-    Private ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "rep" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(Dir)
-    End Sub
+    Private ReadOnly Dir As String = NewFolder()
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.Delete(Dir, True)
@@ -22,12 +17,6 @@ Public Class ReportTests
         NewTheme(d, "Valve")
         d.GraphDoc.LayerManager.AddLayer("TORTERIO")
         Return d
-    End Function
-
-    Private Function WriteFile(name As String, text As String) As String
-        Dim p As String = Path.Combine(Dir, name)
-        File.WriteAllText(p, text)
-        Return p
     End Function
 
     Private Const Wb As String = "<?xml version=""1.0""?><Workbook xmlns=""urn:schemas-microsoft-com:office:spreadsheet"" xmlns:ss=""urn:schemas-microsoft-com:office:spreadsheet""><Worksheet ss:Name=""Tabelle1""><Table ss:ExpandedColumnCount=""3"" ss:ExpandedRowCount=""{0}"">{1}</Table></Worksheet></Workbook>"
@@ -57,7 +46,7 @@ Public Class ReportTests
         AddNode(d, "g1", "Pump", "TORTERIO", {"Name=P1", "Flow=10", "Note=n1"})
         AddNode(d, "g2", "Valve", "TORTERIO")
         AddNode(d, "g3", "Pump", "TORTERIO", {"Name=P2", "Flow=20", "Note=n2"})
-        Dim src As String = WriteFile("t.xml", String.Format(Wb, 7, Row("Pumps") & Row("Name", "Flow") & Row("=START") & Row("=Name", "=Flow") & _
+        Dim src As String = NewFile(Path.Combine(Dir, "t.xml"), String.Format(Wb, 7, Row("Pumps") & Row("Name", "Flow") & Row("=START") & Row("=Name", "=Flow") & _
                                       Row("@2:=Note") & Row("=END") & Row("Total", "", "x")))
         Dim x As New XLMLDocument(src)
         x.FillXML(XMLReport.GetNodes4Report(XMLReport.ReportObjects.CurrentXMLDoc, "Pump"))
@@ -69,7 +58,7 @@ Public Class ReportTests
     End Sub
 
     <Fact> Public Sub FillXMLWithDataLandsFromTheNamedCellOn()
-        Dim src As String = WriteFile("d.xml", String.Format(Wb, 6, Row("Orders") & Row("T=__T") & Row("") & Row("") & Row("") & Row("U=UndefImport")))
+        Dim src As String = NewFile(Path.Combine(Dir, "d.xml"), String.Format(Wb, 6, Row("Orders") & Row("T=__T") & Row("") & Row("") & Row("") & Row("U=UndefImport")))
         Dim ds As New DataSet
         ds.Tables.Add("U").Columns.Add("A")
         ds.Tables("U").Rows.Add("u1")
@@ -103,12 +92,9 @@ Public Class ReportTests
     ''' <summary>Runs BuildReport into the folder outName (answering any message box) and lists "file=texts" sorted, the run's time stamp shown as T.</summary>
     Private Function Report(outName As String, objs As XMLReport.ReportObjects, theme As String, tf As Boolean, align As Integer, showTime As Boolean) As String
         Dim msgs As New List(Of String)
-        WriteFile("Report.xml", Wml)
+        NewFile(Path.Combine(Dir, "Report.xml"), Wml)
         WithDialogs(Sub() XMLReport.BuildReport(Dir & "\Report.xml", Dir & "\" & outName, objs, theme, tf, "_", align, "Name", showTime),
-                    Sub(f)
-                        msgs.Add(f.Text)
-                        Accept(f)
-                    End Sub)
+                    Noted(msgs))
         Assert.Empty(msgs)
         Return String.Join(" ", Directory.GetFiles(Path.Combine(Dir, outName)).OrderBy(Function(f) f, StringComparer.Ordinal).Select(Function(f)
             Dim x As New Xml.XmlDocument
@@ -141,17 +127,12 @@ Public Class ReportTests
         Dim b As New XMLDoc
         b.GraphDoc.LayerManager.AddLayer("TORTERIO")
         AddNode(b, "h1", "Pump", "TORTERIO", {"Name=P3", "Flow=30"})
-        Directory.CreateDirectory(Path.Combine(Dir, "sub"))
         For Each f As String In {"a.dwf", "sub/b.dwf"}
-            WriteFile(f, "")
+            NewFile(Path.Combine(Dir, f))
         Next
         Assert.True(d.Save(Path.Combine(Dir, "a.xml"), True))
         Assert.True(b.Save(Path.Combine(Dir, "sub", "b.xml"), True))
-        XMLProject.XMLProjects = New TORTERIO.TORTERIOCollections.TORTERIOHashArrayList
-        Dim p As New XMLProject("P")
-        XMLProject.XMLProjects.Add(p, "P")
-        p.RootDWF = Dir & "\a.dwf"
-        p.Active = True
+        ActiveProject("Berichte", "P", Dir & "\a.dwf")
         Assert.Equal("T_Pump_Report_0001.xml=P1|Flow: |10|OTHER T_Pump_Report_0002.xml=P2|Flow: |20|OTHER T_Pump_Report_0003.xml=P3|Flow: |30|OTHER",
                      Report("all", XMLReport.ReportObjects.AllObjects, "Pump", False, 0, True))
     End Sub

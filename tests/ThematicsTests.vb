@@ -1,6 +1,5 @@
 Imports System.IO
 Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
-Imports TORTERIO.XMLStructure
 Imports TORTERIO.XMLStructure.XMLDocument
 Imports TORTERIO.XMLStructure.Tests.XMLDocTests
 

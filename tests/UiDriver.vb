@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.ComponentModel.Design
 Imports System.Drawing.Design
-Imports System.Linq
+Imports System.Reflection
 Imports System.Windows.Forms.Design
 
 ''' <summary>Answers the modal dialogs (forms, MsgBox) that the library opens while a test runs, and drives a PropertyGrid as a user does.</summary>
@@ -35,6 +35,28 @@ Public Module UiDriver
     ''' <summary>Closes a MsgBox or any other dialog with its accept (OK/Yes) button.</summary>
     Public Sub Accept(f As Form)
         If f.AcceptButton IsNot Nothing Then f.AcceptButton.PerformClick() Else f.DialogResult = DialogResult.OK
+    End Sub
+
+    ''' <summary>A handler that notes each dialog's text (a MsgBox's title) in texts and accepts it.</summary>
+    Public Function Noted(texts As List(Of String)) As Action(Of Form)
+        Return Sub(f)
+                   texts.Add(f.Text)
+                   Accept(f)
+               End Sub
+    End Function
+
+    ''' <summary>Raises a control's event that only user input triggers, through its protected On... method.</summary>
+    Public Sub Raise(c As Control, method As String, e As EventArgs)
+        c.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {e})
+    End Sub
+
+    ''' <summary>Pumps messages until done says so, for 30 seconds at most.</summary>
+    Public Sub Pump(done As Func(Of Boolean))
+        Dim sw = Diagnostics.Stopwatch.StartNew()
+        Do Until done() OrElse sw.ElapsedMilliseconds > 30000
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        Loop
     End Sub
 
     ''' <summary>Every control inside c, at any depth.</summary>

@@ -2,18 +2,10 @@ Imports System.Drawing
 Imports System.IO
 Imports TORTERIO.TORTERIOGeometrics
 Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
-Imports TORTERIO.XMLStructure
 Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>Drawing data files: XMLDoc.Save in its four formats, LoadFromXML with imports and viewports, SyncNodes.</summary>
 Public Class XMLDocTests
-    ''' <summary>A new empty folder for data files.</summary>
-    Friend Shared Function NewFolder() As String
-        Dim d As String = Path.Combine(Path.GetTempPath(), "xmldoc_" & Guid.NewGuid.ToString("N"))
-        Directory.CreateDirectory(d)
-        Return d
-    End Function
-
     ''' <summary>The main document: layers TORTERIO > Bau > Raeume, theme "Raum" and two objects.</summary>
     Friend Shared Function NewDoc() As XMLDoc
         Dim doc As XMLDoc = UseDoc()
