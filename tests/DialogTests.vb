@@ -26,25 +26,25 @@ Public Class DialogTests
         Dim csv As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".csv")
         Dim changes As String() = Nothing
         Edit(theme, "Felder", Sub(f)
-                                          Dim dg = Find(Of DataGridView)(f, "dgFields")
-                                          Find(Of Button)(f, "cmdShowAEList").PerformClick()
-                                          For Each t As String In {"Zahl", "Kommazahl", "Zeichenfolge"}
-                                              Find(Of ComboBox)(f, "cmbFieldType").SelectedItem = t
-                                              Find(Of TextBox)(f, "txtFieldName").Text = t & "Feld"
-                                              Find(Of Button)(f, "cmdNewField").PerformClick()
-                                          Next
-                                          EditCell(dg, 2, "FieldName", "Breite")
-                                          dg.CurrentCell = dg.Rows(0).Cells("FieldName")
-                                          WithDialogs(Sub() Find(Of Button)(f, "cmdDelete").PerformClick(), AddressOf Accept)
-                                          dg.CurrentCell = dg.Rows(2).Cells("FieldName")
-                                          Find(Of Button)(f, "cmdUp").PerformClick()
-                                          dg.CurrentCell = dg.Rows(0).Cells("FieldName")
-                                          Find(Of Button)(f, "cmdDown").PerformClick()
-                                          WithDialogs(Sub() Find(Of Button)(f, "cmdExportFields").PerformClick(), Sub(d) SaveAs(d, csv))
-                                          Dim ae = Application.OpenForms.OfType(Of FAEList).Last()
-                                          changes = Find(Of ListView)(ae, "lstAEList").Items.Cast(Of ListViewItem).Select(Function(i) i.Text & " " & i.SubItems(2).Text).ToArray()
-                                          Find(Of Button)(f, "cmdOK").PerformClick()
-                                      End Sub)
+                                  Dim dg = Find(Of DataGridView)(f, "dgFields")
+                                  Find(Of Button)(f, "cmdShowAEList").PerformClick()
+                                  For Each t As String In {"Zahl", "Kommazahl", "Zeichenfolge"}
+                                      Find(Of ComboBox)(f, "cmbFieldType").SelectedItem = t
+                                      Find(Of TextBox)(f, "txtFieldName").Text = t & "Feld"
+                                      Find(Of Button)(f, "cmdNewField").PerformClick()
+                                  Next
+                                  EditCell(dg, 2, "FieldName", "Breite")
+                                  dg.CurrentCell = dg.Rows(0).Cells("FieldName")
+                                  WithDialogs(Sub() Find(Of Button)(f, "cmdDelete").PerformClick(), AddressOf Accept)
+                                  dg.CurrentCell = dg.Rows(2).Cells("FieldName")
+                                  Find(Of Button)(f, "cmdUp").PerformClick()
+                                  dg.CurrentCell = dg.Rows(0).Cells("FieldName")
+                                  Find(Of Button)(f, "cmdDown").PerformClick()
+                                  WithDialogs(Sub() Find(Of Button)(f, "cmdExportFields").PerformClick(), Sub(d) SaveAs(d, csv))
+                                  Dim ae = Application.OpenForms.OfType(Of FAEList).Last()
+                                  changes = Find(Of ListView)(ae, "lstAEList").Items.Cast(Of ListViewItem).Select(Function(i) i.Text & " " & i.SubItems(2).Text).ToArray()
+                                  Find(Of Button)(f, "cmdOK").PerformClick()
+                              End Sub)
         Assert.Equal({"ZeichenfolgeFeld", "ZahlFeld", "Breite"}, theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) r("FieldName").ToString))
         Assert.Equal({"Zeichenfolge", "Zahl", "Kommazahl"}, theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) r("FieldTypeInt").ToString))
         Assert.Equal({"ZeichenfolgeFeld", "ZahlFeld", "Breite"}, theme.ThemeDataTable.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
@@ -61,12 +61,12 @@ Public Class DialogTests
         Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Bezeichnung")
         Dim said As New List(Of String)
         Edit(theme, "Felder", Sub(f)
-                                          For Each n As String In {"BEZEICHNUNG", "Neu"}
-                                              Find(Of TextBox)(f, "txtFieldName").Text = n
-                                              WithDialogs(Sub() Find(Of Button)(f, "cmdNewField").PerformClick(), Noted(said))
-                                          Next
-                                          Find(Of Button)(f, "cmdCancel").PerformClick()
-                                      End Sub)
+                                  For Each n As String In {"BEZEICHNUNG", "Neu"}
+                                      Find(Of TextBox)(f, "txtFieldName").Text = n
+                                      WithDialogs(Sub() Find(Of Button)(f, "cmdNewField").PerformClick(), Noted(said))
+                                  Next
+                                  Find(Of Button)(f, "cmdCancel").PerformClick()
+                              End Sub)
         Assert.Single(said)
         Assert.Equal({"Bezeichnung"}, theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) r("FieldName").ToString))
         Assert.Equal({"Bezeichnung"}, theme.ThemeDataTable.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
@@ -76,24 +76,24 @@ Public Class DialogTests
         Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Bezeichnung", "Breite", "Hoehe")
         Dim node As TORTERIOGraphNode = AddNode(XMLDoc.MainXMLDoc, "Raum1", theme.ThemeName)
         Edit(theme, "Kategorien", Sub(f)
-                                        Dim lst = Find(Of ListView)(f, "lstFields")
-                                        For i As Integer = 1 To 3
-                                            Find(Of Button)(f, "cmdAddCategory").PerformClick()
-                                        Next
-                                        Raise(lst, "OnAfterLabelEdit", New LabelEditEventArgs(0, "Allgemein"))
-                                        WithDialogs(Sub() Raise(lst, "OnAfterLabelEdit", New LabelEditEventArgs(2, "Allgemein")), AddressOf Accept)
-                                        Raise(lst, "OnAfterLabelEdit", New LabelEditEventArgs(2, "Masse"))
-                                        lst.Items(1).Selected = True
-                                        Find(Of Button)(f, "cmdDelCategory").PerformClick()
-                                        lst.SelectedItems.Clear()
-                                        lst.Items(1).Selected = True
-                                        Edit(Find(Of PropertyGrid)(f, "prgCategory"), "Zugewiesene Felder", Sub(d)
-                                                                                                                For Each n As String In {"Breite", "Hoehe"}
-                                                                                                                    Find(Of TreeView)(d, "trvFields").Nodes(n).Checked = True
-                                                                                                                Next
-                                                                                                            End Sub)
-                                        Find(Of Button)(f, "cmdOK").PerformClick()
-                                    End Sub)
+                                      Dim lst = Find(Of ListView)(f, "lstFields")
+                                      For i As Integer = 1 To 3
+                                          Find(Of Button)(f, "cmdAddCategory").PerformClick()
+                                      Next
+                                      Raise(lst, "OnAfterLabelEdit", New LabelEditEventArgs(0, "Allgemein"))
+                                      WithDialogs(Sub() Raise(lst, "OnAfterLabelEdit", New LabelEditEventArgs(2, "Allgemein")), AddressOf Accept)
+                                      Raise(lst, "OnAfterLabelEdit", New LabelEditEventArgs(2, "Masse"))
+                                      lst.Items(1).Selected = True
+                                      Find(Of Button)(f, "cmdDelCategory").PerformClick()
+                                      lst.SelectedItems.Clear()
+                                      lst.Items(1).Selected = True
+                                      Edit(Find(Of PropertyGrid)(f, "prgCategory"), "Zugewiesene Felder", Sub(d)
+                                                                                                              For Each n As String In {"Breite", "Hoehe"}
+                                                                                                                  Find(Of TreeView)(d, "trvFields").Nodes(n).Checked = True
+                                                                                                              Next
+                                                                                                          End Sub)
+                                      Find(Of Button)(f, "cmdOK").PerformClick()
+                                  End Sub)
         Assert.Equal({"Allgemein", "Masse"}, theme.Categories.Cast(Of TORTERIOCategory).Select(Function(c) c.Name))
         Try
             TORTERIOTheme.CurrentCategory = "Masse"
@@ -110,17 +110,17 @@ Public Class DialogTests
     <Fact> Public Sub ThematicsAreEditedWithTheirLayers()
         Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Nutzung")
         Edit(theme, "Thematiken", Sub(f)
-                                         Dim dg = Find(Of DataGridView)(f, "dgThematics")
-                                         For i As Integer = 1 To 3
-                                             Find(Of Button)(f, "cmdAddThematics").PerformClick()
-                                         Next
-                                         EditCell(dg, 0, "FieldName", "Buero")
-                                         Dim color As Integer = dg.Columns("FieldColor").Index
-                                         WithDialogs(Sub() Raise(dg, "OnCellMouseClick", New DataGridViewCellMouseEventArgs(color, 0, 1, 1, New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))), AddressOf PickRed)
-                                         dg.CurrentCell = dg.Rows(1).Cells("FieldName")
-                                         Find(Of Button)(f, "cmdDelThematics").PerformClick()
-                                         Find(Of Button)(f, "cmdOK").PerformClick()
-                                     End Sub)
+                                      Dim dg = Find(Of DataGridView)(f, "dgThematics")
+                                      For i As Integer = 1 To 3
+                                          Find(Of Button)(f, "cmdAddThematics").PerformClick()
+                                      Next
+                                      EditCell(dg, 0, "FieldName", "Buero")
+                                      Dim color As Integer = dg.Columns("FieldColor").Index
+                                      WithDialogs(Sub() Raise(dg, "OnCellMouseClick", New DataGridViewCellMouseEventArgs(color, 0, 1, 1, New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))), AddressOf PickRed)
+                                      dg.CurrentCell = dg.Rows(1).Cells("FieldName")
+                                      Find(Of Button)(f, "cmdDelThematics").PerformClick()
+                                      Find(Of Button)(f, "cmdOK").PerformClick()
+                                  End Sub)
         Assert.Equal({"Buero", "Thematik3"}, theme.Thematics.Rows.Cast(Of DataRow).Select(Function(r) r("FieldName").ToString))
         Assert.Equal({"Buero", "Thematik3"}, theme.ThematicsLayer.Cast(Of TORTERIO.TORTERIO2DEngine.TORTERIOLayers.TORTERIOLayer).Select(Function(l) l.Name))
         Dim layers = XMLDoc.MainXMLDoc.GraphDoc.LayerManager
@@ -136,9 +136,9 @@ Public Class DialogTests
         Dim table As DataTable = theme.Thematics
         Dim said As New List(Of String)
         Edit(theme, "Thematiken", Sub(f)
-                                         said.Add(f.GetType().Name)
-                                         Accept(f)
-                                     End Sub)
+                                      said.Add(f.GetType().Name)
+                                      Accept(f)
+                                  End Sub)
         Assert.Contains("MessageBoxForm", said)
         Assert.Same(table, theme.Thematics)
     End Sub

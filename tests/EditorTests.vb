@@ -102,13 +102,13 @@ Public Class EditorTests : Implements IDisposable
                          Edit(g, "Dateipfad", Sub(f) PickFile(f, Win(Plan)))
                          ' another file than the linked one is refused
                          Edit(g, "Dateipfad", Sub(f)
-                                             If All(f).OfType(Of ComboBox).Any() Then
-                                                 PickFile(f, Win(Path.Combine(Dir, "Plaene", "liste.txt")))
-                                             Else
-                                                 msgs += 1
-                                                 Accept(f)
-                                             End If
-                                         End Sub)
+                                                  If All(f).OfType(Of ComboBox).Any() Then
+                                                      PickFile(f, Win(Path.Combine(Dir, "Plaene", "liste.txt")))
+                                                  Else
+                                                      msgs += 1
+                                                      Accept(f)
+                                                  End If
+                                              End Sub)
                      End Sub)
         Assert.Equal(1, msgs)
         Assert.Equal(Win(Plan), link.Link)
