@@ -37,10 +37,7 @@ Public Class DataCollectionTests
 
     <Fact> Public Sub CollectDataWithSyncSyncsAndSavesEachDrawingCompressed()
         Dim main As XMLDoc = TwoDrawings()
-        Dim r As DataRow = main.Themes("Raum").FieldTable.NewRow
-        r(TORTERIOTheme.ThemeFieldCols.Name) = "Flaeche"
-        r(TORTERIOTheme.ThemeFieldCols.TypeInt) = "Zeichenfolge"
-        main.Themes("Raum").AddField(r)
+        AddField(main.Themes("Raum"), "Flaeche")
 
         Assert.NotNull(XMLDataCollector.CollectData(main, True, True))
 
