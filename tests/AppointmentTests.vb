@@ -5,25 +5,23 @@ Public Class AppointmentTests
         Dim whenD As New Date(2024, 3, 5, 14, 5, 30), remind As New Date(2024, 3, 4, 9, 15, 0)
         Dim box As Form = Nothing
         Dim t As TORTERIOTermin = Nothing
-        ' BeginInvoke: the message box of the first click is answered on a later tick.
         WithDialogs(Sub() t = New TORTERIOTermin(New Collection),
                     Sub(f)
-                        If TypeOf f IsNot FTermin Then box = f : Accept(f) : Exit Sub
-                        f.BeginInvoke(New Action(
-                            Sub()
-                                ' Saving without a subject is refused with a message.
-                                Find(Of Button)(f, "cmdSave").PerformClick()
-                                Find(Of TextBox)(f, "txtBetreff").Text = "Abnahme Halle"
-                                Find(Of TextBox)(f, "txtOrt").Text = "Halle 3"
-                                Find(Of TextBox)(f, "txtPriority").Text = "70"
-                                Find(Of TextBox)(f, "txtKommentar").Text = "mit Plan"
-                                Find(Of ComboBox)(f, "cmdType").Text = "Abnahme"
-                                Find(Of DateTimePicker)(f, "datTermin").Value = whenD
-                                Find(Of DateTimePicker)(f, "timeTermin").Value = whenD
-                                Find(Of DateTimePicker)(f, "datErinnerung").Value = remind
-                                Find(Of DateTimePicker)(f, "TimeErinnerung").Value = remind
-                                Find(Of Button)(f, "cmdSave").PerformClick()
-                            End Sub))
+                        ' Saving without a subject is refused with a message.
+                        WithDialogs(Sub() Find(Of Button)(f, "cmdSave").PerformClick(), Sub(m)
+                                                                                          box = m
+                                                                                          Accept(m)
+                                                                                      End Sub)
+                        Find(Of TextBox)(f, "txtBetreff").Text = "Abnahme Halle"
+                        Find(Of TextBox)(f, "txtOrt").Text = "Halle 3"
+                        Find(Of TextBox)(f, "txtPriority").Text = "70"
+                        Find(Of TextBox)(f, "txtKommentar").Text = "mit Plan"
+                        Find(Of ComboBox)(f, "cmdType").Text = "Abnahme"
+                        Find(Of DateTimePicker)(f, "datTermin").Value = whenD
+                        Find(Of DateTimePicker)(f, "timeTermin").Value = whenD
+                        Find(Of DateTimePicker)(f, "datErinnerung").Value = remind
+                        Find(Of DateTimePicker)(f, "TimeErinnerung").Value = remind
+                        Find(Of Button)(f, "cmdSave").PerformClick()
                     End Sub)
         Assert.Equal("Kein Betreff angegeben", box.Text)
         ' Under Mono a message box left to its finalizer while owned by a dialog crashes the finalizer thread.
@@ -85,17 +83,17 @@ Public Class AppointmentTests
 
     <Fact> Public Sub GetTermineCollectsFromNodesAndFileLinks()
         Dim main As XMLDoc = NewProject()
-        Dim r1 As TORTERIOGraphNode = AddNode(main, "R1", "1", "a")
+        Dim r1 As TORTERIOGraphNode = AddNode(main, "R1", "Raum", "TORTERIO", {"Nr=1", "Art=a"})
         r1.Termine = Col("Begehung")
         Dim link As TORTERIOFileLink = NewLink("docs/R1.pdf")
         link.Termine = Col("Pruefung", "Reinigung")
         r1.AddFileLink(link)
-        Dim r2 As TORTERIOGraphNode = AddNode(main, "R2", "2", "b")
+        Dim r2 As TORTERIOGraphNode = AddNode(main, "R2", "Raum", "TORTERIO", {"Nr=2", "Art=b"})
         r2.Termine = Col("Wartung")
         r2.GElement.Selected = True
         main.Save(True)
         Dim haus As XMLDoc = NewDrawing("sub/Haus")
-        AddNode(haus, "H1", "3", "c").Termine = Col("Abnahme")
+        AddNode(haus, "H1", "Raum", "TORTERIO", {"Nr=3", "Art=c"}).Termine = Col("Abnahme")
         haus.Save(True)
 
         Assert.Equal({"Begehung", "Pruefung", "Reinigung", "Wartung"}, Names(XMLDoc.GetTermine(XMLReport.ReportObjects.CurrentXMLDoc)))

@@ -48,14 +48,6 @@ Public Class LayerSettingTests
         Pump(Function() s.Status <> before)
     End Sub
 
-    Private Shared Sub Pump(done As Func(Of Boolean))
-        Dim sw = Diagnostics.Stopwatch.StartNew()
-        Do Until done() OrElse sw.ElapsedMilliseconds > 5000
-            Application.DoEvents()
-            Thread.Sleep(10)
-        Loop
-    End Sub
-
     Private Function NewSetting(name As String, status As LayerSettingStatusEnum, ParamArray dwf As String()) As LayerSetting
         Dim s = LayerSettingsManager.AddGetSetting(name)
         s.Status = status
@@ -108,12 +100,7 @@ Public Class LayerSettingTests
         Dim sub1 = Path.Combine(proj, "Geschosse", "OG1"), empty = Path.Combine(m_Root, "Leer", "Geschosse")
         Directory.CreateDirectory(sub1)
         Directory.CreateDirectory(empty)
-        XMLProject.AddProjectGroup("LSTest")
-        XMLProject.ActiveProjectGroup = "LSTest"
-        XMLProject.AddProject("LSTest")
-        Dim p = CType(XMLProject.XMLProjects("LSTest"), XMLProject)
-        p.RootDWF = Path.Combine(proj, "Plan.dwf").Replace("/", "\")
-        p.Active = True
+        ActiveProject("LSTest", "LSTest", Path.Combine(proj, "Plan.dwf").Replace("/", "\"))
         LayerSettingsManager.InitLayerSettings(m_Bar, m_Dwf, Path.Combine(proj, LayerSettingsManager.ProjectLayerSettingsFolder), Nothing)
         NewSetting("Projektlayer", LayerSettingStatusEnum.Off)
         LayerSettingsManager.SaveSettings()

@@ -1,58 +1,22 @@
 Imports System.IO
-Imports System.Linq
-Imports TORTERIO.TORTERIOGeometrics
-Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
 Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>The Excel 2003 XML workbook fill (XLMLDocument) and the Word 2003 XML report per object (XMLReport).</summary>
 Public Class ReportTests
     Implements IDisposable
-    Private ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "rep" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(Dir)
-    End Sub
+    Private ReadOnly Dir As String = NewFolder()
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.Delete(Dir, True)
     End Sub
 
-    ''' <summary>A new current drawing with theme "Pump" (fields Name, Flow, Note) and layer TORTERIO.</summary>
-    Private Shared Function NewDrawing() As XMLDoc
-        Dim d As New XMLDoc
-        XMLDoc.MainXMLDoc = d
-        XMLDoc.CurrentXMLDoc = d
-        Dim t As New TORTERIOTheme("Pump")
-        For Each f As String In {"Name", "Flow", "Note"}
-            Dim r As DataRow = t.FieldTable.NewRow
-            r(TORTERIOTheme.ThemeFieldCols.Name) = f
-            r(TORTERIOTheme.ThemeFieldCols.TypeInt) = TORTERIOTheme.ThemeFieldDataTyp.VarChar
-            t.AddField(r)
-        Next
-        d.Themes.Add(t, t.ThemeName)
-        d.Themes.Add(New TORTERIOTheme("Valve"), "Valve")
+    ''' <summary>A new main drawing with themes "Pump" (fields Name, Flow, Note) and "Valve", and layer TORTERIO.</summary>
+    Private Shared Function PumpDrawing() As XMLDoc
+        Dim d As XMLDoc = UseDoc()
+        NewTheme(d, "Pump", "Name", "Flow", "Note")
+        NewTheme(d, "Valve")
         d.GraphDoc.LayerManager.AddLayer("TORTERIO")
         Return d
-    End Function
-
-    ''' <summary>A polyline on layer TORTERIO carrying a node of the theme with the values "field=value".</summary>
-    Private Shared Function AddNode(d As XMLDoc, name As String, theme As String, ParamArray vals() As String) As ISHGPolyLine
-        Dim g As ISHGPolyLine = d.GraphDoc.AddPolyLine(name, {New TORTERIOPoint(0, 0), New TORTERIOPoint(1, 1)})
-        g.LayerName = "TORTERIO"
-        Dim n As New TORTERIOGraphNode
-        n.ThemeStr = theme
-        For Each v As String In vals
-            n.ThemeFieldValColl(v.Split("="c)(0)) = v.Split("="c)(1)
-        Next
-        g.AttachedObjects = n
-        n.GElement = g
-        Return g
-    End Function
-
-    Private Function WriteFile(name As String, text As String) As String
-        Dim p As String = Path.Combine(Dir, name)
-        File.WriteAllText(p, text)
-        Return p
     End Function
 
     Private Const Wb As String = "<?xml version=""1.0""?><Workbook xmlns=""urn:schemas-microsoft-com:office:spreadsheet"" xmlns:ss=""urn:schemas-microsoft-com:office:spreadsheet""><Worksheet ss:Name=""Tabelle1""><Table ss:ExpandedColumnCount=""3"" ss:ExpandedRowCount=""{0}"">{1}</Table></Worksheet></Workbook>"
@@ -78,11 +42,11 @@ Public Class ReportTests
     End Function
 
     <Fact> Public Sub FillXMLWithNodesRepeatsTheTemplateRowsPerNode()
-        Dim d As XMLDoc = NewDrawing()
-        AddNode(d, "g1", "Pump", "Name=P1", "Flow=10", "Note=n1")
-        AddNode(d, "g2", "Valve")
-        AddNode(d, "g3", "Pump", "Name=P2", "Flow=20", "Note=n2")
-        Dim src As String = WriteFile("t.xml", String.Format(Wb, 7, Row("Pumps") & Row("Name", "Flow") & Row("=START") & Row("=Name", "=Flow") & _
+        Dim d As XMLDoc = PumpDrawing()
+        AddNode(d, "g1", "Pump", "TORTERIO", {"Name=P1", "Flow=10", "Note=n1"})
+        AddNode(d, "g2", "Valve", "TORTERIO")
+        AddNode(d, "g3", "Pump", "TORTERIO", {"Name=P2", "Flow=20", "Note=n2"})
+        Dim src As String = NewFile(Path.Combine(Dir, "t.xml"), String.Format(Wb, 7, Row("Pumps") & Row("Name", "Flow") & Row("=START") & Row("=Name", "=Flow") & _
                                       Row("@2:=Note") & Row("=END") & Row("Total", "", "x")))
         Dim x As New XLMLDocument(src)
         x.FillXML(XMLReport.GetNodes4Report(XMLReport.ReportObjects.CurrentXMLDoc, "Pump"))
@@ -94,7 +58,7 @@ Public Class ReportTests
     End Sub
 
     <Fact> Public Sub FillXMLWithDataLandsFromTheNamedCellOn()
-        Dim src As String = WriteFile("d.xml", String.Format(Wb, 6, Row("Orders") & Row("T=__T") & Row("") & Row("") & Row("") & Row("U=UndefImport")))
+        Dim src As String = NewFile(Path.Combine(Dir, "d.xml"), String.Format(Wb, 6, Row("Orders") & Row("T=__T") & Row("") & Row("") & Row("") & Row("U=UndefImport")))
         Dim ds As New DataSet
         ds.Tables.Add("U").Columns.Add("A")
         ds.Tables("U").Rows.Add("u1")
@@ -128,12 +92,9 @@ Public Class ReportTests
     ''' <summary>Runs BuildReport into the folder outName (answering any message box) and lists "file=texts" sorted, the run's time stamp shown as T.</summary>
     Private Function Report(outName As String, objs As XMLReport.ReportObjects, theme As String, tf As Boolean, align As Integer, showTime As Boolean) As String
         Dim msgs As New List(Of String)
-        WriteFile("Report.xml", Wml)
+        NewFile(Path.Combine(Dir, "Report.xml"), Wml)
         WithDialogs(Sub() XMLReport.BuildReport(Dir & "\Report.xml", Dir & "\" & outName, objs, theme, tf, "_", align, "Name", showTime),
-                    Sub(f)
-                        msgs.Add(f.Text)
-                        Accept(f)
-                    End Sub)
+                    Noted(msgs))
         Assert.Empty(msgs)
         Return String.Join(" ", Directory.GetFiles(Path.Combine(Dir, outName)).OrderBy(Function(f) f, StringComparer.Ordinal).Select(Function(f)
             Dim x As New Xml.XmlDocument
@@ -143,12 +104,12 @@ Public Class ReportTests
     End Function
 
     <Fact> Public Sub BuildReportWritesOneFilePerObjectNamedByField()
-        Dim d As XMLDoc = NewDrawing()
-        AddNode(d, "g1", "Pump", "Name=P1", "Flow=10")
-        AddNode(d, "g2", "Valve")
-        AddNode(d, "g3", "Pump", "Name=P2", "Flow=20")
-        AddNode(d, "g4", "Pump", "Flow=30")
-        AddNode(d, "g5", "Pump", "Flow=40")
+        Dim d As XMLDoc = PumpDrawing()
+        AddNode(d, "g1", "Pump", "TORTERIO", {"Name=P1", "Flow=10"})
+        AddNode(d, "g2", "Valve", "TORTERIO")
+        AddNode(d, "g3", "Pump", "TORTERIO", {"Name=P2", "Flow=20"})
+        AddNode(d, "g4", "Pump", "TORTERIO", {"Flow=30"})
+        AddNode(d, "g5", "Pump", "TORTERIO", {"Flow=40"})
         Assert.Equal("P1_Report.xml=P1|Flow: |10|OTHER P2_Report.xml=P2|Flow: |20|OTHER kein_Feldwert_1_Report.xml=|Flow: |40|OTHER kein_Feldwert_Report.xml=|Flow: |30|OTHER",
                      Report("a", XMLReport.ReportObjects.CurrentXMLDoc, "Pump", True, 0, True))
         ' The time stamp prefix (TFShowTime False) is part of the name checked for a free one.
@@ -157,26 +118,21 @@ Public Class ReportTests
     End Sub
 
     <Fact> Public Sub BuildReportTakesTheSelectionOrAllDrawingsOfTheProject()
-        Dim d As XMLDoc = NewDrawing()
-        AddNode(d, "g1", "Pump", "Name=P1", "Flow=10").Selected = True
-        AddNode(d, "g2", "Valve").Selected = True
-        AddNode(d, "g3", "Pump", "Name=P2", "Flow=20")
+        Dim d As XMLDoc = PumpDrawing()
+        AddNode(d, "g1", "Pump", "TORTERIO", {"Name=P1", "Flow=10"}).GElement.Selected = True
+        AddNode(d, "g2", "Valve", "TORTERIO").GElement.Selected = True
+        AddNode(d, "g3", "Pump", "TORTERIO", {"Name=P2", "Flow=20"})
         Assert.Equal("T_Pump_Report_0001.xml=P1|Flow: |10|OTHER", Report("s", XMLReport.ReportObjects.Selected, "Pump", False, 0, True))
 
         Dim b As New XMLDoc
         b.GraphDoc.LayerManager.AddLayer("TORTERIO")
-        AddNode(b, "h1", "Pump", "Name=P3", "Flow=30")
-        Directory.CreateDirectory(Path.Combine(Dir, "sub"))
+        AddNode(b, "h1", "Pump", "TORTERIO", {"Name=P3", "Flow=30"})
         For Each f As String In {"a.dwf", "sub/b.dwf"}
-            WriteFile(f, "")
+            NewFile(Path.Combine(Dir, f))
         Next
         Assert.True(d.Save(Path.Combine(Dir, "a.xml"), True))
         Assert.True(b.Save(Path.Combine(Dir, "sub", "b.xml"), True))
-        XMLProject.XMLProjects = New TORTERIO.TORTERIOCollections.TORTERIOHashArrayList
-        Dim p As New XMLProject("P")
-        XMLProject.XMLProjects.Add(p, "P")
-        p.RootDWF = Dir & "\a.dwf"
-        p.Active = True
+        ActiveProject("Berichte", "P", Dir & "\a.dwf")
         Assert.Equal("T_Pump_Report_0001.xml=P1|Flow: |10|OTHER T_Pump_Report_0002.xml=P2|Flow: |20|OTHER T_Pump_Report_0003.xml=P3|Flow: |30|OTHER",
                      Report("all", XMLReport.ReportObjects.AllObjects, "Pump", False, 0, True))
     End Sub

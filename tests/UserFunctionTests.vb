@@ -1,37 +1,19 @@
 Imports System.ComponentModel
-Imports System.Drawing.Design
-Imports TORTERIO.TORTERIOGeometrics
 Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>A theme's user-defined functions compute its calculated fields (Berechnungsfeld) in a node's property grid.</summary>
 Public Class UserFunctionTests
     Private ReadOnly Theme As TORTERIOTheme
-    Private ReadOnly Node As New TORTERIOGraphNode()
+    Private ReadOnly Node As TORTERIOGraphNode
 
     ''' <summary>A document with theme "Raum" (Laenge, Breite, calculated field Flaeche) and one polyline with its node, Laenge 3 and Breite 4.</summary>
     Public Sub New()
-        Dim doc As New XMLDoc()
-        XMLDoc.MainXMLDoc = doc
-        XMLDoc.CurrentXMLDoc = doc
-        TORTERIOTheme.CurrentCategory = "keine" ' the host's category choice: all fields
-        Theme = New TORTERIOTheme("Raum")
-        For Each f As String() In {({"Laenge", "Zahl", ""}), ({"Breite", "Zahl", ""}), ({"Flaeche", "Berechnungsfeld", "Mal(Laenge,Breite)"})}
-            Dim row As DataRow = Theme.FieldTable.NewRow
-            row(TORTERIOTheme.ThemeFieldCols.Name) = f(0)
-            row(TORTERIOTheme.ThemeFieldCols.Type) = f(1)
-            row(TORTERIOTheme.ThemeFieldCols.TypeInt) = f(1)
-            row(TORTERIOTheme.ThemeFieldCols.FieldMultiply) = 1
-            row(TORTERIOTheme.ThemeFieldCols.StdValue) = f(2)
-            Theme.AddField(row)
-        Next
-        doc.AddTheme(Theme)
-        doc.Themes.Add(Theme, Theme.ThemeName) ' AddTheme is left unimplemented in XMLDoc
-        Dim line = doc.GraphDoc.AddPolyLine("Raum1", {New TORTERIOPoint(0, 0), New TORTERIOPoint(3, 0), New TORTERIOPoint(3, 4)})
-        Node.GElement = line
-        line.AttachedObjects = Node
-        Node.ThemeStr = Theme.ThemeName
-        Node.ThemeFieldValColl("Laenge") = "3"
-        Node.ThemeFieldValColl("Breite") = "4"
+        Dim doc As XMLDoc = UseDoc()
+        Theme = NewTheme(doc, "Raum")
+        AddField(Theme, "Laenge", "Zahl")
+        AddField(Theme, "Breite", "Zahl")
+        AddField(Theme, "Flaeche", "Berechnungsfeld", "Mal(Laenge,Breite)")
+        Node = AddNode(doc, "Raum1", "Raum", values:={"Laenge=3", "Breite=4"})
     End Sub
 
     ''' <summary>The calculated field as the property grid reads it from the node's descriptor.</summary>
@@ -40,56 +22,29 @@ Public Class UserFunctionTests
         Return TypeDescriptor.GetProperties(values)(name).GetValue(values)
     End Function
 
-    ''' <summary>All items below the grid's root.</summary>
-    Private Iterator Function Items(item As GridItem) As IEnumerable(Of GridItem)
-        Yield item
-        For Each child As GridItem In item.GridItems
-            For Each g As GridItem In Items(child)
-                Yield g
-            Next
-        Next
-    End Function
-
-    Private Function GridItemOf(grid As PropertyGrid, label As String) As GridItem
-        Dim root As GridItem = grid.SelectedGridItem
-        While root.Parent IsNot Nothing
-            root = root.Parent
-        End While
-        Return Items(root).First(Function(g) g.Label = label)
-    End Function
-
     <Fact> Public Sub GridShowsFunctionResultAndFollowsEditedSource()
         Theme.UserDefinedFunctions = "Function Mal(a, b)" & vbLf & "Return a * b" & vbLf & "End Function"
-        Using form As New Form, grid As New PropertyGrid With {.Dock = DockStyle.Fill}
-            form.Controls.Add(grid)
-            form.Show()
-            grid.SelectedObject = Node.ThemeFieldValues
-            Assert.Equal("12", GridItemOf(grid, "Flaeche").Value)
+        InGrid(Node.ThemeFieldValues, Sub(grid)
+                                          Assert.Equal("12", GridRow(grid, "Flaeche").Value)
 
-            ' The theme's "Benutzerdefinierte Funktionen" opens the long-text form; OK takes the new source.
-            Dim source As String = "Function Mal(a, b)" & vbLf & "Return a * b * 10" & vbLf & "End Function"
-            grid.SelectedObject = Theme
-            Dim item As GridItem = GridItemOf(grid, "Benutzerdefinierte Funktionen")
-            Dim editor = CType(TypeDescriptor.GetProperties(Theme)("UserDefinedFunctionsEdit").GetEditor(GetType(UITypeEditor)), UITypeEditor)
-            Dim shown As String = Nothing
-            WithDialogs(Sub() editor.EditValue(CType(item, ITypeDescriptorContext), CType(item, IServiceProvider), item.Value),
-                        Sub(f)
-                            shown = Find(Of TextBox)(f, "txtValue").Text
-                            Find(Of TextBox)(f, "txtValue").Text = source
-                            Find(Of Button)(f, "cmdOK").PerformClick()
-                        End Sub)
-            Assert.Contains("Return a * b" & vbLf, shown)
-            Assert.Equal(source, Theme.UserDefinedFunctions)
-            grid.SelectedObject = Node.ThemeFieldValues
-            Assert.Equal("120", GridItemOf(grid, "Flaeche").Value)
-        End Using
+                                          ' The theme's "Benutzerdefinierte Funktionen" opens the long-text form; OK takes the new source.
+                                          Dim source As String = "Function Mal(a, b)" & vbLf & "Return a * b * 10" & vbLf & "End Function"
+                                          grid.SelectedObject = Theme
+                                          Dim shown As String = Nothing
+                                          Edit(grid, "Benutzerdefinierte Funktionen", Sub(f)
+                                                                                          shown = Find(Of TextBox)(f, "txtValue").Text
+                                                                                          Find(Of TextBox)(f, "txtValue").Text = source
+                                                                                          Find(Of Button)(f, "cmdOK").PerformClick()
+                                                                                      End Sub)
+                                          Assert.Contains("Return a * b" & vbLf, shown)
+                                          Assert.Equal(source, Theme.UserDefinedFunctions)
+                                          grid.SelectedObject = Node.ThemeFieldValues
+                                          Assert.Equal("120", GridRow(grid, "Flaeche").Value)
+                                      End Sub)
     End Sub
 
     <Fact> Public Sub FunctionsReadNodeAndProject()
-        XMLProject.AddProjectGroup("Gruppe")
-        XMLProject.ActiveProjectGroup = "Gruppe"
-        XMLProject.AddProject("Projekt7")
-        CType(XMLProject.XMLProjects("Projekt7"), XMLProject).Active = True
+        ActiveProject("Gruppe", "Projekt7")
         Theme.FieldTable.Rows(2)(TORTERIOTheme.ThemeFieldCols.StdValue) = "Info()"
         Theme.UserDefinedFunctions = "Function Info()" & vbLf & "Return PROJECT.Name & "":"" & NODE.ThemeStr & "":"" & NODE.ThemeFieldValColl(""Laenge"") & "":"" & GBASE.Name" & vbLf & "End Function"
         Assert.Equal("Projekt7:Raum:3:Raum1", Calculated())
