@@ -41,7 +41,8 @@ Module Program
         Dim grid As New PropertyGrid With {.Dock = DockStyle.Fill, .PropertySort = PropertySort.Alphabetical} ' Mono's categorized view drops a property named as its category (Datenquellen)
         Dim list As New ListBox With {.Dock = DockStyle.Left, .Width = 220, .FormattingEnabled = True, .DataSource = items, .Name = "lstObjects"}
         AddHandler list.Format, Sub(sender, e) e.Value = TypeName(e.ListItem) & ": " & If(TypeOf e.ListItem Is TORTERIOTheme, e.ListItem.ThemeName, If(TypeOf e.ListItem Is TORTERIOGraphNode, e.ListItem.GElement.Name, e.ListItem.Name))
-        AddHandler list.SelectedIndexChanged, Sub() grid.SelectedObject = list.SelectedItem
+        ' A node shows its theme's field values, as the host's property window does.
+        AddHandler list.SelectedIndexChanged, Sub() grid.SelectedObject = If(TypeOf list.SelectedItem Is TORTERIOGraphNode, list.SelectedItem.ThemeFieldValues, list.SelectedItem)
         form.Controls.Add(grid)
         form.Controls.Add(list)
 
