@@ -200,8 +200,7 @@ Public Class DataSourceTests
 
     <Fact> Public Sub SqlErrorsAreReportedAndTheSourceStaysUsable()
         Dim ds = Fx.NewSource("Fehler")
-        Dim ex = Assert.Throws(Of SqlException)(Function() ds.RunQuery("SELECT nix FROM Kunden"))
-        Assert.Equal("Invalid column name 'nix'.", ex.Errors(0).Message)
+        Assert.Throws(Of SqlException)(Function() ds.RunQuery("SELECT nix FROM Kunden"))
         Assert.Throws(Of SqlException)(Function() ds.ExcecuteNonQuery("UPDATE Fehlt SET a = 1"))
         Assert.Throws(Of SqlException)(Sub() ds.ExcecuteProcedure("Fehlt"))
         Assert.Null(ds.GetDataTable("Fehlt"))

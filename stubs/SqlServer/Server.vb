@@ -93,13 +93,10 @@ Partial Friend Class Session
     Sub Run()
         Try
             Do
-                Dim type As Integer, status As Integer
-                Dim data = ReadMessage(type, status)
+                Dim type As Integer
+                Dim data = ReadMessage(type)
                 If data Is Nothing Then Exit Do
                 out = New TdsWriter
-                If (status And &H8) <> 0 AndAlso tranDepth > 0 Then ' RESETCONNECTION: a pooled connection is reused
-                    Exec("ROLLBACK") : tranDepth = 0
-                End If
                 Try
                     Select Case type
                         Case &H12 ' PRELOGIN: VERSION 9.0.5000 and ENCRYPT_NOT_SUP
@@ -111,7 +108,6 @@ Partial Friend Class Session
                         Case &H1 : Batch(data)
                         Case &H3 : Rpc(data)
                         Case &HE : TransactionRequest(data)
-                        Case &H6 : out.Done(&HFD, &H20, 0, 0) ' attention
                         Case Else : Throw New SqlError(4002, "The stand-in does not take TDS messages of type " & type & ".")
                     End Select
                 Catch ex As Exception When Not TypeOf ex Is IOException
@@ -132,12 +128,12 @@ Partial Friend Class Session
     End Sub
 
     ''' <summary>Reads packets up to the end-of-message bit; Nothing when the client has gone.</summary>
-    Private Function ReadMessage(ByRef type As Integer, ByRef status As Integer) As Byte()
+    Private Function ReadMessage(ByRef type As Integer) As Byte()
         Dim ms As New MemoryStream, first = True
         Do
             Dim h = ReadExact(8)
             If h Is Nothing Then Return Nothing
-            If first Then type = h(0) : status = h(1) : first = False
+            If first Then type = h(0) : first = False
             Dim body = ReadExact(((CInt(h(2)) << 8) Or h(3)) - 8)
             If body Is Nothing Then Return Nothing
             ms.Write(body, 0, body.Length)
@@ -221,21 +217,17 @@ Partial Friend Class Session
         End While
     End Sub
 
-    ''' <summary>Transaction manager request (what SqlTransaction sends): begin, commit, rollback, save.</summary>
+    ''' <summary>Transaction manager request (what SqlTransaction sends): begin, commit, rollback.</summary>
     Private Sub TransactionRequest(d As Byte())
         Dim r As New TdsReader(d)
         r.SkipHeaders()
         Dim req = r.U16()
-        If req = 5 Then r.U8() ' isolation level
-        r.U8() ' length of the name; the name is what follows, before a flags byte on commit and rollback
-        Dim name = Encoding.Unicode.GetString(d, r.Pos, d.Length - r.Pos - If(req = 7 OrElse req = 8, 1, 0))
-        Trace("transaction request " & req, name)
+        Trace("transaction request", CStr(req))
         Try
             Select Case req
                 Case 5 : BeginTran()
-                Case 7 : EndTran(True, "")
-                Case 8 : EndTran(False, name)
-                Case 9 : Exec("SAVEPOINT """ & name & """") : savepoints.Add(name)
+                Case 7 : EndTran(True)
+                Case 8 : EndTran(False)
                 Case Else : Throw New SqlError(8509, "Transaction manager request " & req & " is not supported.")
             End Select
             out.Done(&HFD, 0, 0, 0)

@@ -2,16 +2,10 @@
 Imports System.IO
 Imports System.Text
 
-''' <summary>Column types the stand-in sends back (INTN, FLTN, BITN, DATETIMN, GUID, NVARCHAR, VARBINARY).</summary>
+''' <summary>Column types the stand-in sends back (INTN, NVARCHAR).</summary>
 Friend Enum ColKind
     I4
-    I8
-    F8
-    Bit
-    DT
-    Guid
     Str
-    Bin
 End Enum
 
 ''' <summary>Builds the tokens of one server response and cuts them into packets.</summary>
@@ -21,7 +15,6 @@ Friend Class TdsWriter
     Private lastDone As Long = -1
     ' SQL_Latin1_General_CP1_CI_AS
     Public Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
-    Private Shared ReadOnly Epoch As New DateTime(1900, 1, 1)
 
     Sub U8(v As Integer)
         W.Write(CByte(v And &HFF))
@@ -76,63 +69,29 @@ Friend Class TdsWriter
         BVarChar(server) : BVarChar("") : I32(1)
     End Sub
 
-    Sub ColMetadata(names As String(), kinds As ColKind(), plp As Boolean())
+    Sub ColMetadata(names As String(), kinds As ColKind())
         U8(&H81) : U16(names.Length)
         For i = 0 To names.Length - 1
             I32(0) : U16(1) ' user type, flags: nullable
-            Select Case kinds(i)
-                Case ColKind.I4 : U8(&H26) : U8(4)
-                Case ColKind.I8 : U8(&H26) : U8(8)
-                Case ColKind.F8 : U8(&H6D) : U8(8)
-                Case ColKind.Bit : U8(&H68) : U8(1)
-                Case ColKind.DT : U8(&H6F) : U8(8)
-                Case ColKind.Guid : U8(&H24) : U8(16)
-                Case ColKind.Str : U8(&HE7) : U16(If(plp(i), &HFFFF, 8000)) : Bytes(Collation)
-                Case ColKind.Bin : U8(&HA5) : U16(If(plp(i), &HFFFF, 8000))
-            End Select
+            If kinds(i) = ColKind.I4 Then U8(&H26) : U8(4) Else U8(&HE7) : U16(8000) : Bytes(Collation)
             BVarChar(names(i))
         Next
     End Sub
 
-    Sub Row(kinds As ColKind(), plp As Boolean(), values As Object())
+    Sub Row(kinds As ColKind(), values As Object())
         U8(&HD1)
         For i = 0 To kinds.Length - 1
-            Dim v = values(i), isVar = kinds(i) = ColKind.Str OrElse kinds(i) = ColKind.Bin
+            Dim v = values(i)
             If IsDBNull(v) Then
-                If Not isVar Then U8(0) Else If plp(i) Then I64(-1) Else U16(&HFFFF)
-                Continue For
+                If kinds(i) = ColKind.I4 Then U8(0) Else U16(&HFFFF)
+            ElseIf kinds(i) = ColKind.I4 Then
+                U8(4) : I32(v)
+            Else
+                Dim b = Encoding.Unicode.GetBytes(CStr(v))
+                U16(b.Length) : Bytes(b)
             End If
-            Select Case kinds(i)
-                Case ColKind.I4 : U8(4) : I32(v)
-                Case ColKind.I8 : U8(8) : I64(v)
-                Case ColKind.F8 : U8(8) : W.Write(CDbl(v))
-                Case ColKind.Bit : U8(1) : U8(If(v, 1, 0))
-                Case ColKind.DT : U8(8) : Bytes(DateBytes(v))
-                Case ColKind.Guid : U8(16) : Bytes(CType(v, Guid).ToByteArray())
-                Case Else
-                    Dim b As Byte() = If(kinds(i) = ColKind.Str, Encoding.Unicode.GetBytes(CStr(v)), v)
-                    If Not plp(i) Then
-                        U16(b.Length) : Bytes(b)
-                    Else
-                        I64(b.Length)
-                        If b.Length > 0 Then I32(b.Length) : Bytes(b)
-                        I32(0)
-                    End If
-            End Select
         Next
     End Sub
-
-    ''' <summary>datetime: days since 1900-01-01, then 1/300 seconds since midnight.</summary>
-    Shared Function DateBytes(d As DateTime) As Byte()
-        Dim days = CInt((d.Date - Epoch).TotalDays), t = CInt(Math.Round(d.TimeOfDay.Ticks / 10000000.0 * 300))
-        If t >= 25920000 Then days += 1 : t = 0
-        Return BitConverter.GetBytes(days).Concat(BitConverter.GetBytes(t)).ToArray()
-    End Function
-
-    Shared Function ReadDate(b As Byte()) As DateTime
-        If b.Length = 4 Then Return Epoch.AddDays(BitConverter.ToUInt16(b, 0)).AddMinutes(BitConverter.ToUInt16(b, 2))
-        Return Epoch.AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) * 10 / 3.0))
-    End Function
 
     ''' <summary>Ends the response (clears DONE_MORE on the last DONE) and cuts it into packets of the given type.</summary>
     Function Packets(type As Integer, tokens As Boolean) As Byte()
@@ -183,69 +142,34 @@ Friend Class TdsReader
         Pos += BitConverter.ToInt32(D, Pos)
     End Sub
 
-    ' Partially length-prefixed value (PLP): total length, then chunks up to a zero chunk.
-    Private Function Plp() As Byte()
-        If BitConverter.ToInt64(D, Pos) = -1 Then Pos += 8 : Return Nothing
-        Pos += 8
-        Dim ms As New MemoryStream
-        Do
-            Dim n = I32()
-            If n = 0 Then Return ms.ToArray()
-            ms.Write(Bytes(n), 0, n)
-        Loop
-    End Function
-
     ''' <summary>TYPE_INFO followed by the value, as an RPC parameter carries them.</summary>
     Function TypedValue() As Object
         Dim t = U8(), raw As Byte()
         Select Case t
             Case &H1F : Return DBNull.Value
-            Case &H30 : Return CInt(U8()) ' fixed-length types: tinyint, bit, smallint, int, bigint, real, float,
-            Case &H32 : Return U8() <> 0 '   datetime, smalldatetime, money, smallmoney
+            Case &H30 : Return CInt(U8()) ' fixed-length types: tinyint, bit, smallint, int, bigint, real, float
+            Case &H32 : Return U8() <> 0
             Case &H34 : Return Fixed(&H26, Bytes(2))
             Case &H38 : Return Fixed(&H26, Bytes(4))
             Case &H7F : Return Fixed(&H26, Bytes(8))
             Case &H3B : Return Fixed(&H6D, Bytes(4))
             Case &H3E : Return Fixed(&H6D, Bytes(8))
-            Case &H3D : Return Fixed(&H6F, Bytes(8))
-            Case &H3A : Return Fixed(&H6F, Bytes(4))
-            Case &H3C : Return Fixed(&H6E, Bytes(8))
-            Case &H7A : Return Fixed(&H6E, Bytes(4))
-            Case &H26, &H68, &H6D, &H6F, &H24, &H6E ' INTN, BITN, FLTN, DATETIMN, GUID, MONEYN
+            Case &H26, &H68, &H6D ' INTN, BITN, FLTN
                 U8()
                 Dim n = U8()
                 Return If(n = 0, DBNull.Value, Fixed(t, Bytes(n)))
-            Case &H6A, &H6C ' DECIMALN, NUMERICN
-                U8() : U8()
-                Dim scale = U8(), n = U8()
-                If n = 0 Then Return DBNull.Value
-                Dim b = Bytes(n), m(12) As Byte
-                Array.Copy(b, 1, m, 0, Math.Min(12, n - 1))
-                Return CDbl(New Decimal(BitConverter.ToInt32(m, 0), BitConverter.ToInt32(m, 4), BitConverter.ToInt32(m, 8), b(0) = 0, CByte(scale)))
             Case &HE7, &HEF, &HA7, &HAF, &HA5, &HAD ' NVARCHAR, NCHAR, VARCHAR, CHAR, VARBINARY, BINARY
-                Dim max = U16()
+                U16()
                 If t <> &HA5 AndAlso t <> &HAD Then Pos += 5 ' collation
-                If max = &HFFFF Then
-                    raw = Plp()
-                Else
-                    Dim n = U16()
-                    raw = If(n = &HFFFF, Nothing, Bytes(n))
-                End If
-            Case &H63, &H23, &H22 ' NTEXT, TEXT, IMAGE
-                I32()
-                If t <> &H22 Then Pos += 5
-                Dim n = I32()
-                raw = If(n = -1, Nothing, Bytes(n))
-            Case &HF1 ' XML
-                If U8() = 1 Then BVarChar() : BVarChar() : Ucs(U16())
-                raw = Plp() : t = &HE7
+                Dim n = U16()
+                raw = If(n = &HFFFF, Nothing, Bytes(n))
             Case Else
                 Throw New SqlError(8016, "The stand-in does not take parameters of TDS type 0x" & Hex(t) & ".")
         End Select
         If raw Is Nothing Then Return DBNull.Value
         Select Case t
-            Case &HE7, &HEF, &H63 : Return Encoding.Unicode.GetString(raw)
-            Case &HA7, &HAF, &H23 : Return Encoding.GetEncoding(1252).GetString(raw)
+            Case &HE7, &HEF : Return Encoding.Unicode.GetString(raw)
+            Case &HA7, &HAF : Return Encoding.GetEncoding(1252).GetString(raw)
             Case Else : Return raw
         End Select
     End Function
@@ -254,11 +178,7 @@ Friend Class TdsReader
         Select Case t
             Case &H26 : Return If(b.Length = 1, CInt(b(0)), If(b.Length = 2, CInt(BitConverter.ToInt16(b, 0)), If(b.Length = 4, CObj(BitConverter.ToInt32(b, 0)), BitConverter.ToInt64(b, 0))))
             Case &H68 : Return b(0) <> 0
-            Case &H6D : Return If(b.Length = 4, CDbl(BitConverter.ToSingle(b, 0)), BitConverter.ToDouble(b, 0))
-            Case &H6F : Return TdsWriter.ReadDate(b)
-            Case &H24 : Return New Guid(b)
-            Case Else ' money: 4 bytes, or 8 bytes high DWORD first
-                Return If(b.Length = 4, BitConverter.ToInt32(b, 0), (CLng(BitConverter.ToInt32(b, 0)) << 32) Or BitConverter.ToUInt32(b, 4)) / 10000.0
+            Case Else : Return If(b.Length = 4, CDbl(BitConverter.ToSingle(b, 0)), BitConverter.ToDouble(b, 0))
         End Select
     End Function
 End Class
