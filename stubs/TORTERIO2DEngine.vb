@@ -68,25 +68,13 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOLayers
 
     ''' <summary>
     ''' A layer, known to its manager by name. The parent is held by name (ParentLayerID), so a layer
-    ''' written on its own carries no other layer. A change of a setting stamps the layer's change time,
-    ''' except between SuspendAE and ResumeAE.
+    ''' written on its own carries no other layer.
     ''' </summary>
     <Serializable()> _
     Public Class TORTERIOLayer
         Implements ISerializable
 
-        Private pColor As Color = Color.Black
-        Private pAlpha As Integer = 255
-        Private pFrozen As Boolean
-        Private pPrintAble As Boolean = True
-        Private pSystemLayer As Boolean
-        Private pInheritFromParent As Boolean = True
-        Private pLocked As Boolean
-        Private pDrawOrder As Integer
-        Private pOutLineFullAlpha As Boolean
         Private pParentLayerID As String
-        Private pAEDateTime As String
-        <NonSerialized()> Private pAESuspended As Boolean
 
         Public Property Name As String
         Public Property RefImages As ArrayList
@@ -98,7 +86,6 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOLayers
             Me.Name = name
             pParentLayerID = parentLayerID
             Me.LayerManager = layerManager
-            SetAEInfo()
         End Sub
 
         Public ReadOnly Property ParentLayerID As String
@@ -140,96 +127,20 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOLayers
             End Get
         End Property
 
-        Public Property Color As Color
-            Get
-                Return pColor
-            End Get
-            Set(ByVal value As Color)
-                pColor = value
-                SetAEInfo()
-            End Set
-        End Property
-        Public Property Alpha As Integer
-            Get
-                Return pAlpha
-            End Get
-            Set(ByVal value As Integer)
-                pAlpha = value
-                SetAEInfo()
-            End Set
-        End Property
+        Public Property Color As Color = Color.Black
+        Public Property Alpha As Integer = 255
         Public Property Frozen As Boolean
-            Get
-                Return pFrozen
-            End Get
-            Set(ByVal value As Boolean)
-                pFrozen = value
-                SetAEInfo()
-            End Set
-        End Property
-        Public Property PrintAble As Boolean
-            Get
-                Return pPrintAble
-            End Get
-            Set(ByVal value As Boolean)
-                pPrintAble = value
-                SetAEInfo()
-            End Set
-        End Property
+        Public Property PrintAble As Boolean = True
         Public Property SystemLayer As Boolean
-            Get
-                Return pSystemLayer
-            End Get
-            Set(ByVal value As Boolean)
-                pSystemLayer = value
-                SetAEInfo()
-            End Set
-        End Property
-        Public Property InheritFromParent As Boolean
-            Get
-                Return pInheritFromParent
-            End Get
-            Set(ByVal value As Boolean)
-                pInheritFromParent = value
-                SetAEInfo()
-            End Set
-        End Property
+        Public Property InheritFromParent As Boolean = True
         Public Property Locked As Boolean
-            Get
-                Return pLocked
-            End Get
-            Set(ByVal value As Boolean)
-                pLocked = value
-                SetAEInfo()
-            End Set
-        End Property
         Public Property DrawOrder As Integer
-            Get
-                Return pDrawOrder
-            End Get
-            Set(ByVal value As Integer)
-                pDrawOrder = value
-                SetAEInfo()
-            End Set
-        End Property
         Public Property OutLineFullAlpha As Boolean
-            Get
-                Return pOutLineFullAlpha
-            End Get
-            Set(ByVal value As Boolean)
-                pOutLineFullAlpha = value
-                SetAEInfo()
-            End Set
-        End Property
 
-        Private Sub SetAEInfo()
-            If Not pAESuspended Then pAEDateTime = Format(Now, "yyyyMMddHHmmss")
-        End Sub
+        ''' <summary>The library brackets its setting changes with these; the stand-in keeps no change time.</summary>
         Public Sub SuspendAE()
-            pAESuspended = True
         End Sub
         Public Sub ResumeAE()
-            pAESuspended = False
         End Sub
 
         ''' <summary>Copies the settings (not name, parent, manager or import action). A missing layer copies nothing.</summary>
@@ -386,10 +297,6 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
             pParent = Nothing
         End Sub
 
-        Friend Overridable Function Bounds() As RectangleF
-            Return New RectangleF(CSng(X), CSng(Y), 0, 0)
-        End Function
-
         Public Shared Narrowing Operator CType(ByVal g As ISHGBase) As TORTERIOPoint
             Return New TORTERIOPoint(g.X, g.Y)
         End Operator
@@ -445,15 +352,6 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
             Return childs
         End Function
 
-        Friend Overrides Function Bounds() As RectangleF
-            If pPoints.Length = 0 Then Return MyBase.Bounds()
-            Dim r As RectangleF = RectangleF.FromLTRB(CSng(pPoints(0).X), CSng(pPoints(0).Y), CSng(pPoints(0).X), CSng(pPoints(0).Y))
-            For Each p As TORTERIOPoint In pPoints
-                r = RectangleF.Union(r, New RectangleF(CSng(p.X), CSng(p.Y), 0, 0))
-            Next
-            Return r
-        End Function
-
         Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
             MyBase.New(info, context)
         End Sub
@@ -483,8 +381,7 @@ End Namespace
 Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
 
     ''' <summary>
-    ''' A drawing: graph objects keyed by name and a layer manager. Adding or removing an object notifies
-    ''' the subscribers (hosts redrawing the area) unless DropNotifySubscribers is set.
+    ''' A drawing: graph objects keyed by name and a layer manager.
     ''' </summary>
     <Serializable()> _
     Public Class ISHGDocument
@@ -492,9 +389,6 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
 
         Private pGraphObjects As New TORTERIOHashArrayList
         Private pLayerManager As New TORTERIOLayerManager
-        <NonSerialized()> Private pDropNotifySubscribers As Boolean
-
-        Public Event SubscribersNotified(ByVal area As RectangleF, ByVal obj As Object)
 
         ''' <summary>The document is written without its graph objects.</summary>
         Public Shared Property DontSaveGObj As Boolean
@@ -527,14 +421,8 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
             End Get
         End Property
 
-        Public Property DropNotifySubscribers As Boolean
-            Get
-                Return pDropNotifySubscribers
-            End Get
-            Set(ByVal value As Boolean)
-                pDropNotifySubscribers = value
-            End Set
-        End Property
+        ''' <summary>Set by the library around changes hosts need not redraw; the stand-in draws nothing.</summary>
+        <NonSerialized()> Public DropNotifySubscribers As Boolean
 
         ''' <summary>Adds a polyline with a copy of the points; Nothing when the name is taken.</summary>
         Public Function AddPolyLine(ByVal name As String, ByVal points As TORTERIOPoint()) As ISHGPolyLine
@@ -548,7 +436,6 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
             t.X = position.X
             t.Y = position.Y
             t.Text = text
-            NotifySubscribers(t.Bounds, t)
             Return t
         End Function
 
@@ -556,7 +443,6 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
             If pGraphObjects.ContainsKey(g.Name) Then Return Nothing
             g.Document = Me
             pGraphObjects.Add(g, g.Name)
-            NotifySubscribers(g.Bounds, g)
             Return g
         End Function
 
@@ -564,12 +450,11 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
             Dim g As ISHGBase = CType(pGraphObjects(name), ISHGBase)
             If g Is Nothing Then Exit Sub
             pGraphObjects.Remove(name)
-            NotifySubscribers(g.Bounds, g)
             g.Dispose()
         End Sub
 
+        ''' <summary>The library asks hosts to redraw the area; the stand-in draws nothing.</summary>
         Public Sub NotifySubscribers(ByVal area As RectangleF, ByVal obj As Object)
-            If Not pDropNotifySubscribers Then RaiseEvent SubscribersNotified(area, obj)
         End Sub
 
         ''' <summary>Links every object to this document and every layer to this manager again.</summary>
