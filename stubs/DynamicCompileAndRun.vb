@@ -21,7 +21,6 @@ Namespace TORTERIO.DynamicCompileAndRun
     Public Class CompileEngine
         Private pSource As String
         Private pEntry As String
-        Private pInMemory As Boolean ' always the case here: the assembly is emitted to memory
         Private pDebug As Boolean
         Private pNames As String ' the names the class was compiled with, Nothing before the first compile
         Private pType As Type
@@ -32,7 +31,6 @@ Namespace TORTERIO.DynamicCompileAndRun
         Public Sub New(ByVal source As String, ByVal language As LanguageType, ByVal entryName As String, ByVal inMemory As Boolean, ByVal debug As Boolean)
             pSource = source
             pEntry = entryName
-            pInMemory = inMemory
             pDebug = debug
         End Sub
 

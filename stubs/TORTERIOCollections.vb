@@ -42,17 +42,6 @@ Namespace TORTERIO.TORTERIOCollections
             End Set
         End Property
 
-        Default Public Overloads Overrides Property Item(ByVal index As Integer) As Object
-            Get
-                Return MyBase.Item(index)
-            End Get
-            Set(ByVal value As Object)
-                Dim key As Object = KeyOf(MyBase.Item(index))
-                MyBase.Item(index) = value
-                If key IsNot Nothing Then pIndex(key) = value
-            End Set
-        End Property
-
         Public Function ContainsKey(ByVal key As String) As Boolean
             Return key IsNot Nothing AndAlso pIndex.ContainsKey(key)
         End Function
@@ -63,11 +52,6 @@ Namespace TORTERIO.TORTERIOCollections
             Dim i As Integer = IndexOf(pIndex(key))
             pIndex.Remove(key)
             If i >= 0 Then MyBase.RemoveAt(i)
-        End Sub
-
-        Public Overloads Overrides Sub Remove(ByVal obj As Object)
-            Dim i As Integer = IndexOf(obj)
-            If i >= 0 Then RemoveAt(i)
         End Sub
 
         Public Overrides Sub RemoveAt(ByVal index As Integer)

@@ -39,16 +39,7 @@ Namespace TORTERIO.Utilites
 
     ''' <summary>Holds the path of the file under analysis (the library only sets it, after a failed load).</summary>
     Public Class PathAnalyser
-        Private pPathAFile As String
-
         Public Property PathAFile() As String
-            Get
-                Return pPathAFile
-            End Get
-            Set(ByVal value As String)
-                pPathAFile = value
-            End Set
-        End Property
     End Class
 
     Public Class FileUtility
