@@ -773,7 +773,8 @@ Public Class LayerSettingsManager
                     status = LayerSettingStatusEnum.On
                 End If
                 If item.Status <> status Then
-                    item.Status = status : changed = True
+                    item.Status = status
+                    changed = True
                 End If
             End If
         Next

@@ -14,12 +14,9 @@ Public MustInherit Class TORTERIODialogEditor
         Return UITypeEditorEditStyle.Modal
     End Function
 
-    ''' <summary>Shows the form through the grid's editor service, or on its own without one.</summary>
+    ''' <summary>Shows the form through the grid's editor service.</summary>
     Protected Shared Function ShowDialog(ByVal provider As IServiceProvider, ByVal Dialog As Form) As DialogResult
-        Dim svc As IWindowsFormsEditorService = Nothing
-        If provider IsNot Nothing Then svc = TryCast(provider.GetService(GetType(IWindowsFormsEditorService)), IWindowsFormsEditorService)
-        If svc Is Nothing Then Return Dialog.ShowDialog()
-        Return svc.ShowDialog(Dialog)
+        Return CType(provider.GetService(GetType(IWindowsFormsEditorService)), IWindowsFormsEditorService).ShowDialog(Dialog)
     End Function
 End Class
 

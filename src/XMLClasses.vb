@@ -70,8 +70,6 @@ Public Class XLMLTable
             For Each lNodeChild In TableNode.ChildNodes
                 If lNodeChild.NodeType = Xml.XmlNodeType.Element AndAlso lNodeChild.Name = "Row" Then
                     lNodeRow = New XLMLRow(lNodeChild, pXLMLDoc, LastNodeIndex)
-                    ' A new row wrapper starts with LastIndex of the previous row, so an unindexed
-                    ' row follows it (and its named cells are registered with that index).
                     If lNodeRow.RowIndex = 1 AndAlso Not pRows.Item(CStr(1)) Is Nothing Then
                         lNodeRow.LastIndex = LastNodeIndex
                     End If
