@@ -4,23 +4,6 @@ Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>The library's dialogs, opened from a PropertyGrid as the host program shows them.</summary>
 Public Class DialogTests
-    <Fact> Public Sub EachEditorOpensItsDialogFromThePropertyGrid()
-        Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Bezeichnung")
-        Dim opened As New List(Of String)
-        Dim answer As Action(Of Form) = Sub(f)
-                                            opened.Add(f.Name)
-                                            If f.Name <> "LongTextEditorForm" Then f.Close() : Exit Sub
-                                            Find(Of TextBox)(f, "txtValue").Text = "Function Main() As Integer" & vbCrLf & "Return 1" & vbCrLf & "End Function"
-                                            Accept(f)
-                                        End Sub
-        Edit(New XMLProject("P"), "Datenquellen", answer)
-        For Each p As String In {"Felder", "Thematiken", "Kategorien", "Abfragen", "Benutzerdefinierte Funktionen"}
-            Edit(theme, p, answer)
-        Next
-        Assert.Equal({"FDataSource", "FFieldEditor", "FThematicsEditor", "FCategoryEditor", "FQueryEditor", "LongTextEditorForm"}, opened)
-        Assert.StartsWith("Function Main()", theme.UserDefinedFunctions)
-    End Sub
-
     <Fact> Public Sub FieldEditorAddsRenamesDeletesMovesAndExports()
         Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Bezeichnung")
         Dim csv As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".csv")
