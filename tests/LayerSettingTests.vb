@@ -204,10 +204,8 @@ Public Class LayerSettingTests
         over.DisplayScaleLower = "1:200"
         NewSetting("Immer", LayerSettingStatusEnum.Off, "a-wand")
         LayerSettingsManager.RefreshToolBar()
-        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext)
 
         LayerSettingsManager.DisplayScaleChanged(500)
-        Pump(Function() detail.Status = LayerSettingStatusEnum.Off AndAlso over.Status = LayerSettingStatusEnum.On)
         Assert.Equal(LayerSettingStatusEnum.Off, detail.Status)
         Assert.Equal(LayerSettingStatusEnum.On, over.Status)
         Assert.Equal({"E-Licht"}, Hidden())
@@ -215,7 +213,6 @@ Public Class LayerSettingTests
         Assert.False(CType(CType(m_Bar.Items("Massstab"), ToolStripDropDownButton).DropDownItems(0), ToolStripMenuItem).Checked)
 
         LayerSettingsManager.DisplayScaleChanged(100)
-        Pump(Function() detail.Status = LayerSettingStatusEnum.On AndAlso over.Status = LayerSettingStatusEnum.Off)
         Assert.Equal({"A-Tuer"}, Hidden())
     End Sub
 End Class

@@ -10,7 +10,6 @@ Public Class QueryTests
     Private ReadOnly DS As TORTERIOSqlServerDS
     Private ReadOnly Theme As TORTERIOTheme
     Private ReadOnly Node As TORTERIOGraphNode
-    ' Select tokens in lower case: the stand-in matches parameter names case-sensitively (SQL Server does not).
     Private ReadOnly Adr As New TORTERIOQuery("adr", "SELECT id, plz FROM adr WHERE id = [@Nr]") With
         {.UpdateSql = "UPDATE adr SET <CurrentPropertyName> = <CurrentPropertyValue> WHERE id = [@Nr]"}
 
@@ -116,7 +115,7 @@ Public Class QueryTests
     End Sub
 
     Private Function Plz(id As Integer) As Object
-        Return DS.GetValue("SELECT plz FROM adr WHERE id = " & id)
+        Return DS.GetValue("SELECT plz FROM adr WHERE id = @id", DS.GetNewParameter("@id", id))
     End Function
 
     <Fact> Public Sub GridChangeUpdatesRowOrInsertsNewKey()
