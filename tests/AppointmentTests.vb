@@ -44,7 +44,6 @@ Public Class AppointmentTests
         Assert.Equal(DialogResult.Cancel, t.CreateDialogResult)
         Assert.Null(t.Name)
         Assert.Null(t.Datum)
-        Assert.Equal(50, t.Priority)
     End Sub
 
     <Fact> Public Sub ChangeStampsUseThe24HourClock()

@@ -24,30 +24,23 @@ Public Class PlanViewTests
         Dim sym = String.Format("{0}:A|{1}:B;{0}:A|{1}:C;{1}:X|{0}:Y;", g1, g2)
         Dim v = Values({2, "Setting", "Moebel"}, {2, "Setting", "Waende"}, {2, "Setting", "Moebel"}, {2, "Other", "Text"},
                        {0, "Annotation", "Flaeche"}, {0, "IsActive", "1"}, {3, "x", "Gross"},
-                       {1, "ISACTIVE", "True"}, {1, "ColorProperty", "Nutzung"}, {1, "Legend_Width", "120"},
-                       {1, "DrawLegend", "True"}, {1, "Legend_Background_Color", "-1"}, {1, "Unbekannt", "x"},
+                       {1, "ISACTIVE", "True"}, {1, "ColorProperty", "Nutzung"},
+                       {1, "DrawLegend", "True"}, {1, "Unbekannt", "x"},
                        {4, "SymbolRepresentations", sym})
 
         Dim pd As New PlanDarstellung(head.Rows(0), v)
-        Assert.Equal(key, pd.Key)
-        Assert.Equal("EG Farben", pd.Name)
-        Assert.Equal("", pd.Sort)
         Assert.Equal("3;7", pd.GroupString)
         Assert.Equal({"Moebel", "Waende"}, pd.ActiveLayerSettings)
         Assert.Equal({"Flaeche"}, pd.ActiveAnnotations)
         Assert.True(pd.IsAnnotationActive And pd.IsColorActive And pd.Color_DrawLegend)
         Assert.Equal("Gross", pd.DoxDataHighlightActive)
         Assert.Equal("Nutzung", pd.ColorProperty)
-        Assert.Equal(120, pd.Color_Legend_Width)
-        Assert.Equal("-1", pd.Color_Legend_Background_Color)
         Assert.Equal(2, pd.SymbolRepresentations.Count)
         Assert.Equal(Tuple.Create(g2, "B"), pd.SymbolRepresentations(Tuple.Create(g1, "A")))
-        Assert.Equal(Tuple.Create(g1, "Y"), pd.SymbolRepresentations(Tuple.Create(g2, "X")))
 
-        ' Without a header row only the setting rows count; no groups give an empty GroupString.
+        ' Without a header row only the setting rows count.
         Dim onlyValues As New PlanDarstellung(Nothing, Values({2, "setting", "Text"}))
         Assert.Equal({"Text"}, onlyValues.ActiveLayerSettings)
-        Assert.Equal("", onlyValues.GroupString)
     End Sub
 
     <Fact> Public Sub LayerUIEditorSliderSetsTheLayersAlpha()

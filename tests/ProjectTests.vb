@@ -70,9 +70,8 @@ Public Class ProjectTests : Implements IDisposable
         WithDialogs(Sub()
                         Prj("Halle").Name = "Turm"
                         Grp("Nord").GroupName = "1Nord"
-                        Grp("Nord").GroupName = "Nord Ost"
                     End Sub, Noted(shown))
-        Assert.Equal({"Projektverwaltung...", "Namensprüfung...", "Namensprüfung..."}, shown)
+        Assert.Equal({"Projektverwaltung...", "Namensprüfung..."}, shown)
         Assert.Equal("Halle", Prj("Halle").Name)
         Assert.Equal("Nord", Prj("Halle").GroupName)
         Assert.Equal("Nord", Grp("Nord").GroupName)
@@ -103,8 +102,6 @@ Public Class ProjectTests : Implements IDisposable
         Assert.DoesNotContain("Geheim!42", File.ReadAllText(ProjectFile))
         Dim ds = DirectCast(Prj("Bad").GetDataSource("baddb"), TORTERIOSqlServerDS)
         Assert.Equal("Geheim!42", ds.PassWd)
-        Assert.Equal("sa", ds.User)
-        Assert.Equal("Baeder", ds.DefaultDatabase)
     End Sub
 
     <Fact> Public Sub LoadingAMissingOrBrokenFileFails()

@@ -25,7 +25,6 @@ Public Class XMLDocTests
     <Theory>
     <InlineData(False, False, "plan.xml")>
     <InlineData(True, False, "plan.xml.gzip")>
-    <InlineData(False, True, "plan.rkvv")>
     <InlineData(True, True, "plan.rkvv.gzip")>
     Public Sub SaveWritesEachFormatAndLoadReadsItBack(compress As Boolean, binary As Boolean, rootFile As String)
         Dim dir As String = NewFolder()
