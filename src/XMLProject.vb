@@ -987,6 +987,10 @@ Public Class XMLProject : Implements ISerializable, IDeserializationCallback, IO
     End Sub
 
     Public Sub OnDeserialization(ByVal sender As Object) Implements IDeserializationCallback.OnDeserialization
+        If pActive Then
+            pActiveProject = Me
+            pActiveGroup = pGroupName
+        End If
     End Sub
 
 #End Region

@@ -29,10 +29,14 @@ Public Class ProjectTests : Implements IDisposable
         Assert.True(XMLProject.AddProject("Bad"))
     End Sub
 
+    ''' <summary>Saves the projects and loads them back into a state as fresh as a new process's.</summary>
     Private Sub SaveAndLoad()
         XMLProject.SaveProjects(ProjectFile)
         XMLProject.XMLProjects = Nothing
         XMLProject.XMLProjectGroups = Nothing
+        For Each f As String In {"pActiveProject", "pActiveGroup"}
+            GetType(XMLProject).GetField(f, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        Next
         XMLProject.LoadProjects(ProjectFile)
     End Sub
 
@@ -83,7 +87,10 @@ Public Class ProjectTests : Implements IDisposable
         Prj("Halle").Description = "Werk 2"
         XMLProject.ActiveProjectGroup = "Nord"
         XMLProject.AddProject("HALLE") ' differs only in case: saving drops it
+        Prj("Bad").Active = True
         SaveAndLoad()
+        Assert.Same(Prj("Bad"), XMLProject.ActiveProject)
+        Assert.Equal("Sued", XMLProject.ActiveProjectGroup)
 
         Assert.Equal({"Nord", "Sued"}, XMLProject.XMLProjectGroups.Cast(Of XMLProjectGroup).Select(Function(g) g.GroupName))
         Assert.Equal({"Halle", "Turm", "Bad"}, XMLProject.XMLProjects.Cast(Of XMLProject).Select(Function(p) p.Name))
