@@ -1068,6 +1068,7 @@ Public Class XMLProjectGroup : Implements IKeyValue
             Me.pGroupName = value
 
             XMLProject.XMLProjectGroups.ChangeKey(m_Name, value)
+            If XMLProject.ActiveProjectGroup = m_Name Then XMLProject.ActiveProjectGroup = value
             RaiseEvent ProjectNameChanged(Me, New ProjectNameChangedEventArgs(m_Name, value, True))
         End Set
     End Property

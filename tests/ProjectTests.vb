@@ -55,6 +55,9 @@ Public Class ProjectTests : Implements IDisposable
         Assert.Null(Grp("Nord"))
         Assert.Equal({"Werkhalle", "Turm"}, Grp("Nordost").Projects.Cast(Of String))
         Assert.Equal("Sued", Prj("Bad").GroupName)
+        Grp("Sued").GroupName = "Sued2" ' the active group
+        Assert.True(XMLProject.AddProject("Sauna"))
+        Assert.Equal("Sued2", Prj("Sauna").GroupName)
 
         halle.Active = True
         Prj("Turm").Active = True
@@ -63,9 +66,9 @@ Public Class ProjectTests : Implements IDisposable
 
         Assert.True(XMLProject.RemoveProject("Turm"))
         Assert.False(XMLProject.RemoveProject("Turm"))
-        XMLProject.RemoveProjectGroup("Sued")
+        XMLProject.RemoveProjectGroup("Sued2")
         Assert.Equal({"Nordost"}, XMLProject.XMLProjectGroups.Cast(Of XMLProjectGroup).Select(Function(g) g.GroupName))
-        Assert.Equal({"Werkhalle", "Bad"}, XMLProject.XMLProjects.Cast(Of XMLProject).Select(Function(p) p.Name))
+        Assert.Equal({"Werkhalle", "Bad", "Sauna"}, XMLProject.XMLProjects.Cast(Of XMLProject).Select(Function(p) p.Name))
     End Sub
 
     <Fact> Public Sub TakenOrInvalidNamesAreRefusedWithAMessage()
