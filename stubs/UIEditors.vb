@@ -7,7 +7,7 @@ Imports System.Windows.Forms.Design
 
 Namespace TORTERIO.UIEditors
 
-    ''' <summary>Chooses a file in an OpenFileDialog that starts at the current path.</summary>
+    ''' <summary>Chooses a file in an OpenFileDialog that starts at the current path; returns it with backslashes, as the library writes paths.</summary>
     Public Class UIFileBrowse
         Inherits UITypeEditor
 
@@ -23,13 +23,13 @@ Namespace TORTERIO.UIEditors
                     Dim dir As String = IO.Path.GetDirectoryName(cur)
                     If IO.Directory.Exists(dir) Then dlg.InitialDirectory = dir
                 End If
-                If dlg.ShowDialog() = DialogResult.OK Then Return dlg.FileName
+                If dlg.ShowDialog() = DialogResult.OK Then Return dlg.FileName.Replace("/"c, "\"c)
             End Using
             Return value
         End Function
     End Class
 
-    ''' <summary>Chooses a folder in a FolderBrowserDialog that starts at the current folder.</summary>
+    ''' <summary>Chooses a folder in a FolderBrowserDialog that starts at the current folder; returns it with backslashes.</summary>
     Public Class UIFolderBrowse
         Inherits UITypeEditor
 
@@ -40,7 +40,7 @@ Namespace TORTERIO.UIEditors
         Public Overrides Function EditValue(ByVal context As ITypeDescriptorContext, ByVal provider As IServiceProvider, ByVal value As Object) As Object
             Using dlg As New FolderBrowserDialog
                 dlg.SelectedPath = value & ""
-                If dlg.ShowDialog() = DialogResult.OK Then Return dlg.SelectedPath
+                If dlg.ShowDialog() = DialogResult.OK Then Return dlg.SelectedPath.Replace("/"c, "\"c)
             End Using
             Return value
         End Function

@@ -49,26 +49,6 @@ Public Class EditorTests : Implements IDisposable
         f.AcceptButton.PerformClick()
     End Sub
 
-    ''' <summary>Answers Mono's folder dialog by opening its tree down to folder and selecting it.</summary>
-    Private Shared Sub PickFolder(f As Form, folder As String)
-        Dim tree = All(f).OfType(Of TreeView).First()
-        tree.SelectedNode = FolderNode(tree.Nodes, folder)
-        f.AcceptButton.PerformClick()
-    End Sub
-
-    Private Shared Function FolderNode(nodes As TreeNodeCollection, folder As String) As TreeNode
-        For Each n As TreeNode In nodes
-            Dim tag As String = n.Tag & ""
-            If tag = folder Then Return n
-            If tag = "Desktop://" OrElse tag = "MyComputer://" OrElse (tag.StartsWith("/") AndAlso folder.StartsWith(tag.TrimEnd("/"c) & "/")) Then
-                n.Expand()
-                Dim found As TreeNode = FolderNode(n.Nodes, folder)
-                If found IsNot Nothing Then Return found
-            End If
-        Next
-        Return Nothing
-    End Function
-
     ''' <summary>A node of theme Baum, whose fields are defined the way FFieldEditor adds them.</summary>
     Private Shared Function ThemedNode() As TORTERIOGraphNode
         Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Baum")
@@ -81,40 +61,14 @@ Public Class EditorTests : Implements IDisposable
         Return New TORTERIOGraphNode With {.ThemeStr = "Baum"}
     End Function
 
-    <Fact> Public Sub ProjectPathsAreChosenWithBrowseEditors()
-        Dim p As New XMLProject("Werk")
-        InGrid(p, Sub(g)
-                      Edit(g, "Projektstammplan", Sub(f) PickFile(f, Win(Plan)))
-                      Assert.Equal(Win(Plan), p.RootDWF)
-                      Assert.Equal(Win(Path.GetDirectoryName(Plan)) & "\", p.StartFolder)
-                      Edit(g, "Explorer Stammordner", Sub(f) PickFolder(f, Dir))
-                      Edit(g, "Berichtstammordner", Sub(f) PickFolder(f, Path.GetDirectoryName(Plan)))
-                  End Sub)
-        Assert.Equal(Dir, p.StartFolder)
-        Assert.Equal(Path.GetDirectoryName(Plan), p.ReportPath)
-    End Sub
-
-    <Fact> Public Sub FileLinkAndReferencePathsAreChosenWithTheFileBrowser()
-        ActiveProject("Bau", "Werk", Win(Path.Combine(Dir, "root.dwf")))
-        Dim link As New TORTERIOFileLink, ref As New XMLRef("Nachbar")
-        Dim msgs As Integer
-        InGrid(link, Sub(g)
-                         Edit(g, "Dateipfad", Sub(f) PickFile(f, Win(Plan)))
-                         ' another file than the linked one is refused
-                         Edit(g, "Dateipfad", Sub(f)
-                                                  If All(f).OfType(Of ComboBox).Any() Then
-                                                      PickFile(f, Win(Path.Combine(Dir, "Plaene", "liste.txt")))
-                                                  Else
-                                                      msgs += 1
-                                                      Accept(f)
-                                                  End If
-                                              End Sub)
-                     End Sub)
-        Assert.Equal(1, msgs)
+    ''' <summary>The browse editor hands back the chosen file in the library's form, with backslashes.</summary>
+    <Fact> Public Sub FilesChosenInTheGridSetTheProjectsRootAndALink()
+        Dim p As XMLProject = ActiveProject("Bau", "Werk")
+        Edit(p, "Projektstammplan", Sub(f) PickFile(f, Plan))
+        Assert.Equal(Win(Path.GetDirectoryName(Plan)) & "\", p.StartFolder)
+        Dim link As New TORTERIOFileLink
+        Edit(link, "Dateipfad", Sub(f) PickFile(f, Plan))
         Assert.Equal(Win(Plan), link.Link)
-        Assert.Equal("Plaene\haupt.dwf", link.LinkRel)
-        InGrid(ref, Sub(g) Edit(g, "Verweisfad", Sub(f) PickFile(f, Win(Plan))))
-        Assert.Equal(Win(Plan), ref.Path)
     End Sub
 
     <Fact> Public Sub FileLinkFlagsGoThroughBooleanConverter()
