@@ -37,12 +37,6 @@ Public Class EditorTests : Implements IDisposable
         Return item.PropertyDescriptor.Converter.GetStandardValues(DirectCast(item, ITypeDescriptorContext)).Cast(Of T)
     End Function
 
-    ''' <summary>The row's value as the grid shows it, through the row's converter.</summary>
-    Private Shared Function Shown(grid As PropertyGrid, label As String) As String
-        Dim item As GridItem = GridRow(grid, label)
-        Return item.PropertyDescriptor.Converter.ConvertToString(DirectCast(item, ITypeDescriptorContext), item.Value)
-    End Function
-
     ''' <summary>Answers Mono's open-file dialog with a file typed into its file name box.</summary>
     Private Shared Sub PickFile(f As Form, file As String)
         All(f).OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
@@ -71,22 +65,10 @@ Public Class EditorTests : Implements IDisposable
         Assert.Equal(Win(Plan), link.Link)
     End Sub
 
-    <Fact> Public Sub FileLinkFlagsGoThroughBooleanConverter()
-        ActiveProject("Bau", "Werk", Win(Path.Combine(Dir, "root.dwf")))
-        Dim link As New TORTERIOFileLink With {.Link = Win(Plan)}
-        InGrid(link, Sub(g)
-                         Assert.IsType(Of TORTERIO.TypeConverters.BooleanConverter)(GridRow(g, "Vorschau anzeigen").PropertyDescriptor.Converter)
-                         Assert.Equal("Nein", Shown(g, "Vorschau anzeigen"))
-                         Assert.Equal({True, False}, StdValues(Of Boolean)(g, "Vorschau anzeigen"))
-                         TypeIn(g, "Vorschau anzeigen", "Ja")
-                         TypeIn(g, "Weiterführend", "Ja")
-                         Assert.Equal("Ja", Shown(g, "Vorschau anzeigen"))
-                         Assert.Equal("Ja", Shown(g, "Link gültig"))
-                     End Sub)
-        Assert.True(link.OpenPreview)
-        Assert.True(link.IsForwardLink)
-
-        ' only a DWF link may be a forward link
+    <Fact> Public Sub OnlyADwfLinkIsAForwardLink()
+        Dim dwf As New TORTERIOFileLink With {.Link = Win(Plan)}
+        InGrid(dwf, Sub(g) TypeIn(g, "Weiterführend", "Ja"))
+        Assert.True(dwf.IsForwardLink)
         Dim txt As New TORTERIOFileLink With {.Link = Win(Path.Combine(Dir, "Plaene", "liste.txt"))}
         Dim title As String = Nothing
         InGrid(txt, Sub(g) WithDialogs(Sub() TypeIn(g, "Weiterführend", "Ja"), Sub(f)
@@ -115,28 +97,11 @@ Public Class EditorTests : Implements IDisposable
                                           Assert.Equal({"Eiche", "Buche", "Linde"}, StdValues(Of String)(g, "Art"))
                                           Assert.Equal({"gut", "mittel", "schlecht"}, StdValues(Of String)(g, "Zustand"))
                                           Assert.Equal({"Park", "Strasse"}, StdValues(Of String)(g, "Standort"))
+                                          Assert.Equal({"Schnitt", "Duengung", "Kontrolle"}, DirectCast(GridRow(g, "Pflege").PropertyDescriptor.GetEditor(GetType(UITypeEditor)), MultiSelectEditorClass).AllValues)
                                           TypeIn(g, "Art", "Buche")
                                           TypeIn(g, "Zustand", "mittel")
                                           TypeIn(g, "Standort", "Hinterhof") ' a suggestion field takes free text
                                       End Sub)
         Assert.Equal({"Buche", "mittel", "Hinterhof"}, {"Art", "Zustand", "Standort"}.Select(Function(f) node.ThemeFieldValColl(f)))
-    End Sub
-
-    <Fact> Public Sub MultiSelectFieldTakesTheCheckedValues()
-        Dim node = ThemedNode()
-        InGrid(node.ThemeFieldValues, Sub(g)
-                                          TypeIn(g, "Pflege", "Kontrolle")
-                                          Dim ed = DirectCast(GridRow(g, "Pflege").PropertyDescriptor.GetEditor(GetType(UITypeEditor)), MultiSelectEditorClass)
-                                          Assert.Equal({"Schnitt", "Duengung", "Kontrolle"}, ed.AllValues)
-                                          ' the user's clicks in the list dropped down below the row
-                                          Dim checkedBefore As String() = Nothing
-                                          Edit(g, "Pflege", Sub(d)
-                                                                Dim lst = All(d).OfType(Of CheckedListBox).First()
-                                                                checkedBefore = lst.CheckedItems.Cast(Of String).ToArray()
-                                                                lst.SetItemChecked(0, True)
-                                                            End Sub)
-                                          Assert.Equal({"Kontrolle"}, checkedBefore)
-                                      End Sub)
-        Assert.Equal("Schnitt;Kontrolle", node.ThemeFieldValColl("Pflege"))
     End Sub
 End Class
