@@ -63,7 +63,7 @@ Module Program
         Application.Run(form)
     End Sub
 
-    ''' <summary>A theme with one field and one polyline carrying a graph node, as the host program makes them.</summary>
+    ''' <summary>A theme with one field and one polyline on a layer carrying a graph node, as the host program makes them.</summary>
     Private Sub AddSampleData(doc As XMLDoc)
         Dim theme As New TORTERIOTheme("Raeume")
         Dim field As DataRow = theme.FieldTable.NewRow
@@ -76,6 +76,8 @@ Module Program
         doc.Themes.Add(theme, theme.ThemeName)
 
         Dim line = doc.GraphDoc.AddPolyLine("Raum1", {New TORTERIOPoint(0, 0), New TORTERIOPoint(10, 0), New TORTERIOPoint(10, 5)})
+        doc.GraphDoc.LayerManager.AddLayer("Raeume") ' XMLDoc.Save writes each object into its layer's file
+        line.LayerName = "Raeume"
         Dim node As New TORTERIOGraphNode()
         node.GElement = line
         line.AttachedObjects = node
