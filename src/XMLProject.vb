@@ -987,6 +987,10 @@ Public Class XMLProject : Implements ISerializable, IDeserializationCallback, IO
     End Sub
 
     Public Sub OnDeserialization(ByVal sender As Object) Implements IDeserializationCallback.OnDeserialization
+        If pActive Then
+            pActiveProject = Me
+            pActiveGroup = pGroupName
+        End If
     End Sub
 
 #End Region
@@ -1064,6 +1068,7 @@ Public Class XMLProjectGroup : Implements IKeyValue
             Me.pGroupName = value
 
             XMLProject.XMLProjectGroups.ChangeKey(m_Name, value)
+            If XMLProject.ActiveProjectGroup = m_Name Then XMLProject.ActiveProjectGroup = value
             RaiseEvent ProjectNameChanged(Me, New ProjectNameChangedEventArgs(m_Name, value, True))
         End Set
     End Property
