@@ -10,6 +10,7 @@ Public Class FDataSourceWiz
     Private pDataSource As TORTERIODataSource
     Private pConnSuccessfullyTested As Boolean = False
     Private pFailSave As Boolean
+    Private pFailSaveConnection As TORTERIOSqlServerDS
 
     'Property
 
@@ -63,6 +64,7 @@ Public Class FDataSourceWiz
                     chkIntSec.Checked = s.IntegratedSecurityBool
                     txtUser.Text = s.User
                     txtPassWd.Text = s.PassWd
+                    pFailSaveConnection = s.FailSaveConnection
                 Case GetType(TORTERIOAccessDS).Name
                     cmbDataSourceType.SelectedIndex = 0
                     Dim a As TORTERIOAccessDS = pDataSource
@@ -135,7 +137,6 @@ Public Class FDataSourceWiz
                 Else
                     pDB = New TORTERIOSqlServerDS(txtMDBPath.Text, txtDefDb.Text, txtUser.Text, txtPassWd.Text)
                 End If
-                If TypeOf pDataSource Is TORTERIOSqlServerDS Then CType(pDB, TORTERIOSqlServerDS).FailSaveConnection = CType(pDataSource, TORTERIOSqlServerDS).FailSaveConnection
             Case 2
                 'Excel
         End Select
@@ -162,6 +163,7 @@ Public Class FDataSourceWiz
                         ' The connection is opened only as a test and closed right away.
                         pDB.CloseConnection()
                         pDataSource = pDB
+                        If TypeOf pDB Is TORTERIOSqlServerDS Then CType(pDB, TORTERIOSqlServerDS).FailSaveConnection = pFailSaveConnection
                     Else
                         ' LastError can be Nothing, and then the message shows no detail.
                         If Not pDB.LastError Is Nothing Then
@@ -213,7 +215,7 @@ Public Class FDataSourceWiz
                 txtDefDb.Visible = True
                 lblMDBPath.Text = "Server Name:"
                 cmdMDBPath.Visible = False
-                cmdFailSaveServer.Visible = True
+                cmdFailSaveServer.Visible = Not pFailSave
             Case 2
                 'Excel
         End Select
@@ -229,11 +231,8 @@ Public Class FDataSourceWiz
     Private Sub cmdFailSaveServer_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdFailSaveServer.Click
         'FailSafe Verbindung definieren
         Dim wiz As New FDataSourceWiz(True)
-        ' The fail-save connection can only be edited once pDataSource exists, which means after
-        ' loading or a successful test.
-        If Not pDataSource Is Nothing Then wiz.DataSource = CType(pDataSource, TORTERIOSqlServerDS).FailSaveConnection
-        wiz.ShowDialog(Me)
-        ' A cancelled child wizard returns Nothing, which clears the fail-save connection.
-        If Not pDataSource Is Nothing Then CType(pDataSource, TORTERIOSqlServerDS).FailSaveConnection = CType(wiz.DataSource, TORTERIOSqlServerDS)
+        ' The fail-save connection is kept apart and joined to the source after a successful test.
+        wiz.DataSource = pFailSaveConnection
+        If wiz.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then pFailSaveConnection = CType(wiz.DataSource, TORTERIOSqlServerDS)
     End Sub
 End Class

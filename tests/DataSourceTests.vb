@@ -84,7 +84,7 @@ Public Class DataSourceTests
         Dim msgs = Drive(Sub(h) WithDialogs(Sub() wiz.ShowDialog(), h),
                          Sub(f)
                              Fill(f, "Haupt", first.Port, "pw")
-                             Click(f, "cmdTestConn", "cmdFailSaveServer", "cmdOK")
+                             Click(f, "cmdFailSaveServer", "cmdTestConn", "cmdOK")
                          End Sub,
                          Sub(f)
                              Fill(f, "Reserve", Fx.Srv.Port, "pw")
@@ -113,6 +113,25 @@ Public Class DataSourceTests
         Assert.StartsWith("Der angegebene Name für die Verbindung ist leider nicht gültig!", msgs(1))
         Assert.Equal({"Nicht Erfolgreich! ", "Datenquelle konnte nicht erfolgreich getestet werden!"}, msgs.Skip(2))
         Assert.Null(wiz.DataSource)
+
+        ' Edit: the fail-save wizard has no fail-save button and its Abbrechen keeps the fail-save; a wrong main password fails.
+        Dim offered As Boolean = True
+        wiz = New FDataSourceWiz With {.DataSource = ds}
+        msgs = Drive(Sub(h) WithDialogs(Sub() wiz.ShowDialog(), h),
+                     Sub(f)
+                         Click(f, "cmdFailSaveServer")
+                         Fill(f, "Haupt", Fx.Srv.Port, "falsch")
+                         Click(f, "cmdTestConn")
+                         Fill(f, "Haupt", Fx.Srv.Port, "pw")
+                         Click(f, "cmdOK")
+                     End Sub,
+                     Sub(f)
+                         offered = Find(Of Button)(f, "cmdFailSaveServer").Visible
+                         Click(f, "cmdCancel")
+                     End Sub)
+        Assert.False(offered)
+        Assert.StartsWith("Nicht Erfolgreich!", Assert.Single(msgs))
+        Assert.Equal("127.0.0.1," & Fx.Srv.Port, CType(wiz.DataSource, TORTERIOSqlServerDS).FailSaveConnection.ServerName)
     End Sub
 
     <Fact> Public Sub ProjectGridListsAddsEditsAndDeletesSources()
