@@ -122,11 +122,10 @@ Public Class FDataSource
         ' outcomes.
         prgDSProp.SelectedObject = Nothing
         If m_frmDsWiz.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
-            ' The edited source replaces the old entry by removal and append, so it moves to the
-            ' end of the list.
-            pDataSources.Remove(trvDataSources.SelectedNode.Tag)
+            ' The edited source replaces the old entry in its place, and the node shows its name.
+            pDataSources(pDataSources.IndexOf(trvDataSources.SelectedNode.Tag)) = m_frmDsWiz.DataSource
             trvDataSources.SelectedNode.Tag = m_frmDsWiz.DataSource
-            pDataSources.Add(m_frmDsWiz.DataSource)
+            trvDataSources.SelectedNode.Text = m_frmDsWiz.DataSource.Name
             prgDSProp.SelectedObject = m_frmDsWiz.DataSource
             prgDSProp.Refresh()
         Else

@@ -136,8 +136,8 @@ Public Class DataSourceTests
 
     <Fact> Public Sub ProjectGridListsAddsEditsAndDeletesSources()
         Dim p As XMLProject = ActiveProject("G9", "P9")
-        p.DataSources = New ArrayList From {Fx.NewSource("Alt")}
-        Dim listed As String() = Nothing, shown As Object = Nothing, editing As String = Nothing
+        p.DataSources = New ArrayList From {Fx.NewSource("Alt"), Fx.NewSource("Zwei")}
+        Dim listed As String() = Nothing, shown As Object = Nothing, editing As String = Nothing, after As String() = Nothing
         Drive(Sub(h) Edit(p, "Datenquellen", h),
               Sub(f)
                   Dim tree = Find(Of TreeView)(f, "trvDataSources")
@@ -148,6 +148,7 @@ Public Class DataSourceTests
                   Click(f, "cmdEdit")
                   tree.SelectedNode = tree.Nodes(0)
                   tree.ContextMenuStrip.Items("LöschenToolStripMenuItem").PerformClick()
+                  after = tree.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text).ToArray()
                   Click(f, "cmdOK")
               End Sub,
               Sub(f)
@@ -156,14 +157,16 @@ Public Class DataSourceTests
               End Sub,
               Sub(f)
                   editing = Find(Of TextBox)(f, "txtConnName").Text & "@" & Find(Of TextBox)(f, "txtMDBPath").Text
+                  Find(Of TextBox)(f, "txtConnName").Text = "Erst"
                   Find(Of TextBox)(f, "txtDefDb").Text = "andere"
                   Click(f, "cmdOK")
               End Sub)
-        Assert.Equal({"Alt"}, listed)
+        Assert.Equal({"Alt", "Zwei"}, listed)
         Assert.Equal("127.0.0.1," & Fx.Srv.Port, shown)
-        Assert.Equal("Neu@127.0.0.1," & Fx.Srv.Port, editing)
-        Dim kept = CType(Assert.Single(p.DataSources), TORTERIOSqlServerDS)
-        Assert.Equal({"Neu", "andere"}, {kept.Name, kept.DefaultDatabase})
+        Assert.Equal("Zwei@127.0.0.1," & Fx.Srv.Port, editing)
+        Assert.Equal({"Erst", "Neu"}, after)
+        Assert.Equal({"Erst", "Neu"}, p.DataSources.Cast(Of TORTERIOSqlServerDS).Select(Function(d) d.Name))
+        Assert.Equal("andere", CType(p.DataSources(0), TORTERIOSqlServerDS).DefaultDatabase)
     End Sub
 
     <Fact> Public Sub SqlServerSourceReadsCatalogTablesAndValues()
