@@ -573,10 +573,9 @@ Public NotInheritable Class TORTERIOSqlServerDS
                 If Params IsNot Nothing AndAlso Params.Length > 0 Then coms.Parameters.AddRange(Params)
                 Dim tbl As New DataTable
                 Dim startTime As Double = Microsoft.VisualBasic.DateAndTime.Timer
-                ' With CloseConnection, closing the reader also closes this thread's connection,
-                ' even one the caller opened. The entry stays in pConnections in the Closed state,
-                ' and the next call reopens it.
-                tbl.Load(coms.ExecuteReader(CommandBehavior.CloseConnection))
+                ' Only a connection this call opened is closed with the reader. The entry stays in
+                ' pConnections in the Closed state, and the next call reopens it.
+                tbl.Load(coms.ExecuteReader(If(Openet, CommandBehavior.CloseConnection, CommandBehavior.Default)))
                 LogTime(Microsoft.VisualBasic.DateAndTime.Timer - startTime, coms.CommandText, Nothing)
                 Return tbl
             Else

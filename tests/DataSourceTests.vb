@@ -211,13 +211,12 @@ Public Class DataSourceTests
         ds.ExcecuteProcedure("Buche", tr, P("@id", 6), P("@text", "f"))
         Assert.Equal("Anna", ds.ExcecuteProcedureSkalar("KundeVon", tr, P("@ort", "Bonn")))
         tr.Commit()
-        ' ExcecuteProcedureQuery closes the connection with its reader, which rolls the transaction back.
         tr = ds.Connection.BeginTransaction()
         ds.ExcecuteProcedure("Buche", tr, P("@id", 7), P("@text", "g"))
         Assert.Equal({"Bert"}, Col(ds.ExcecuteProcedureQuery("KundeVon", tr, P("@ort", "Koeln")), "name"))
-        Assert.ThrowsAny(Of InvalidOperationException)(Sub() tr.Commit())
+        tr.Commit()
         ds.CloseConnection()
-        Assert.Equal({1, 2, 3, 6}, Col(ds.RunQuery("SELECT id FROM Buchung ORDER BY id"), "id").Select(Function(v) CInt(v)))
+        Assert.Equal({1, 2, 3, 6, 7}, Col(ds.RunQuery("SELECT id FROM Buchung ORDER BY id"), "id").Select(Function(v) CInt(v)))
     End Sub
 
     <Fact> Public Sub SqlErrorsAreReportedAndTheSourceStaysUsable()
