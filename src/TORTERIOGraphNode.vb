@@ -496,7 +496,7 @@ Public Class TORTERIOGraphNode
     End Sub
     Private Sub AddDBFieldThemeRefProperty(ByVal tThemeFieldValues As TORTERIOTypeDescriptor, ByVal tRow As DataRow, _
               ByVal tCol As DataColumn, ByVal tDataCategory As String, ByVal tQueries As Generic.Dictionary(Of String, DataTable), ByVal Report As Boolean)
-        Dim tVal As String = ""
+        Dim tVal As String = tThemeFieldValues(tCol.ColumnName) & ""
         Dim tEditable As Boolean = True
         Dim ValRO As Object
         Dim Editor As UITypeEditor = Nothing
@@ -539,8 +539,8 @@ Public Class TORTERIOGraphNode
         End If
         ValRO = tRow(ThemeFieldCols.ReadOnlyF)
         If IsDBNull(ValRO) Then ValRO = True
-        ' The first-pass entry for this DB field is removed so that the query-based value
-        ' replaces it and does not sit beside it.
+        ' The first-pass entry for this DB field (its binding's value, kept above unless a query
+        ' gives one) is removed so that this one replaces it and does not sit beside it.
         tThemeFieldValues.RemoveProperty(tCol.ColumnName)
         AddProperty(tThemeFieldValues, tCol.ColumnName, tRow(ThemeFieldCols.DisplayName).ToString, _
                     tType, tVal, tDataCategory, Editor, Converter, CType(tRow(ThemeFieldCols.ReadOnlyF), Boolean))

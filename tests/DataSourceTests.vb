@@ -240,7 +240,7 @@ Public Class DataSourceTests
         Dim doc As XMLDoc = UseDoc()
         Dim theme As TORTERIOTheme = NewTheme(doc, "Kunde")
         AddField(theme, "Name", TORTERIOTheme.ThemeFieldDataTyp.ChoiceField)
-        AddField(theme, "Ort", editor:="Auswahl")
+        AddField(theme, "Ort", TORTERIOTheme.ThemeFieldDataTyp.DBField, editor:="Auswahl")
 
         Dim columns As Object() = Nothing, tried As Object = Nothing
         Dim clickCell = Sub(f As Form, field As String)
@@ -298,6 +298,7 @@ Public Class DataSourceTests
                           End Function
             Assert.Equal({"Anna", "Bert"}, choices("Name"))
             Assert.Equal({"Koeln"}, choices("Ort"))
+            Assert.Equal("Koeln", GridRow(grid, "Ort").Value)
         End Using
     End Sub
 End Class
