@@ -427,8 +427,8 @@ Public Class FDataSourceSelector
 
     Private Sub cmdResetDatabinding_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdResetDatabinding.Click
         If MsgBox("Achtung, die definitionen für die Datenanbindung gehen verloren! Wollen Sie die Werte wirklich zurücksetzen?", CType(vbQuestion + vbYesNo, Microsoft.VisualBasic.MsgBoxStyle), "Datenanbindung...") = MsgBoxResult.Yes Then
-            ' Only DataString is cleared. DataBinding keeps the binding parsed at load.
             pDataString = ""
+            pDataBinding = New TORTERIODataBinding
             Me.Close()
         End If
     End Sub

@@ -300,5 +300,14 @@ Public Class DataSourceTests
             Assert.Equal({"Koeln"}, choices("Ort"))
             Assert.Equal("Koeln", GridRow(grid, "Ort").Value)
         End Using
+
+        ' Datenbindung aufheben: the field no longer names the source.
+        Drive(Sub(h) Edit(theme, "Felder", h),
+              Sub(f)
+                  clickCell(f, "Name")
+                  Click(f, "cmdOK")
+              End Sub,
+              Sub(f) Click(f, "cmdResetDatabinding"))
+        Assert.Equal("", theme.GetField("Name")(TORTERIOTheme.ThemeFieldCols.DataSource).ToString)
     End Sub
 End Class
