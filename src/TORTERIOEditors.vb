@@ -98,8 +98,8 @@ Public Class TORTERIOThemeQueryEditor
     Public Overrides Function EditValue(ByVal context As ITypeDescriptorContext, ByVal provider As IServiceProvider, ByVal value As Object) As Object
         Dim Theme As TORTERIOTheme = CType(context.Instance, TORTERIOTheme)
         Using frm As New FQueryEditor
-            frm.Queries = Theme.Queries
-            ' The form starts a new list when the theme has none; it is kept on OK.
+            frm.Queries = If(Theme.Queries Is Nothing, Nothing, New ArrayList(Theme.Queries))
+            ' The form works on a copy of the list (a new one when the theme has none); it is kept on OK.
             If ShowDialog(provider, frm) = DialogResult.OK Then Theme.Queries = frm.Queries
         End Using
         Return value

@@ -79,6 +79,12 @@ Public Class QueryTests
         Assert.Equal("kunde,ort,adr", shown)
         Assert.Equal("adr,ort", Names(Theme.Queries))
         Assert.Same(Adr, Theme.Queries(0))
+        Edit(Theme, "Abfragen", Sub(f) ' a deletion, then Abbrechen: "Wollen Sie die Änderungen wirklich verwerfen?" Yes
+                                    Find(Of ListView)(f, "lstQueries").Items(0).Selected = True
+                                    Click(f, "cmdDelete")
+                                    Click(f, "Cancel_Button")
+                                End Sub)
+        Assert.Equal("adr,ort", Names(Theme.Queries))
     End Sub
 
     <Fact> Public Sub DesignerOpensWithQuerySqlAndSavesItBack()
