@@ -84,7 +84,7 @@ Public Class DataSourceTests
         Dim msgs = Drive(Sub(h) WithDialogs(Sub() wiz.ShowDialog(), h),
                          Sub(f)
                              Fill(f, "Haupt", first.Port, "pw")
-                             Click(f, "cmdTestConn", "cmdFailSaveServer", "cmdOK")
+                             Click(f, "cmdFailSaveServer", "cmdTestConn", "cmdOK")
                          End Sub,
                          Sub(f)
                              Fill(f, "Reserve", Fx.Srv.Port, "pw")
@@ -113,12 +113,31 @@ Public Class DataSourceTests
         Assert.StartsWith("Der angegebene Name für die Verbindung ist leider nicht gültig!", msgs(1))
         Assert.Equal({"Nicht Erfolgreich! ", "Datenquelle konnte nicht erfolgreich getestet werden!"}, msgs.Skip(2))
         Assert.Null(wiz.DataSource)
+
+        ' Edit: the fail-save wizard has no fail-save button and its Abbrechen keeps the fail-save; a wrong main password fails.
+        Dim offered As Boolean = True
+        wiz = New FDataSourceWiz With {.DataSource = ds}
+        msgs = Drive(Sub(h) WithDialogs(Sub() wiz.ShowDialog(), h),
+                     Sub(f)
+                         Click(f, "cmdFailSaveServer")
+                         Fill(f, "Haupt", Fx.Srv.Port, "falsch")
+                         Click(f, "cmdTestConn")
+                         Fill(f, "Haupt", Fx.Srv.Port, "pw")
+                         Click(f, "cmdOK")
+                     End Sub,
+                     Sub(f)
+                         offered = Find(Of Button)(f, "cmdFailSaveServer").Visible
+                         Click(f, "cmdCancel")
+                     End Sub)
+        Assert.False(offered)
+        Assert.StartsWith("Nicht Erfolgreich!", Assert.Single(msgs))
+        Assert.Equal("127.0.0.1," & Fx.Srv.Port, CType(wiz.DataSource, TORTERIOSqlServerDS).FailSaveConnection.ServerName)
     End Sub
 
     <Fact> Public Sub ProjectGridListsAddsEditsAndDeletesSources()
         Dim p As XMLProject = ActiveProject("G9", "P9")
-        p.DataSources = New ArrayList From {Fx.NewSource("Alt")}
-        Dim listed As String() = Nothing, shown As Object = Nothing, editing As String = Nothing
+        p.DataSources = New ArrayList From {Fx.NewSource("Alt"), Fx.NewSource("Zwei")}
+        Dim listed As String() = Nothing, shown As Object = Nothing, editing As String = Nothing, after As String() = Nothing
         Drive(Sub(h) Edit(p, "Datenquellen", h),
               Sub(f)
                   Dim tree = Find(Of TreeView)(f, "trvDataSources")
@@ -129,6 +148,7 @@ Public Class DataSourceTests
                   Click(f, "cmdEdit")
                   tree.SelectedNode = tree.Nodes(0)
                   tree.ContextMenuStrip.Items("LöschenToolStripMenuItem").PerformClick()
+                  after = tree.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text).ToArray()
                   Click(f, "cmdOK")
               End Sub,
               Sub(f)
@@ -137,14 +157,16 @@ Public Class DataSourceTests
               End Sub,
               Sub(f)
                   editing = Find(Of TextBox)(f, "txtConnName").Text & "@" & Find(Of TextBox)(f, "txtMDBPath").Text
+                  Find(Of TextBox)(f, "txtConnName").Text = "Erst"
                   Find(Of TextBox)(f, "txtDefDb").Text = "andere"
                   Click(f, "cmdOK")
               End Sub)
-        Assert.Equal({"Alt"}, listed)
+        Assert.Equal({"Alt", "Zwei"}, listed)
         Assert.Equal("127.0.0.1," & Fx.Srv.Port, shown)
-        Assert.Equal("Neu@127.0.0.1," & Fx.Srv.Port, editing)
-        Dim kept = CType(Assert.Single(p.DataSources), TORTERIOSqlServerDS)
-        Assert.Equal({"Neu", "andere"}, {kept.Name, kept.DefaultDatabase})
+        Assert.Equal("Zwei@127.0.0.1," & Fx.Srv.Port, editing)
+        Assert.Equal({"Erst", "Neu"}, after)
+        Assert.Equal({"Erst", "Neu"}, p.DataSources.Cast(Of TORTERIOSqlServerDS).Select(Function(d) d.Name))
+        Assert.Equal("andere", CType(p.DataSources(0), TORTERIOSqlServerDS).DefaultDatabase)
     End Sub
 
     <Fact> Public Sub SqlServerSourceReadsCatalogTablesAndValues()
@@ -189,13 +211,12 @@ Public Class DataSourceTests
         ds.ExcecuteProcedure("Buche", tr, P("@id", 6), P("@text", "f"))
         Assert.Equal("Anna", ds.ExcecuteProcedureSkalar("KundeVon", tr, P("@ort", "Bonn")))
         tr.Commit()
-        ' ExcecuteProcedureQuery closes the connection with its reader, which rolls the transaction back.
         tr = ds.Connection.BeginTransaction()
         ds.ExcecuteProcedure("Buche", tr, P("@id", 7), P("@text", "g"))
         Assert.Equal({"Bert"}, Col(ds.ExcecuteProcedureQuery("KundeVon", tr, P("@ort", "Koeln")), "name"))
-        Assert.ThrowsAny(Of InvalidOperationException)(Sub() tr.Commit())
+        tr.Commit()
         ds.CloseConnection()
-        Assert.Equal({1, 2, 3, 6}, Col(ds.RunQuery("SELECT id FROM Buchung ORDER BY id"), "id").Select(Function(v) CInt(v)))
+        Assert.Equal({1, 2, 3, 6, 7}, Col(ds.RunQuery("SELECT id FROM Buchung ORDER BY id"), "id").Select(Function(v) CInt(v)))
     End Sub
 
     <Fact> Public Sub SqlErrorsAreReportedAndTheSourceStaysUsable()
@@ -218,7 +239,7 @@ Public Class DataSourceTests
         Dim doc As XMLDoc = UseDoc()
         Dim theme As TORTERIOTheme = NewTheme(doc, "Kunde")
         AddField(theme, "Name", TORTERIOTheme.ThemeFieldDataTyp.ChoiceField)
-        AddField(theme, "Ort", editor:="Auswahl")
+        AddField(theme, "Ort", TORTERIOTheme.ThemeFieldDataTyp.DBField, editor:="Auswahl")
 
         Dim columns As Object() = Nothing, tried As Object = Nothing
         Dim clickCell = Sub(f As Form, field As String)
@@ -276,6 +297,16 @@ Public Class DataSourceTests
                           End Function
             Assert.Equal({"Anna", "Bert"}, choices("Name"))
             Assert.Equal({"Koeln"}, choices("Ort"))
+            Assert.Equal("Koeln", GridRow(grid, "Ort").Value)
         End Using
+
+        ' Datenbindung aufheben: the field no longer names the source.
+        Drive(Sub(h) Edit(theme, "Felder", h),
+              Sub(f)
+                  clickCell(f, "Name")
+                  Click(f, "cmdOK")
+              End Sub,
+              Sub(f) Click(f, "cmdResetDatabinding"))
+        Assert.Equal("", theme.GetField("Name")(TORTERIOTheme.ThemeFieldCols.DataSource).ToString)
     End Sub
 End Class
