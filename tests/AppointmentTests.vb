@@ -91,6 +91,7 @@ Public Class AppointmentTests
         Dim r2 As TORTERIOGraphNode = AddNode(main, "R2", "Raum", "TORTERIO", {"Nr=2", "Art=b"})
         r2.Termine = Col("Wartung")
         r2.GElement.Selected = True
+        main.GraphDoc.AddText("T1", New TORTERIOGeometrics.TORTERIOPoint(0, 0), "Notiz") ' an annotation, without a node
         main.Save(True)
         Dim haus As XMLDoc = NewDrawing("sub/Haus")
         AddNode(haus, "H1", "Raum", "TORTERIO", {"Nr=3", "Art=c"}).Termine = Col("Abnahme")

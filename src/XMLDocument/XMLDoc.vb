@@ -1054,7 +1054,7 @@ Namespace XMLDocument
             Dim TTermine As New ArrayList
             If RObjects = XMLReport.ReportObjects.CurrentXMLDoc Then
                 For Each GrOb As ISHGBase In CurrentXMLDoc.GraphDoc.GraphObjects
-                    TermineFromGraphNode(CType(GrOb.AttachedObjects, TORTERIOGraphNode), TTermine)
+                    If Not GrOb.AttachedObjects Is Nothing Then TermineFromGraphNode(CType(GrOb.AttachedObjects, TORTERIOGraphNode), TTermine)
                 Next
             ElseIf RObjects = XMLReport.ReportObjects.Selected Then
                 For Each GrOb As ISHGBase In CurrentXMLDoc.GraphDoc.SelectedObjects
