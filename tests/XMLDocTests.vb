@@ -90,6 +90,30 @@ Public Class XMLDocTests
     End Sub
 
     <Fact>
+    Public Sub FirstLoadedDrawingTakesDeliveriesWithNewAndKnownThemes()
+        Dim dir As String = NewFolder()
+        NewDoc().Save(Path.Combine(dir, "plan.xml"), True)
+        For Each t As String In {"Tuer", "Raum"} ' a new theme, and the drawing's theme with a new field
+            Dim imp As New XMLDoc With {.ToImport = True}
+            imp.GraphDoc.LayerManager.AddLayer("TORTERIO")
+            imp.GraphDoc.LayerManager.AddLayer("L" & t, "TORTERIO")
+            NewTheme(imp, t, "Farbe").UpdateThemeDataTable()
+            Dim n As TORTERIOGraphNode = AddNode(imp, t, Nothing, "L" & t)
+            n.ImportedTheme = t
+            n.ImportedValues = New Specialized.NameValueCollection From {{"FARBE", "rot"}}
+            imp.Save(Path.Combine(dir, "plan_" & t & ".xml"), True)
+        Next
+        For Each pass As Integer In {1, 2} ' loaded before the host sets MainXMLDoc; the second load reads what the first saved
+            XMLDoc.MainXMLDoc = Nothing
+            Dim loaded As XMLDoc = XMLDoc.LoadFromXML(Path.Combine(dir, "plan.xml"), False, True)
+            XMLDoc.MainXMLDoc = loaded
+            Assert.Equal({"Flur", "Buero"}, {Node(loaded, "W1").ThemeFieldValColl("Nutzung"), Node(loaded, "R1").ThemeFieldValColl("Nutzung")})
+            Assert.Equal(2, loaded.GraphNodes.Cast(Of TORTERIOGraphNode).Count(Function(g) g.ThemeFieldValColl("Farbe") = "rot"))
+            Assert.NotNull(CType(loaded.Themes("Raum"), TORTERIOTheme).GetField("Farbe"))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub SyncNodesCarriesRenamedAndDeletedFieldsIntoEveryNode()
         Dim doc As XMLDoc = NewDoc()
         Dim theme As TORTERIOTheme = CType(doc.Themes("Raum"), TORTERIOTheme)

@@ -294,10 +294,6 @@ Namespace XMLDocument
         Public Shared Function LoadFromXML_Seq(ByVal Path As String, Optional ByVal Compressed As Boolean = False, Optional ByVal SupressMessages As Boolean = False, Optional ByVal BinarySaveOnImport As Boolean = False) As XMLDoc
             Dim t1 As Double = Microsoft.VisualBasic.DateAndTime.Timer
             Try
-                If (MainXMLDoc Is Nothing) Then
-                    MainXMLDoc = New XMLDoc
-                    MainXMLDoc.XMLPath = Path
-                End If
                 Dim BuildLayerTree As Boolean = False
                 Dim TmpRootXMLDoc As XMLDoc = Nothing
 
@@ -306,6 +302,7 @@ Namespace XMLDocument
                 Else
                     Path = TmpRootXMLDoc.XMLPath
                 End If
+                If MainXMLDoc Is Nothing Then MainXMLDoc = TmpRootXMLDoc ' the first drawing loaded is the main one, its themes take the imports
                 TmpRootXMLDoc.XMLPath = Path
                 TmpRootXMLDoc.Compress = Compressed
                 TmpRootXMLDoc.Binary = BinarySaveOnImport
@@ -421,7 +418,7 @@ Namespace XMLDocument
                 If BuildLayerTree Then
                     TmpRootXMLDoc.ToImport = False
                     TmpRootXMLDoc.Save()
-                    MainXMLDoc.Save()
+                    If MainXMLDoc IsNot TmpRootXMLDoc Then MainXMLDoc.Save()
                 End If
 
             Catch ex As Exception
@@ -991,7 +988,7 @@ Namespace XMLDocument
                             '===============================================
                         Else
                             CType(pMainXMLDoc.Themes, TORTERIOCollections.TORTERIOHashArrayList).Add(Theme, Theme.GetKey)
-                            If Not ParXMLDoc Is Nothing Then
+                            If Not ParXMLDoc Is Nothing AndAlso ParXMLDoc IsNot pMainXMLDoc Then
                                 CType(ParXMLDoc.Themes, TORTERIOCollections.TORTERIOHashArrayList).Add(Theme, Theme.GetKey)
                             End If
                         End If
