@@ -97,7 +97,8 @@ Public Class FileDataProvider
     End Function
     Public Function RemoveFile(ByVal file As String) As Boolean Implements IFileDataProvider.RemoveFile
 
-        If m_Documents.ContainsKey(file.ToLower) Then m_Documents.Remove(file.ToLower)
+        RemoveFile = m_Documents.Remove(file.ToLower) Or (m_Files IsNot Nothing AndAlso m_Files.Any(Function(A) A.ToLower = file.ToLower))
+        If m_Files IsNot Nothing Then m_Files = m_Files.Where(Function(A) A.ToLower <> file.ToLower).ToArray
 
     End Function
     Public Sub ClearFiles() Implements IFileDataProvider.ClearFiles
@@ -132,7 +133,7 @@ Public Class FileDataProvider
     Public Function ReadData(ByVal Doc As XMLDocument.XMLDoc, ByVal OnlySelected As Boolean, ByVal publishData As Boolean) As Object Implements IFileDataProvider.ReadData
         Me.m_OnlySelected = OnlySelected
         Me.m_PublishData = publishData
-        m_Documents.Add(Doc.XMLPath.ToLower, Doc)
+        m_Documents(Doc.XMLPath.ToLower) = Doc
         Me.m_AsyncFileWorker.RunWorkerAsync()
         Return True
     End Function

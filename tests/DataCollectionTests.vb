@@ -73,6 +73,13 @@ Public Class DataCollectionTests
         Dim h1 = infos.Single(Function(i) i.ElementKey = "H1")
         Assert.EndsWith("Haus.xml", h1.DocumentPath)
         Assert.Equal("Lager", h1.Row("Art"))
+        ' The current drawing read on its own, a removed file left out.
+        fdp = New FileDataProvider()
+        fdp.AddFile(Path.Combine(Root, "sub/Haus.xml"))
+        Assert.True(fdp.RemoveFile(Path.Combine(Root, "sub/Haus.xml")))
+        fdp.ReadData(main, False, True)
+        fdp.Wait()
+        Assert.Equal({"R1", "R2"}, fdp.ExtendedRowInfos.Values.Select(Function(i) i.ElementKey).OrderBy(Function(k) k).ToArray())
     End Sub
 
     ''' <summary>Restores itself through IExtSerializeable and has no deserialization constructor.</summary>
