@@ -192,7 +192,7 @@ Public Class XMLDataCollector
   Dim Root As New DirectoryInfo(RootDir)
   For Each CFilter As String In Extensions.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
    For Each CFile As FileInfo In Root.GetFiles(CFilter, SearchOption.AllDirectories)
-    Files.Add(CFile.FullName)
+    Files.Add(CFile.FullName.Replace(System.IO.Path.DirectorySeparatorChar, "\"c)) ' the library's backslash form on every platform
    Next
   Next
 
