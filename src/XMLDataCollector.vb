@@ -11,6 +11,7 @@ Public Class XMLDataCollector
  Private Shared pCompress As Boolean
  Private Shared pSync As Boolean
  Private Shared pBgWorker As BackgroundWorker
+ Private Shared pCollected As HashSet(Of String) ' the data files collected by the current CollectData call
  Private Shared pRetDataSet As DataSet
 
  Public Sub New()
@@ -20,6 +21,7 @@ Public Class XMLDataCollector
  Public Shared Function CollectData(ByRef MainXMLDoc As XMLDocument.XMLDoc, ByVal Compress As Boolean, ByVal Sync As Boolean) As Data.DataSet
   pCompress = Compress
   pSync = Sync
+  pCollected = New HashSet(Of String)
   Dim RVal As DataSet
   If MainXMLDoc.Themes IsNot Nothing AndAlso MainXMLDoc.Themes.Count > 0 Then
    Dim tblThemes As New DataTable("T_THEMES"), tblFields As New DataTable("T_THEMEFIELDS")
@@ -86,6 +88,8 @@ Public Class XMLDataCollector
     ' Swaps the last three characters for "xml", e.g. "C:\p\a.dwf" becomes "C:\p\a.xml". This
     ' assumes a three-letter extension.
     Dim tmpXML As String = CFile.Substring(0, CFile.Length - 3) & "xml"
+    ' A drawing already collected through a forward link is not read again.
+    If Not pCollected.Add(tmpXML) Then Continue For
     Dim tmpXMLDoc As XMLDocument.XMLDoc
     ' The main document is reused instead of reloaded, so its in-memory state is what gets synced
     ' and saved.
@@ -111,11 +115,10 @@ Public Class XMLDataCollector
  End Function
 
  Private Shared Sub FileLinkWalkerCollector(ByRef ds As DataSet, ByVal tmpXMLDoc As XMLDocument.XMLDoc, Optional ByVal RootLinkID As Integer = 0)
-  ' Static, so numbering carries on through the recursive calls and link IDs stay unique across
-  ' all linked files. A call with RootLinkID 0 starts a new run at 1.
-  Static LinkID As Integer = 1
+  ' Numbering carries on from the links already collected, so link IDs stay unique across all
+  ' drawings and linked files of one collection.
+  Dim LinkID As Integer = ds.Tables("T_FILELINKS").Rows.Count + 1
   Dim Links As New ArrayList
-  If RootLinkID = 0 Then LinkID = 1
   For Each ICB As TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In tmpXMLDoc.GraphDoc.GraphObjects
    If ICB.AttachedObjects IsNot Nothing Then
     Dim Node As TORTERIOGraphNode = CType(ICB.AttachedObjects, TORTERIOGraphNode)
@@ -173,8 +176,8 @@ Public Class XMLDataCollector
     Dim XMLFileName As String = CFileLink.Link
     Dim tmpStr As String = XMLFileName.Substring(0, XMLFileName.Length - 3) & "xml"
     tmpXMLDoc2 = XMLDocument.XMLDoc.LoadFromXML(tmpStr, False, False, False)
-    ' Linked files are only walked and saved when syncing.
-    If pSync Then
+    ' Linked files are only walked and saved when syncing, each drawing once per collection.
+    If pSync AndAlso pCollected.Add(tmpStr) Then
      tmpXMLDoc2.SyncNodes()
      FileLinkWalkerCollector(ds, tmpXMLDoc2, CFileLink.ID)
      tmpXMLDoc2.Compress = pCompress

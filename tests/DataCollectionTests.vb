@@ -48,6 +48,29 @@ Public Class DataCollectionTests
         Assert.Equal("Lager", node.ThemeFieldValColl("Art"))
     End Sub
 
+    <Fact> Public Sub CollectDataWithSyncCollectsEachDrawingOnceWithUniqueLinkIDsAndUnsavedValues()
+        Dim main As XMLDoc = NewProject()
+        main.XMLPath = XMLProject.ActiveProject.RootDWFPath & "Plan.xml" ' as the host names it
+        Dim haus As XMLDoc = NewDrawing("sub/Haus")
+        AddNode(haus, "H1", "Raum", "TORTERIO", {"Nr=2.01"}).AddFileLink(NewLink("docs/H1.pdf"))
+        haus.Save(True)
+        Dim r1 As TORTERIOGraphNode = AddNode(main, "R1", "Raum", "TORTERIO", {"Nr=1.01"})
+        r1.AddFileLink(NewLink("docs/R1.pdf"))
+        Dim fwd As TORTERIOFileLink = NewLink("sub/Haus.dwf")
+        fwd.IsForwardLink = True
+        r1.AddFileLink(fwd)
+        main.Save(True)
+        r1.ThemeFieldValColl("Art") = "neu" ' not saved
+
+        Dim ds As DataSet = XMLDataCollector.CollectData(main, False, True)
+        Dim ids = ds.Tables("T_FILELINKS").Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("Name")), Function(r) CInt(r("ID")))
+        Assert.Equal({1, 2, 3}, ids.Values.OrderBy(Function(i) i).ToArray())
+        Dim rows = ds.Tables("T_Raum").Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("GID")))
+        Assert.Equal({"H1", "R1"}, rows.Keys.OrderBy(Function(k) k).ToArray())
+        Assert.Equal({ids("R1.pdf") & ";" & ids("Haus.dwf") & ";", "neu"}, {rows("R1")("FileLinks"), rows("R1")("Art")})
+        Assert.Equal({ids("H1.pdf") & ";", CStr(ids("Haus.dwf"))}, {rows("H1")("FileLinks"), rows("H1")("LinkID")})
+    End Sub
+
     <Fact> Public Sub StartAsyncCollectionSyncsInTheBackground()
         Dim main As XMLDoc = TwoDrawings()
         Assert.True(XMLDataCollector.StartAsyncCollection(main, True, True))
