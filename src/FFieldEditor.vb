@@ -8,6 +8,7 @@ Public Class FFieldEditor
     Private pThemeFieldModified As Boolean = False
     Private pStdEditor As StdValuesEditor
     Private tFList As FAEList
+    Private pFields As System.Data.DataTable, pChanges As ArrayList
 #End Region
 
 #Region "Public Properties"
@@ -44,10 +45,11 @@ Public Class FFieldEditor
         If pTheme IsNot Nothing Then
             Dim ti As System.Windows.Forms.ListViewItem
             Dim tRow As System.Data.DataRow, tType As System.Type
-            ' AcceptChanges after loading sets the baseline that Cancel's RejectChanges returns
-            ' to.
+            ' Cancel puts back the copies of the fields and change list taken here.
             pTheme.UpdateThemeDataTable()
             pTheme.FieldTable.AcceptChanges()
+            pFields = pTheme.FieldTable.Copy
+            pChanges = pTheme.AEList.Clone
 
             For Each tRow In pTheme.FieldTable.Rows
                 ti = lstFields.Items.Add(tRow(TORTERIOTheme.ThemeFieldCols.Name))
@@ -139,8 +141,10 @@ Public Class FFieldEditor
     Private Sub cmdCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
         ' Reset so the caller sees no change after Cancel.
         pThemeFieldModified = False
-        ' Reverts the table to the state accepted at Load or at the last OK.
-        pTheme.FieldTable.RejectChanges()
+        ' Reverts the fields and the change list to their state at Load.
+        pTheme.FieldTable = pFields
+        pTheme.AEList.Clear()
+        pTheme.AEList.AddRange(pChanges)
         Me.Close()
     End Sub
 
@@ -183,8 +187,6 @@ Public Class FFieldEditor
                     tRow.Table.Rows.Remove(tRow)
                     tNewRow.ItemArray = tArray
                     tRow.Table.Rows.InsertAt(tNewRow, tRowIdx + NewRelPos)
-                    ' Marks the copy Unchanged, so a later RejectChanges from Cancel keeps it, and
-                    ' in its new position.
                     tNewRow.AcceptChanges()
 
                     If dgFields.SelectedCells.Count > 0 Then dgFields.SelectedCells(0).Selected = False

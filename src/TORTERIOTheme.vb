@@ -551,7 +551,7 @@ Public Class TORTERIOTheme
     Public Function RenameField(ByVal OldName As String, ByVal NewName As String) As Boolean
         Dim dr As DataRow = GetField(OldName)
         RenameField = False
-        If dr IsNot Nothing Then
+        If dr IsNot Nothing AndAlso NewName <> "" AndAlso (GetField(NewName) Is Nothing OrElse GetField(NewName) Is dr) Then
             ' The log entry has the form "Renamed;<key>;<old name>". Because it is keyed by
             ' Key, a field renamed several times keeps every former name for SyncTheme.
             ' GetField matches OldName ignoring case.

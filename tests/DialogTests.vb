@@ -57,19 +57,28 @@ Public Class DialogTests
         File.Delete(csv)
     End Sub
 
-    <Fact> Public Sub FieldEditorRefusesATakenNameAndCancelRevertsTheTable()
-        Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Bezeichnung")
+    <Fact> Public Sub FieldEditorRefusesTakenOrEmptyNamesAndCancelRevertsFieldsAndChanges()
+        Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Bezeichnung", "Breite")
+        Dim changes As Object() = theme.AEList.ToArray
         Dim said As New List(Of String)
         Edit(theme, "Felder", Sub(f)
+                                  Dim dg = Find(Of DataGridView)(f, "dgFields")
                                   For Each n As String In {"BEZEICHNUNG", "Neu"}
                                       Find(Of TextBox)(f, "txtFieldName").Text = n
                                       WithDialogs(Sub() Find(Of Button)(f, "cmdNewField").PerformClick(), Noted(said))
                                   Next
+                                  For Each n As String In {"Breite", ""}
+                                      WithDialogs(Sub() EditCell(dg, 0, "FieldName", n), Noted(said))
+                                      dg.CancelEdit()
+                                  Next
+                                  dg.CurrentCell = dg.Rows(1).Cells("FieldName")
+                                  WithDialogs(Sub() Find(Of Button)(f, "cmdDelete").PerformClick(), AddressOf Accept)
                                   Find(Of Button)(f, "cmdCancel").PerformClick()
                               End Sub)
-        Assert.Single(said)
-        Assert.Equal({"Bezeichnung"}, theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) r("FieldName").ToString))
-        Assert.Equal({"Bezeichnung"}, theme.ThemeDataTable.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal(3, said.Count)
+        Assert.Equal({"Bezeichnung", "Breite"}, theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) r("FieldName").ToString))
+        Assert.Equal({"Bezeichnung", "Breite"}, theme.ThemeDataTable.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal(changes, theme.AEList.ToArray)
     End Sub
 
     <Fact> Public Sub CategoriesAreEditedAndFilterTheNodeGrid()
