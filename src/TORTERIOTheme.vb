@@ -501,7 +501,7 @@ Public Class TORTERIOTheme
         ' created for pUserFields; ImportField instead copies a row from another table, and
         ' the copy carries the Key set here.
         dr.Item(ThemeFieldCols.Key) = pLastKey + 1
-        pAEList.Add(FieldStates.Added & ";" & pLastKey & ";" & dr.Item(ThemeFieldCols.Name))
+        pAEList.Add(FieldStates.Added & ";" & dr.Item(ThemeFieldCols.Key) & ";" & dr.Item(ThemeFieldCols.Name))
         pLastKey += 1
         pUserFields.Rows.Add(dr)
         SetAEInfo()
@@ -510,7 +510,7 @@ Public Class TORTERIOTheme
     Public Sub ImportField(ByRef dr As DataRow)
         If IsFieldDeleted(CType(dr.Item(ThemeFieldCols.Name), String)) Then RemoveFromDeleted(CType(dr.Item(ThemeFieldCols.Name), String))
         dr.Item(ThemeFieldCols.Key) = pLastKey + 1
-        pAEList.Add(FieldStates.Added & ";" & pLastKey & ";" & dr.Item(ThemeFieldCols.Name))
+        pAEList.Add(FieldStates.Added & ";" & dr.Item(ThemeFieldCols.Key) & ";" & dr.Item(ThemeFieldCols.Name))
         pLastKey += 1
         pUserFields.ImportRow(dr)
         SetAEInfo()

@@ -25,6 +25,7 @@ Public Class DialogTests
         Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Bezeichnung")
         Dim csv As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".csv")
         Dim changes As String() = Nothing
+        Dim shown As Integer = -1
         Edit(theme, "Felder", Sub(f)
                                   Dim dg = Find(Of DataGridView)(f, "dgFields")
                                   Find(Of Button)(f, "cmdShowAEList").PerformClick()
@@ -42,14 +43,17 @@ Public Class DialogTests
                                   Find(Of Button)(f, "cmdDown").PerformClick()
                                   WithDialogs(Sub() Find(Of Button)(f, "cmdExportFields").PerformClick(), Sub(d) SaveAs(d, csv))
                                   Dim ae = Application.OpenForms.OfType(Of FAEList).Last()
-                                  changes = Find(Of ListView)(ae, "lstAEList").Items.Cast(Of ListViewItem).Select(Function(i) i.Text & " " & i.SubItems(2).Text).ToArray()
+                                  changes = Find(Of ListView)(ae, "lstAEList").Items.Cast(Of ListViewItem).Select(Function(i) i.Text & " " & i.SubItems(1).Text & " " & i.SubItems(2).Text).ToArray()
+                                  WithDialogs(Sub() Find(Of Button)(ae, "cmdClear").PerformClick(), AddressOf Accept)
+                                  shown = Find(Of ListView)(ae, "lstAEList").Items.Count
                                   Find(Of Button)(f, "cmdOK").PerformClick()
                               End Sub)
         Assert.Equal({"ZeichenfolgeFeld", "ZahlFeld", "Breite"}, theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) r("FieldName").ToString))
         Assert.Equal({"Zeichenfolge", "Zahl", "Kommazahl"}, theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) r("FieldTypeInt").ToString))
         Assert.Equal({"ZeichenfolgeFeld", "ZahlFeld", "Breite"}, theme.ThemeDataTable.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
         Assert.Equal(GetType(Double), theme.ThemeDataTable.Columns("Breite").DataType)
-        Assert.Equal({"Hinzugefügt Bezeichnung", "Hinzugefügt ZahlFeld", "Hinzugefügt KommazahlFeld", "Hinzugefügt ZeichenfolgeFeld", "Umbenannt KommazahlFeld", "Gelöscht Bezeichnung"}, changes)
+        Assert.Equal({"Hinzugefügt 1 Bezeichnung", "Hinzugefügt 2 ZahlFeld", "Hinzugefügt 3 KommazahlFeld", "Hinzugefügt 4 ZeichenfolgeFeld", "Umbenannt 3 KommazahlFeld", "Gelöscht keiner Bezeichnung"}, changes)
+        Assert.Equal(0, shown)
         Dim lines As String() = File.ReadAllLines(csv)
         Assert.Equal(4, lines.Length)
         Assert.StartsWith("Feldname;Feldtyp;", lines(0))
