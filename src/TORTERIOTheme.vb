@@ -675,7 +675,7 @@ Public Class TORTERIOTheme
     ''' </summary>
     Public Function ChangeThematicsName(ByVal OldName As String, ByVal NewName As String) As Boolean
         SetAEInfo()
-        If pThematicLayers(NewName) Is Nothing Then
+        If NewName <> "" AndAlso pThematicLayers(NewName) Is Nothing Then
             Dim l As TORTERIOLayer = pThematicLayers(OldName)
             l.Name = NewName
             pThematicLayers.ChangeKey(OldName, NewName)
@@ -769,6 +769,12 @@ Public Class TORTERIOTheme
                                     Case "="
                                         Try
                                             If FieldVal = CompVal Then Success = True
+                                        Catch ex As Exception
+
+                                        End Try
+                                    Case "<>"
+                                        Try
+                                            If FieldVal <> CompVal Then Success = True
                                         Catch ex As Exception
 
                                         End Try

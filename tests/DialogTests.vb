@@ -122,11 +122,14 @@ Public Class DialogTests
 
     <Fact> Public Sub ThematicsAreEditedWithTheirLayers()
         Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Nutzung")
+        Dim said As New List(Of String)
         Edit(theme, "Thematiken", Sub(f)
                                       Dim dg = Find(Of DataGridView)(f, "dgThematics")
                                       For i As Integer = 1 To 3
                                           Find(Of Button)(f, "cmdAddThematics").PerformClick()
                                       Next
+                                      WithDialogs(Sub() EditCell(dg, 0, "FieldName", ""), Noted(said))
+                                      dg.CancelEdit()
                                       EditCell(dg, 0, "FieldName", "Buero")
                                       Dim color As Integer = dg.Columns("FieldColor").Index
                                       WithDialogs(Sub() Raise(dg, "OnCellMouseClick", New DataGridViewCellMouseEventArgs(color, 0, 1, 1, New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))), AddressOf PickRed)
@@ -134,6 +137,7 @@ Public Class DialogTests
                                       Find(Of Button)(f, "cmdDelThematics").PerformClick()
                                       Find(Of Button)(f, "cmdOK").PerformClick()
                                   End Sub)
+        Assert.Single(said)
         Assert.Equal({"Buero", "Thematik3"}, theme.Thematics.Rows.Cast(Of DataRow).Select(Function(r) r("FieldName").ToString))
         Assert.Equal({"Buero", "Thematik3"}, theme.ThematicsLayer.Cast(Of TORTERIO.TORTERIO2DEngine.TORTERIOLayers.TORTERIOLayer).Select(Function(l) l.Name))
         Dim layers = XMLDoc.MainXMLDoc.GraphDoc.LayerManager

@@ -41,12 +41,13 @@ Public Class ThematicsTests
         AddRule(theme, "Gross", "Flaeche", ">", "10")
         AddRule(theme, "Klein", "Flaeche", "<", "10")
         AddRule(theme, "B", "Nutzung", "wie", "B*")
+        AddRule(theme, "Andere", "Nutzung", "<>", "Buero")
         Dim file As String = Path.Combine(NewFolder(), "plan.xml")
         doc.Save(file, True)
         Dim loaded As XMLDoc = XMLDoc.LoadFromXML(file, False, True)
         UseDoc(loaded)
         CType(loaded.Themes("Raum"), TORTERIOTheme).UpdateThematics()
-        Assert.Equal({"BR1", "GrossR1", "KleinW1"}, CType(loaded.GraphDoc.GraphObjects, ArrayList).Cast(Of ISHGBase).Select(Function(g) g.Name).Where(Function(g) g.Length > 2).OrderBy(Function(g) g).ToArray)
+        Assert.Equal({"AndereW1", "BR1", "GrossR1", "KleinW1"}, CType(loaded.GraphDoc.GraphObjects, ArrayList).Cast(Of ISHGBase).Select(Function(g) g.Name).Where(Function(g) g.Length > 2).OrderBy(Function(g) g).ToArray)
     End Sub
 
     <Fact>
