@@ -501,7 +501,7 @@ Public Class TORTERIOTheme
         ' created for pUserFields; ImportField instead copies a row from another table, and
         ' the copy carries the Key set here.
         dr.Item(ThemeFieldCols.Key) = pLastKey + 1
-        pAEList.Add(FieldStates.Added & ";" & pLastKey & ";" & dr.Item(ThemeFieldCols.Name))
+        pAEList.Add(FieldStates.Added & ";" & dr.Item(ThemeFieldCols.Key) & ";" & dr.Item(ThemeFieldCols.Name))
         pLastKey += 1
         pUserFields.Rows.Add(dr)
         SetAEInfo()
@@ -510,7 +510,7 @@ Public Class TORTERIOTheme
     Public Sub ImportField(ByRef dr As DataRow)
         If IsFieldDeleted(CType(dr.Item(ThemeFieldCols.Name), String)) Then RemoveFromDeleted(CType(dr.Item(ThemeFieldCols.Name), String))
         dr.Item(ThemeFieldCols.Key) = pLastKey + 1
-        pAEList.Add(FieldStates.Added & ";" & pLastKey & ";" & dr.Item(ThemeFieldCols.Name))
+        pAEList.Add(FieldStates.Added & ";" & dr.Item(ThemeFieldCols.Key) & ";" & dr.Item(ThemeFieldCols.Name))
         pLastKey += 1
         pUserFields.ImportRow(dr)
         SetAEInfo()
@@ -551,7 +551,7 @@ Public Class TORTERIOTheme
     Public Function RenameField(ByVal OldName As String, ByVal NewName As String) As Boolean
         Dim dr As DataRow = GetField(OldName)
         RenameField = False
-        If dr IsNot Nothing Then
+        If dr IsNot Nothing AndAlso NewName <> "" AndAlso (GetField(NewName) Is Nothing OrElse GetField(NewName) Is dr) Then
             ' The log entry has the form "Renamed;<key>;<old name>". Because it is keyed by
             ' Key, a field renamed several times keeps every former name for SyncTheme.
             ' GetField matches OldName ignoring case.
@@ -675,7 +675,7 @@ Public Class TORTERIOTheme
     ''' </summary>
     Public Function ChangeThematicsName(ByVal OldName As String, ByVal NewName As String) As Boolean
         SetAEInfo()
-        If pThematicLayers(NewName) Is Nothing Then
+        If NewName <> "" AndAlso pThematicLayers(NewName) Is Nothing Then
             Dim l As TORTERIOLayer = pThematicLayers(OldName)
             l.Name = NewName
             pThematicLayers.ChangeKey(OldName, NewName)
@@ -769,6 +769,12 @@ Public Class TORTERIOTheme
                                     Case "="
                                         Try
                                             If FieldVal = CompVal Then Success = True
+                                        Catch ex As Exception
+
+                                        End Try
+                                    Case "<>"
+                                        Try
+                                            If FieldVal <> CompVal Then Success = True
                                         Catch ex As Exception
 
                                         End Try

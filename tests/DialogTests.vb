@@ -8,6 +8,7 @@ Public Class DialogTests
         Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Bezeichnung")
         Dim csv As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".csv")
         Dim changes As String() = Nothing
+        Dim shown As Integer = -1
         Edit(theme, "Felder", Sub(f)
                                   Dim dg = Find(Of DataGridView)(f, "dgFields")
                                   Find(Of Button)(f, "cmdShowAEList").PerformClick()
@@ -25,14 +26,17 @@ Public Class DialogTests
                                   Find(Of Button)(f, "cmdDown").PerformClick()
                                   WithDialogs(Sub() Find(Of Button)(f, "cmdExportFields").PerformClick(), Sub(d) SaveAs(d, csv))
                                   Dim ae = Application.OpenForms.OfType(Of FAEList).Last()
-                                  changes = Find(Of ListView)(ae, "lstAEList").Items.Cast(Of ListViewItem).Select(Function(i) i.Text & " " & i.SubItems(2).Text).ToArray()
+                                  changes = Find(Of ListView)(ae, "lstAEList").Items.Cast(Of ListViewItem).Select(Function(i) i.Text & " " & i.SubItems(1).Text & " " & i.SubItems(2).Text).ToArray()
+                                  WithDialogs(Sub() Find(Of Button)(ae, "cmdClear").PerformClick(), AddressOf Accept)
+                                  shown = Find(Of ListView)(ae, "lstAEList").Items.Count
                                   Find(Of Button)(f, "cmdOK").PerformClick()
                               End Sub)
         Assert.Equal({"ZeichenfolgeFeld", "ZahlFeld", "Breite"}, theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) r("FieldName").ToString))
         Assert.Equal({"Zeichenfolge", "Zahl", "Kommazahl"}, theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) r("FieldTypeInt").ToString))
         Assert.Equal({"ZeichenfolgeFeld", "ZahlFeld", "Breite"}, theme.ThemeDataTable.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
         Assert.Equal(GetType(Double), theme.ThemeDataTable.Columns("Breite").DataType)
-        Assert.Equal({"Hinzugefügt Bezeichnung", "Hinzugefügt ZahlFeld", "Hinzugefügt KommazahlFeld", "Hinzugefügt ZeichenfolgeFeld", "Umbenannt KommazahlFeld", "Gelöscht Bezeichnung"}, changes)
+        Assert.Equal({"Hinzugefügt 1 Bezeichnung", "Hinzugefügt 2 ZahlFeld", "Hinzugefügt 3 KommazahlFeld", "Hinzugefügt 4 ZeichenfolgeFeld", "Umbenannt 3 KommazahlFeld", "Gelöscht keiner Bezeichnung"}, changes)
+        Assert.Equal(0, shown)
         Dim lines As String() = File.ReadAllLines(csv)
         Assert.Equal(4, lines.Length)
         Assert.StartsWith("Feldname;Feldtyp;", lines(0))
@@ -40,19 +44,28 @@ Public Class DialogTests
         File.Delete(csv)
     End Sub
 
-    <Fact> Public Sub FieldEditorRefusesATakenNameAndCancelRevertsTheTable()
-        Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Bezeichnung")
+    <Fact> Public Sub FieldEditorRefusesTakenOrEmptyNamesAndCancelRevertsFieldsAndChanges()
+        Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Bezeichnung", "Breite")
+        Dim changes As Object() = theme.AEList.ToArray
         Dim said As New List(Of String)
         Edit(theme, "Felder", Sub(f)
+                                  Dim dg = Find(Of DataGridView)(f, "dgFields")
                                   For Each n As String In {"BEZEICHNUNG", "Neu"}
                                       Find(Of TextBox)(f, "txtFieldName").Text = n
                                       WithDialogs(Sub() Find(Of Button)(f, "cmdNewField").PerformClick(), Noted(said))
                                   Next
+                                  For Each n As String In {"Breite", ""}
+                                      WithDialogs(Sub() EditCell(dg, 0, "FieldName", n), Noted(said))
+                                      dg.CancelEdit()
+                                  Next
+                                  dg.CurrentCell = dg.Rows(1).Cells("FieldName")
+                                  WithDialogs(Sub() Find(Of Button)(f, "cmdDelete").PerformClick(), AddressOf Accept)
                                   Find(Of Button)(f, "cmdCancel").PerformClick()
                               End Sub)
-        Assert.Single(said)
-        Assert.Equal({"Bezeichnung"}, theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) r("FieldName").ToString))
-        Assert.Equal({"Bezeichnung"}, theme.ThemeDataTable.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal(3, said.Count)
+        Assert.Equal({"Bezeichnung", "Breite"}, theme.FieldTable.Rows.Cast(Of DataRow).Select(Function(r) r("FieldName").ToString))
+        Assert.Equal({"Bezeichnung", "Breite"}, theme.ThemeDataTable.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal(changes, theme.AEList.ToArray)
     End Sub
 
     <Fact> Public Sub CategoriesAreEditedAndFilterTheNodeGrid()
@@ -92,11 +105,14 @@ Public Class DialogTests
 
     <Fact> Public Sub ThematicsAreEditedWithTheirLayers()
         Dim theme As TORTERIOTheme = NewTheme(UseDoc(), "Raeume", "Nutzung")
+        Dim said As New List(Of String)
         Edit(theme, "Thematiken", Sub(f)
                                       Dim dg = Find(Of DataGridView)(f, "dgThematics")
                                       For i As Integer = 1 To 3
                                           Find(Of Button)(f, "cmdAddThematics").PerformClick()
                                       Next
+                                      WithDialogs(Sub() EditCell(dg, 0, "FieldName", ""), Noted(said))
+                                      dg.CancelEdit()
                                       EditCell(dg, 0, "FieldName", "Buero")
                                       Dim color As Integer = dg.Columns("FieldColor").Index
                                       WithDialogs(Sub() Raise(dg, "OnCellMouseClick", New DataGridViewCellMouseEventArgs(color, 0, 1, 1, New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))), AddressOf PickRed)
@@ -104,6 +120,7 @@ Public Class DialogTests
                                       Find(Of Button)(f, "cmdDelThematics").PerformClick()
                                       Find(Of Button)(f, "cmdOK").PerformClick()
                                   End Sub)
+        Assert.Single(said)
         Assert.Equal({"Buero", "Thematik3"}, theme.Thematics.Rows.Cast(Of DataRow).Select(Function(r) r("FieldName").ToString))
         Assert.Equal({"Buero", "Thematik3"}, theme.ThematicsLayer.Cast(Of TORTERIO.TORTERIO2DEngine.TORTERIOLayers.TORTERIOLayer).Select(Function(l) l.Name))
         Dim layers = XMLDoc.MainXMLDoc.GraphDoc.LayerManager
