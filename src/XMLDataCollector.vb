@@ -84,6 +84,12 @@ Public Class XMLDataCollector
    'Ohne Referenz auf die Hauptdatei, alle Dateien und Unterdateien rekursiv betrachtet
    Dim DWFFiles As New System.Collections.Specialized.StringCollection
    EnumFiles(XMLProject.ActiveProject.RootDWFPath, DWFFiles)
+   ' The top-level file is walked first, so the drawings it links forward get their link's ID.
+   Dim MainDWF As String = MainXMLDoc.XMLPath.Substring(0, MainXMLDoc.XMLPath.Length - 3) & "dwf"
+   If DWFFiles.Contains(MainDWF) Then
+    DWFFiles.Remove(MainDWF)
+    DWFFiles.Insert(0, MainDWF)
+   End If
    For Each CFile As String In DWFFiles
     ' Swaps the last three characters for "xml", e.g. "C:\p\a.dwf" becomes "C:\p\a.xml". This
     ' assumes a three-letter extension.
