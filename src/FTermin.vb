@@ -73,7 +73,7 @@ Public Class FTermin
     Private Sub cmdSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSave.Click
         If txtBetreff.Text Is Nothing OrElse txtBetreff.Text.Length = 0 Then
             MsgBox("Kein Betreff angegeben. Um den Termin speichern zu können, müssen Sie einen Betreff angeben!", MsgBoxStyle.Exclamation, "Kein Betreff angegeben")
-        ElseIf pTermin Is Nothing AndAlso Not pTermine Is Nothing AndAlso pTermine.Contains(txtBetreff.Text) Then
+        ElseIf txtBetreff.Text <> pTermin.Name AndAlso Not pTermine Is Nothing AndAlso pTermine.Contains(txtBetreff.Text) Then
             MsgBox("Dieser Betreff ist bereits vorhanden! Bitte ändern Sie den Betreff!", MsgBoxStyle.Exclamation, "Betreff bereits vorhanden...")
         Else
             pTermin.Name = txtBetreff.Text

@@ -34,6 +34,32 @@ Public Class AppointmentTests
         Assert.Equal(Date.MinValue, TORTERIOTermin.TORTERIODate2VBDate("2024030514"))
     End Sub
 
+    <Fact> Public Sub DuplicateSubjectIsRefusedForANewAppointmentOnly()
+        Dim old As New TORTERIOTermin("Wartung Heizung"), termine As New Collection, box As Form = Nothing
+        termine.Add(old, old.Name)
+        Dim t As TORTERIOTermin = Nothing
+        WithDialogs(Sub() t = New TORTERIOTermin(termine),
+                    Sub(f)
+                        Find(Of TextBox)(f, "txtBetreff").Text = "Wartung Heizung"
+                        WithDialogs(Sub() Find(Of Button)(f, "cmdSave").PerformClick(), Sub(m)
+                                                                                          box = m
+                                                                                          Accept(m)
+                                                                                      End Sub)
+                        Find(Of Button)(f, "cmdCancel").PerformClick()
+                    End Sub)
+        Assert.Equal("Betreff bereits vorhanden...", box?.Text)
+        box.Dispose()
+        Assert.Equal(DialogResult.Cancel, t.CreateDialogResult)
+        ' Editing an appointment and keeping its subject saves.
+        Using edit As New FTermin(termine) With {.Termin = old}
+            WithDialogs(Sub() edit.ShowDialog(), Sub(f)
+                                                     Find(Of TextBox)(f, "txtOrt").Text = "Keller"
+                                                     Find(Of Button)(f, "cmdSave").PerformClick()
+                                                 End Sub)
+        End Using
+        Assert.Equal({"Wartung Heizung", "Keller"}, {old.Name, old.Ort})
+    End Sub
+
     <Fact> Public Sub CancelledAppointmentKeepsNothing()
         Dim t As TORTERIOTermin = Nothing
         WithDialogs(Sub() t = New TORTERIOTermin(New Collection),
