@@ -261,6 +261,7 @@ Imports System.Runtime.Serialization
         Dim frm As FTermin = New FTermin(Termine)
         frm.Termin = Me
         tResult = frm.ShowDialog
+        frm.Dispose()
     End Sub
 
     ''' <summary> 

@@ -61,12 +61,15 @@ Public Class AppointmentTests
     End Sub
 
     <Fact> Public Sub CancelledAppointmentKeepsNothing()
-        Dim t As TORTERIOTermin = Nothing
+        Dim t As TORTERIOTermin = Nothing, dlg As Form = Nothing
         WithDialogs(Sub() t = New TORTERIOTermin(New Collection),
                     Sub(f)
+                        dlg = f
                         Find(Of TextBox)(f, "txtBetreff").Text = "Verworfen"
                         Find(Of Button)(f, "cmdCancel").PerformClick()
                     End Sub)
+        ' The dialog is disposed: left to its finalizer at exit, Mono's Form.Dispose can kill the process.
+        Assert.True(dlg.IsDisposed)
         Assert.Equal(DialogResult.Cancel, t.CreateDialogResult)
         Assert.Null(t.Name)
         Assert.Null(t.Datum)
