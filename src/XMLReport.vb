@@ -95,7 +95,7 @@ Public Class XMLReport
     End Function
 
     ''' <summary>
-    ''' Loads Pattern once, fills its annotations for each matching object and saves a copy per
+    ''' Loads Pattern anew for each matching object, fills its annotations and saves a copy per
     ''' object to OutWML. Any error outside a single annotation ends the run with a message, and
     ''' reports already saved stay on disk.
     ''' </summary>
@@ -141,8 +141,10 @@ Public Class XMLReport
                     ' ThemeName is never empty here because of the default set above, so every
                     ' object is filtered again by its ThemeStr.
                     If ThemeName.Length = 0 OrElse lAttachedObject.ThemeStr Like ThemeName Then
-                        ' The same document is filled for every object. An annotation keeps its
-                        ' earlier text unless this object supplies a value for it.
+                        ' Each object fills the template as written. An annotation keeps the
+                        ' template's text unless this object supplies a value for it.
+                        lXMLWmlDoc.Load(Pattern)
+                        lAMLs = lXMLWmlDoc.GetElementsByTagName("aml:annotation")
                         For i = 0 To lAMLs.Count - 1
                             Try
                                 ' An annotation that fails is skipped, and the rest of the

@@ -122,7 +122,8 @@ Public Class ReportTests
         AddNode(d, "g1", "Pump", "TORTERIO", {"Name=P1", "Flow=10"}).GElement.Selected = True
         AddNode(d, "g2", "Valve", "TORTERIO").GElement.Selected = True
         AddNode(d, "g3", "Pump", "TORTERIO", {"Name=P2", "Flow=20"})
-        Assert.Equal("T_Pump_Report_0001.xml=P1|Flow: |10|OTHER", Report("s", XMLReport.ReportObjects.Selected, "Pump", False, 0, True))
+        ' Each object's report is filled from the template as written: the valve's keeps no value of the pump before it.
+        Assert.Equal("T_ALL_Report_0001.xml=P1|Flow: |10|OTHER T_ALL_Report_0002.xml=NAME|Flow: |FLOW|OTHER", Report("s", XMLReport.ReportObjects.Selected, "*", False, 0, True))
 
         Dim b As New XMLDoc
         b.GraphDoc.LayerManager.AddLayer("TORTERIO")
