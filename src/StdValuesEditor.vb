@@ -52,6 +52,7 @@ Public Class StdValuesEditor
             If pStdValues.Length > 0 Then
                 Dim lStdValues() As String
                 lStdValues = pStdValues.Split(";"c)
+                If lStdValues(lStdValues.Length - 1) = "" Then ReDim Preserve lStdValues(lStdValues.Length - 2)
                 Dim lRow As DataRow
                 For Each StdValue As String In lStdValues
                     lRow = lTable.NewRow
@@ -70,7 +71,7 @@ Public Class StdValuesEditor
         If Not lTable Is Nothing Then
             For Each lRow As DataRow In lTable.Rows
                 ' Every value gets a trailing separator: rows "a" and "b" give "a;b;", which loads
-                ' back as three rows with an empty last one.
+                ' back as the same two rows.
                 lResult &= lRow(0) & ";"
             Next
         End If

@@ -110,6 +110,10 @@ Public Class DataCollectionTests
             grid.EditingControl.Text = "B"
             grid.EndEdit()
             Assert.Equal("a;B;c;", ed.ReadOut())
+            ' Opened again on what it gave back, it gives back the same.
+            Dim again As New StdValuesEditor(ed.ReadOut(), 0, 0)
+            f.Controls.Add(again)
+            Assert.Equal("a;B;c;", again.ReadOut())
         End Using
         Assert.Equal("", New StdValuesEditor(Nothing, 0, 0).ReadOut())
     End Sub
