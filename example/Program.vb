@@ -25,7 +25,7 @@ Module Program
         End If
 
         ' The data file of the project's root drawing.
-        Dim dataFile As String = XMLProject.ActiveProject.RootDWFPath & "Plan.xml"
+        Dim dataFile As String = Path.ChangeExtension(XMLProject.ActiveProject.RootDWF, XMLDoc.DefaultExt)
         Dim doc As XMLDoc = XMLDoc.LoadFromXML(dataFile)
         XMLDoc.MainXMLDoc = doc
         XMLDoc.CurrentXMLDoc = doc
