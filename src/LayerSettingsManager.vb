@@ -19,7 +19,13 @@ Public Class LayerSettingsManager
             If tI = "TORTERIO.LayerSettingRKVView".ToLower Then Return GetType(LayerSettingRKVView)
             If tI = "System.Collections.Generic.List`1[[TORTERIO.LayerSettingRKVView, RKV-View, Version=2.1.4119.23430, Culture=neutral, PublicKeyToken=null]]".ToLower Then Return GetType(List(Of LayerSettingRKVView))
             If typeName.ToLower Like "System.Collections.Generic.List*TORTERIO.LayerSettingRKVView*".ToLower Then Return GetType(List(Of LayerSettingRKVView))
-            Return Type.GetType(typeName & ", " & assemblyName, False, True)
+            ' Nur die Typen, die die Dateien enthalten; jeder andere Typ wird abgewiesen.
+            For Each t In {GetType(LayerSetting), GetType(LayerSettingGroup), GetType(LayerSettingStatusEnum), GetType(LayerSettingRKVView), GetType(Bitmap)}
+                If tI = t.FullName.ToLower Then Return t
+            Next
+            If tI.StartsWith("system.collections.generic.list`1[[torterio.xmlstructure.layersettingrkvview,") Then Return GetType(List(Of LayerSettingRKVView))
+            If tI.StartsWith("system.collections.generic.list`1[[system.string,") Then Return GetType(List(Of String))
+            Throw New SerializationException("Typ nicht erlaubt: " & typeName)
         End Function
     End Class
 

@@ -61,6 +61,7 @@ Public Class LayerSettingTests
         Dim w = NewSetting("Waende", LayerSettingStatusEnum.Off, "a-wand*")
         w.Group = "Rohbau"
         w.RKVVLayerView.Add(New LayerSettingRKVView With {.Name = "Text", .Visible = False})
+        w.Icon = New Drawing.Bitmap(2, 2)
         NewSetting("Moebel", LayerSettingStatusEnum.On)
         Assert.Null(LayerSettingsManager.AddSetting("MOEBEL"))
         Assert.True(LayerSettingsManager.SaveSettings() And LayerSettingsManager.SaveSettingGroups())
@@ -86,6 +87,7 @@ Public Class LayerSettingTests
         Assert.Equal("Tragwerk", w2.Group)
         Assert.Equal({"a-wand*"}, w2.DWFLayerNames)
         Assert.False(w2.RKVVLayerView.Single().Visible)
+        Assert.Equal(2, w2.Icon.Width)
         Assert.Equal(LayerSettingStatusEnum.Off, w2.Status)
 
         Assert.True(LayerSettingsManager.RemoveSetting(LayerSettingsManager.LayerSettings("EINRICHTUNG")))
