@@ -567,7 +567,7 @@ Public Class LayerSettingsManager
                 m_ToolStrip.Visible = m_ToolStrip.Items.Count > 0
             End If
         Catch ex As Exception
-            If m_ToolStrip IsNot Nothing Then m_ToolStrip.SuspendLayout()
+            If m_ToolStrip IsNot Nothing Then m_ToolStrip.ResumeLayout()
         End Try
 
     End Sub
