@@ -19,7 +19,9 @@ Public Class LayerUIEditor
         hsTrans.Minimum = 0
         hsTrans.Maximum = 255
         ' The slider shows transparency, the inverse of Alpha: Alpha 255 gives 0, Alpha 0 gives
-        ' 255. Layer must be set before loading.
+        ' 255. Layer must be set before loading. At Alpha 255 the value stays 0 and ValueChanged
+        ' does not fire, so the label is filled here.
+        If hsTrans.Value = 255 - Layer.Alpha Then ApplyAlphaChanged()
         hsTrans.Value = 255 - Layer.Alpha
     End Sub
 
