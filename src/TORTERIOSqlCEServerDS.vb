@@ -236,7 +236,7 @@ Public NotInheritable Class TORTERIOSqlCEServerDS
     End Sub
 
     Public Overrides Function GetProviderFactory() As DbProviderFactory
-        Return DbProviderFactories.GetFactory("System.Data.SqlClient")
+        Return SqlCeProviderFactory.Instance
     End Function
 
     Public Overrides Function GetTables() As System.Data.DataTable
