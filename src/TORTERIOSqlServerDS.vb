@@ -283,12 +283,12 @@ Public NotInheritable Class TORTERIOSqlServerDS
     End Function
 
     Public Overrides Function GetDataTable(ByVal TableName As String) As System.Data.DataTable
+        Dim WasOpen As Boolean = DbConn IsNot Nothing AndAlso DbConn.State = ConnectionState.Open
         If OpenConnection() Then
             Try
                 Dim ThreadID As Int32 = Thread.CurrentThread.ManagedThreadId
-                ' GetDataTable and GetDataCol always open and always close this thread's
-                ' connection in Finally. This also closes a connection the caller had open. Any
-                ' error returns Nothing.
+                ' GetDataTable and GetDataCol open this thread's connection and close it in
+                ' Finally, unless the caller had it open already. Any error returns Nothing.
                 Dim cmd As New SqlCommand("SELECT * FROM " & QuoteTableName(TableName), CType(pConnections(ThreadID), SqlConnection))
                 Dim adapt As New SqlDataAdapter
                 adapt.SelectCommand = cmd
@@ -298,13 +298,14 @@ Public NotInheritable Class TORTERIOSqlServerDS
             Catch ex As Exception
                 Return Nothing
             Finally
-                CloseConnection()
+                If Not WasOpen Then CloseConnection()
             End Try
         End If
         Return Nothing
     End Function
 
     Public Overrides Function GetDataCol(ByVal Tablename As String, ByVal Col As String) As DataTable
+        Dim WasOpen As Boolean = DbConn IsNot Nothing AndAlso DbConn.State = ConnectionState.Open
         If OpenConnection() Then
             Try
                 Dim ThreadID As Int32 = Thread.CurrentThread.ManagedThreadId
@@ -319,7 +320,7 @@ Public NotInheritable Class TORTERIOSqlServerDS
             Catch ex As Exception
                 Return Nothing
             Finally
-                CloseConnection()
+                If Not WasOpen Then CloseConnection()
             End Try
         End If
         Return Nothing

@@ -180,6 +180,8 @@ Public Class DataSourceTests
             Assert.True(rd.Read())
             Assert.Equal("Anna", rd(0))
         End Using
+        Assert.Equal({"Anna", "Bert"}, Col(ds.GetDataCol("Kunden", "name"), "name")) ' leaves the caller's connection open
+        Assert.Equal({"KundenBonn"}, Col(ds.GetViews(), "TABLE_NAME"))
         ds.CloseConnection()
         Assert.Equal(2, ds.GetDataTable("dbo.Kunden").Rows.Count)
         Assert.Equal({"Anna", "Bert"}, Col(ds.GetDataCol("Kunden", "name"), "name"))
