@@ -287,8 +287,9 @@ Public NotInheritable Class TORTERIOSqlCEServerDS
     End Function
 
     Public Overrides Function GetDataTable(ByVal TableName As String) As System.Data.DataTable
-        ' The Finally always closes and removes this thread's connection, even one the caller had
-        ' open before this call.
+        ' The Finally closes and removes this thread's connection, unless the caller had it open
+        ' before this call.
+        Dim wasopen As Boolean = DbConn IsNot Nothing AndAlso DbConn.State = ConnectionState.Open
         If OpenConnection() Then
             Try
                 Dim id As Integer = Thread.CurrentThread.ManagedThreadId
@@ -302,7 +303,7 @@ Public NotInheritable Class TORTERIOSqlCEServerDS
                 System.Diagnostics.Trace.WriteLine(ex.ToString)
                 Return Nothing
             Finally
-                CloseConnection()
+                If Not wasopen Then CloseConnection()
             End Try
         Else
             Return Nothing
@@ -310,6 +311,7 @@ Public NotInheritable Class TORTERIOSqlCEServerDS
     End Function
 
     Public Overrides Function GetDataCol(Tablename As String, Col As String) As System.Data.DataTable
+        Dim wasopen As Boolean = DbConn IsNot Nothing AndAlso DbConn.State = ConnectionState.Open
         If OpenConnection() Then
             Try
                 Dim id As Integer = Thread.CurrentThread.ManagedThreadId
@@ -323,7 +325,7 @@ Public NotInheritable Class TORTERIOSqlCEServerDS
                 System.Diagnostics.Trace.WriteLine(ex.ToString)
                 Return Nothing
             Finally
-                CloseConnection()
+                If Not wasopen Then CloseConnection()
             End Try
         Else
             Return Nothing
