@@ -176,6 +176,7 @@ Public Class TORTERIOAccessDS
     End Function
 
     Public Overrides Function GetDataTable(ByVal TableName As String) As DataTable
+        Dim IsOpen As Boolean = Me.IsConnOpen
         If Me.OpenConnection Then
 
             Try
@@ -190,13 +191,14 @@ Public Class TORTERIOAccessDS
             Catch ex As Exception
                 Return Nothing
             Finally
-                Me.CloseConnection()
+                If Not IsOpen Then Me.CloseConnection()
             End Try
         End If
         Return Nothing
     End Function
 
     Public Overrides Function GetDataCol(ByVal Tablename As String, ByVal Col As String) As DataTable
+        Dim IsOpen As Boolean = Me.IsConnOpen
         If Me.OpenConnection Then
             Try
                 Dim ManagedThreadId As Integer = Thread.CurrentThread.ManagedThreadId
@@ -210,7 +212,7 @@ Public Class TORTERIOAccessDS
             Catch ex As Exception
                 Return Nothing
             Finally
-                Me.CloseConnection()
+                If Not IsOpen Then Me.CloseConnection()
             End Try
         End If
         Return Nothing
