@@ -80,16 +80,18 @@ Public Class TORTERIOAccessDS
         Dim ConStr As String = BuildConnectionString()
         Dim ManagedThreadId As Integer = Thread.CurrentThread.ManagedThreadId
         Try
-            If Me.pConnections.ContainsKey(ManagedThreadId) = False Then
-                Me.pConnections.Add(ManagedThreadId, New OleDb.OleDbConnection(ConStr))
-            End If
-            If Me.pConnections(ManagedThreadId).State <> ConnectionState.Open Then
-                Me.pConnections(ManagedThreadId).Open()
-            End If
-            If Me.m_ConnCloseTimers.ContainsKey(ManagedThreadId) Then
-                Me.m_ConnCloseTimers(ManagedThreadId).Dispose()
-                Me.m_ConnCloseTimers.Remove(ManagedThreadId)
-            End If
+            SyncLock Me.m_ConnCloseTimers
+                If Me.pConnections.ContainsKey(ManagedThreadId) = False Then
+                    Me.pConnections.Add(ManagedThreadId, New OleDb.OleDbConnection(ConStr))
+                End If
+                If Me.pConnections(ManagedThreadId).State <> ConnectionState.Open Then
+                    Me.pConnections(ManagedThreadId).Open()
+                End If
+                If Me.m_ConnCloseTimers.ContainsKey(ManagedThreadId) Then
+                    Me.m_ConnCloseTimers(ManagedThreadId).Dispose()
+                    Me.m_ConnCloseTimers.Remove(ManagedThreadId)
+                End If
+            End SyncLock
 
             Me.pConnOpen = True
             Return True
@@ -106,10 +108,12 @@ Public Class TORTERIOAccessDS
         Dim ManagedThreadId As Integer = Thread.CurrentThread.ManagedThreadId
 
         Try
-            If Me.m_ConnCloseTimers.ContainsKey(ManagedThreadId) = False Then
-                Dim tim As New System.Threading.Timer(AddressOf Me.TimerElapsed, ManagedThreadId, 0, 1200000)
-                Me.m_ConnCloseTimers.Add(ManagedThreadId, tim)
-            End If
+            SyncLock Me.m_ConnCloseTimers
+                If Me.m_ConnCloseTimers.ContainsKey(ManagedThreadId) = False Then
+                    Dim tim As New System.Threading.Timer(AddressOf Me.TimerElapsed, ManagedThreadId, 1200000, Timeout.Infinite)
+                    Me.m_ConnCloseTimers.Add(ManagedThreadId, tim)
+                End If
+            End SyncLock
 
         Catch ex As Exception
 
@@ -119,13 +123,17 @@ Public Class TORTERIOAccessDS
 
     Private Sub TimerElapsed(ByVal State As Object)
         Dim La As Integer = CType(State, Integer)
-        If Me.pConnections.ContainsKey(La) AndAlso Me.pConnections(La).State = ConnectionState.Open Then
-        End If
-        pConnOpen = False
-        If Me.m_ConnCloseTimers.ContainsKey(La) Then
-            Me.m_ConnCloseTimers(La).Dispose()
-            Me.m_ConnCloseTimers.Remove(La)
-        End If
+        SyncLock Me.m_ConnCloseTimers
+            ' Ein inzwischen von OpenConnection entfernter Timer schliesst nichts mehr.
+            If Me.m_ConnCloseTimers.ContainsKey(La) AndAlso Me.pConnections.ContainsKey(La) AndAlso Me.pConnections(La).State = ConnectionState.Open Then
+                Me.pConnections(La).Close()
+            End If
+            pConnOpen = False
+            If Me.m_ConnCloseTimers.ContainsKey(La) Then
+                Me.m_ConnCloseTimers(La).Dispose()
+                Me.m_ConnCloseTimers.Remove(La)
+            End If
+        End SyncLock
     End Sub
 
 
