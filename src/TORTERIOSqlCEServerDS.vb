@@ -850,7 +850,7 @@ Public NotInheritable Class TORTERIOSqlCEServerDS
             If Not pConnections.ContainsKey(id) OrElse pConnections(id).State <> ConnectionState.Open Then
                 OpenConnection()
             End If
-            pTransactions.TryAdd(id, pConnections(id).BeginTransaction)
+            pTransactions.TryAdd(id, pConnections(id).BeginTransaction(level))
             Return pTransactions(id)
         End If
     End Function
