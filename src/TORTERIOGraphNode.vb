@@ -222,7 +222,7 @@ Public Class TORTERIOGraphNode
             Dim s As Object = pThemeFieldsVals(e.PropertyName)
             pThemeFieldsVals(e.PropertyName) = CType(V, String)
             Dim Rows() As DataRow = _
-                    (Theme.FieldTable.Select(ThemeFieldCols.Name & "='" & e.PropertyName & "'"))
+                    (Theme.FieldTable.Select(ThemeFieldCols.Name & "='" & e.PropertyName.Replace("'", "''") & "'"))
             If Not Rows Is Nothing AndAlso Rows.Length > 0 Then
                 ' Only DB fields write the new value back through TORTERIOQuery.
                 Select Case Rows(0)(ThemeFieldCols.TypeInt).ToString

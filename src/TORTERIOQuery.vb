@@ -160,7 +160,7 @@ Imports System.Data.Common
     Friend Shared Sub UpdateValue(ByVal Name As String, ByVal Value As Object, ByVal Properties As TORTERIOTypeDescriptor, ByVal Theme As TORTERIOTheme)
         ' Only the first field row with this display name is used. If none matches, nothing is
         ' written.
-        Dim rws() As DataRow = Theme.FieldTable.Select(TORTERIOTheme.ThemeFieldCols.Name & "='" & Name & "'")
+        Dim rws() As DataRow = Theme.FieldTable.Select(TORTERIOTheme.ThemeFieldCols.Name & "='" & Name.Replace("'", "''") & "'")
         If rws.Length > 0 Then
             Dim FieldName As String = rws(0)(TORTERIOTheme.ThemeFieldCols.ThemeDataFieldName).ToString
             Dim Query As TORTERIOQuery = Nothing
