@@ -11,9 +11,10 @@ Public Class FTermin
 
     Private Sub txtPriority_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles txtPriority.KeyDown
 
-        ' Compares the key code as a character, so only the top-row digit keys pass; every other
-        ' key, including Backspace and the numeric keypad, is suppressed.
-        If Not "0123456789".Contains(Chr(e.KeyCode)) Then
+        ' Compares the key code as a character, so the top-row digit keys pass; so do the keypad
+        ' digits and the editing keys. Every other key is suppressed.
+        If Not "0123456789".Contains(Chr(e.KeyCode)) AndAlso Not (e.KeyCode >= Keys.NumPad0 AndAlso e.KeyCode <= Keys.NumPad9) _
+            AndAlso Not {Keys.Back, Keys.Delete, Keys.Tab, Keys.ShiftKey, Keys.Left, Keys.Right, Keys.Home, Keys.End}.Contains(e.KeyCode) Then
             e.SuppressKeyPress = True
             MsgBox("Bitte nur Zahlenwerte(0-9) eingeben!", MsgBoxStyle.OkOnly, "Falsche Eingabe")
         End If
@@ -78,7 +79,7 @@ Public Class FTermin
         Else
             pTermin.Name = txtBetreff.Text
             pTermin.Ort = txtOrt.Text
-            pTermin.Priority = CInt(txtPriority.Text)
+            pTermin.Priority = CInt(Val(txtPriority.Text))
             pTermin.Bemerkung = txtKommentar.Text
             ' Stored as 14 digits, yyyyMMddHHmmss, with the date from one picker and the time from
             ' the other.

@@ -60,6 +60,26 @@ Public Class AppointmentTests
         Assert.Equal({"Wartung Heizung", "Keller"}, {old.Name, old.Ort})
     End Sub
 
+    <Fact> Public Sub PriorityBoxTakesEditingKeysAndAnEmptyPriorityIsZero()
+        Dim said As New List(Of String), suppressed As New List(Of Keys), t As TORTERIOTermin = Nothing
+        WithDialogs(Sub() t = New TORTERIOTermin(New Collection),
+                    Sub(f)
+                        Dim box = Find(Of TextBox)(f, "txtPriority")
+                        For Each k As Keys In {Keys.Back, Keys.Delete, Keys.Tab, Keys.ShiftKey, Keys.NumPad5, Keys.D5, Keys.A}
+                            Dim e As New KeyEventArgs(k)
+                            WithDialogs(Sub() Raise(box, "OnKeyDown", e), Noted(said))
+                            If e.SuppressKeyPress Then suppressed.Add(k)
+                        Next
+                        box.Text = ""
+                        Find(Of TextBox)(f, "txtBetreff").Text = "Ohne Prioritaet"
+                        Find(Of Button)(f, "cmdSave").PerformClick()
+                    End Sub)
+        Assert.Equal({Keys.A}, suppressed.ToArray())
+        Assert.Equal({"Falsche Eingabe"}, said)
+        Assert.Equal(DialogResult.OK, t.CreateDialogResult)
+        Assert.Equal(0, t.Priority)
+    End Sub
+
     <Fact> Public Sub CancelledAppointmentKeepsNothing()
         Dim t As TORTERIOTermin = Nothing, dlg As Form = Nothing
         WithDialogs(Sub() t = New TORTERIOTermin(New Collection),
