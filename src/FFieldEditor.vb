@@ -209,7 +209,7 @@ Public Class FFieldEditor
     End Sub
 
     Private Sub dgFields_CellMouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellMouseEventArgs) Handles dgFields.CellMouseClick
-        If e.ColumnIndex >= 0 Then
+        If e.ColumnIndex >= 0 AndAlso e.RowIndex >= 0 Then
             Dim tcol As System.Windows.Forms.DataGridViewColumn
             tcol = dgFields.Columns(e.ColumnIndex)
             If tcol.Name = TORTERIOTheme.ThemeFieldCols.DataSource Then
@@ -281,8 +281,8 @@ Public Class FFieldEditor
     End Sub
 
     Private Sub cmdShowAEList_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdShowAEList.Click
-        ' Each click opens a new list; FListClosed drops the reference so later edits stop calling
-        ' UpdateAEList.
+        ' Each click opens a new list; FListClosed drops the reference to the latest list when it is
+        ' closed, so later edits stop calling UpdateAEList.
         tFList = New FAEList
         AddHandler tFList.FormClosed, AddressOf FListClosed
         tFList.Theme = pTheme
@@ -290,7 +290,7 @@ Public Class FFieldEditor
     End Sub
 
     Private Sub FListClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs)
-        tFList = Nothing
+        If tFList Is sender Then tFList = Nothing
     End Sub
 
     Private Sub cmdShowKeys_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdShowKeys.Click

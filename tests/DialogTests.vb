@@ -12,6 +12,8 @@ Public Class DialogTests
         Edit(theme, "Felder", Sub(f)
                                   Dim dg = Find(Of DataGridView)(f, "dgFields")
                                   Find(Of Button)(f, "cmdShowAEList").PerformClick()
+                                  ' A click on the data source column's header opens nothing (handed to the handler as .NET's grid does; Mono's reads the cell first).
+                                  f.GetType().GetMethod("dgFields_CellMouseClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {dg, New DataGridViewCellMouseEventArgs(dg.Columns(TORTERIOTheme.ThemeFieldCols.DataSource).Index, -1, 1, 1, New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))})
                                   For Each t As String In {"Zahl", "Kommazahl", "Zeichenfolge"}
                                       Find(Of ComboBox)(f, "cmbFieldType").SelectedItem = t
                                       Find(Of TextBox)(f, "txtFieldName").Text = t & "Feld"
