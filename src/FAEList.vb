@@ -70,7 +70,7 @@ Public Class FAEList
   Private Sub cmdClear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdClear.Click
 
     If MsgBox("Achtung wenn Daten die noch nicht Synchoniesiert worden sind eingepielt werden, können die Änderungen nicht mehr nachvollzogen werden!" & vbCrLf & "Bereinigen Sie diese Liste nur wenn sie sicher sind das alle Daten auf dem aktuellstem Stand sind!", _
-         MsgBoxStyle.YesNo Or MsgBoxStyle.Critical Or MsgBoxStyle.Question, _
+         MsgBoxStyle.YesNo Or MsgBoxStyle.Critical, _
          "Themenfelder...") = MsgBoxResult.Yes Then _
       pTheme.AEList.Clear()
     UpdateAEList()
