@@ -68,7 +68,7 @@ Public Class TORTERIOFileLink
     Public ReadOnly Property FileNameExtLess() As String
         Get
             Dim tstr As String
-            tstr = Right(pLink, pLink.Length - pLink.LastIndexOf("\") - 1)
+            tstr = Me.FileName
             ' "plan.dwf" gives "plan". For extensionless names the extension is "DirOpen", so
             ' normally nothing is removed.
             tstr = tstr.Replace("." + Me.FileExtension, "")
@@ -133,7 +133,7 @@ Public Class TORTERIOFileLink
             ' "C:\Proj\a\x.dwf" give "\a\x.dwf". Links outside the root return the last stored
             ' value.
             If XMLProject.ActiveProject IsNot Nothing Then _
-                If pLink.Contains(XMLProject.ActiveProject.RootDWFPath) Then _
+                If pLink IsNot Nothing AndAlso pLink.Contains(XMLProject.ActiveProject.RootDWFPath) Then _
                     pLinkRel = pLink.Replace(XMLProject.ActiveProject.RootDWFPath, "")
             Return pLinkRel
         End Get

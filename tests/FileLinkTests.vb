@@ -3,6 +3,10 @@ Imports System.IO
 Public Class FileLinkTests
     <Fact> Public Sub FileLinkOfANodeKeepsItsPathRelativeToTheProjectRoot()
         NewProject()
+        ' A link not yet set has no relative path and no name.
+        Dim blank As New TORTERIOFileLink
+        Assert.Null(blank.LinkRel)
+        Assert.Equal("", blank.FileNameExtLess)
         Dim node As New TORTERIOGraphNode
         Dim link As TORTERIOFileLink = NewLink("docs/Plan A.pdf")
         node.AddFileLink(link)
