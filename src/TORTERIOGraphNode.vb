@@ -953,9 +953,9 @@ Public Class TORTERIOGraphNode
         ' Set through ThemeStr so the copy gets a fresh field set. The new node has no
         ' element, so no annotation texts are placed.
         tNode.ThemeStr = pThemeName
-        ' The copy shares the same value collection object, so editing one node's values also
-        ' changes the other's.
-        tNode.pThemeFieldsVals = pThemeFieldsVals
+        ' The copy gets its own value collection with the same values, so editing one node's
+        ' values leaves the other's as they are.
+        tNode.pThemeFieldsVals = If(pThemeFieldsVals Is Nothing, Nothing, New Specialized.NameValueCollection(pThemeFieldsVals))
         tNode.Termine = Termine
         ' File links, imported values, the element and the tag are not copied, and the copy
         ' gets its own creation info.
