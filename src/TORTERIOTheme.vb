@@ -648,11 +648,12 @@ Public Class TORTERIOTheme
         Dim ThematicsRows() As DataRow
         Dim cola As New Specialized.StringCollection
         If (XMLDocument.XMLDoc.CurrentXMLDoc IsNot Nothing) AndAlso (XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc IsNot Nothing) Then
-            ' Thematic shapes are named thematic name + base name, so every graph object whose
-            ' name contains the thematic name is removed. Names are collected first and
-            ' removed afterwards, so GraphObjects is not changed while it is being enumerated.
+            ' Thematic shapes are named thematic name + base name and lie on the thematic's layer,
+            ' so every graph object on that layer whose name starts with the thematic name is
+            ' removed. Names are collected first and removed afterwards, so GraphObjects is not
+            ' changed while it is being enumerated.
             For Each GBase As ISHGBase In XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
-                If GBase.Name.Contains(Thematic) Then
+                If GBase.LayerName = Thematic AndAlso GBase.Name.StartsWith(Thematic) Then
                     cola.Add(GBase.Name)
                 End If
             Next

@@ -32,6 +32,13 @@ Public Class ThematicsTests
         n.ThemeFieldValColl("Nutzung") = "Labor"
         theme.UpdateThematics(n)
         Assert.Null(doc.GraphDoc.GraphObjects("BuerosR1"))
+        ' Removing a rule takes its own shapes only, not the objects whose names hold its name.
+        AddRule(theme, "R", "Nutzung", "=", "Labor")
+        theme.UpdateThematics(n)
+        Assert.NotNull(doc.GraphDoc.GraphObjects("RR1"))
+        theme.RemoveThematic("R")
+        Assert.Null(doc.GraphDoc.GraphObjects("RR1"))
+        Assert.NotNull(doc.GraphDoc.GraphObjects("R1"))
     End Sub
 
     <Fact>
