@@ -28,7 +28,7 @@ Public Class ThemeSelectConverter
             If Not TORTERIO.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc Is Nothing Then
                 Dim tStr() As String
                 Dim pr As Integer
-                If TORTERIO.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc.Themes.Count > 0 Then
+                If TORTERIO.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc.Themes IsNot Nothing AndAlso TORTERIO.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc.Themes.Count > 0 Then
                     ' The upper bound is Count, which gives Count+1 slots. Slot 0 holds the
                     ' unassign entry and the themes fill 1..Count. With 3 themes there are 4
                     ' entries.

@@ -81,6 +81,7 @@ Public Class EditorTests : Implements IDisposable
 
     <Fact> Public Sub LongTextFieldIsEditedInItsEditor()
         Dim node = ThemedNode()
+        Dim copy = CType(node.Copy(), TORTERIOGraphNode)
         InGrid(node.ThemeFieldValues, Sub(g)
                                           Assert.IsType(Of LongTextEditorClass)(GridRow(g, "Notiz").PropertyDescriptor.GetEditor(GetType(UITypeEditor)))
                                           Edit(g, "Notiz", Sub(f)
@@ -89,6 +90,7 @@ Public Class EditorTests : Implements IDisposable
                                                            End Sub)
                                       End Sub)
         Assert.Equal("Krone licht" & vbCrLf & "Totholz entfernt", node.ThemeFieldValColl("Notiz"))
+        Assert.Equal("", copy.ThemeFieldValColl("Notiz")) ' a copy keeps values of its own
     End Sub
 
     <Fact> Public Sub ChoiceFieldsOfferTheThemesValues()
@@ -101,7 +103,13 @@ Public Class EditorTests : Implements IDisposable
                                           TypeIn(g, "Art", "Buche")
                                           TypeIn(g, "Zustand", "mittel")
                                           TypeIn(g, "Standort", "Hinterhof") ' a suggestion field takes free text
+                                          Dim themes = XMLDoc.MainXMLDoc.Themes
+                                          XMLDoc.MainXMLDoc.Themes = Nothing
+                                          Assert.Equal({"keine Themen gefunden!"}, StdValues(Of String)(g, "Thema"))
+                                          XMLDoc.MainXMLDoc.Themes = themes
                                       End Sub)
         Assert.Equal({"Buche", "mittel", "Hinterhof"}, {"Art", "Zustand", "Standort"}.Select(Function(f) node.ThemeFieldValColl(f)))
+        ' Shown as a property value, the node's values unfold.
+        Assert.True(TypeDescriptor.GetConverter(node.ThemeFieldValues).GetPropertiesSupported())
     End Sub
 End Class
