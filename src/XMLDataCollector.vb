@@ -182,8 +182,9 @@ Public Class XMLDataCollector
     Dim XMLFileName As String = CFileLink.Link
     Dim tmpStr As String = XMLFileName.Substring(0, XMLFileName.Length - 3) & "xml"
     tmpXMLDoc2 = XMLDocument.XMLDoc.LoadFromXML(tmpStr, False, False, False)
-    ' Linked files are only walked and saved when syncing, each drawing once per collection.
-    If pSync AndAlso pCollected.Add(tmpStr) Then
+    ' Linked files are only walked and saved when syncing, each drawing once per collection; one
+    ' that failed to load is skipped.
+    If pSync AndAlso pCollected.Add(tmpStr) AndAlso tmpXMLDoc2 IsNot Nothing Then
      tmpXMLDoc2.SyncNodes()
      FileLinkWalkerCollector(ds, tmpXMLDoc2, CFileLink.ID)
      tmpXMLDoc2.Compress = pCompress
@@ -239,8 +240,8 @@ Public Class XMLDataCollector
  End Sub
 
  Private Shared Sub WorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
-  ' e.Result throws if StartWorker raised an exception.
-  pRetDataSet = CType(e.Result, DataSet)
+  ' e.Result throws if StartWorker raised an exception, so a failed collection leaves no result.
+  If e.Error IsNot Nothing Then pRetDataSet = Nothing Else pRetDataSet = CType(e.Result, DataSet)
  End Sub
 
  Public Shared ReadOnly Property IsBusy As Boolean

@@ -71,12 +71,28 @@ Public Class DataCollectionTests
         Assert.Equal({ids("H1.pdf") & ";", CStr(ids("Haus.dwf"))}, {rows("H1")("FileLinks"), rows("H1")("LinkID")})
     End Sub
 
+    <Fact> Public Sub CollectDataWithSyncSkipsAForwardLinkedDrawingThatFailsToLoad()
+        Dim main As XMLDoc = NewProject()
+        NewFile(Path.Combine(Root, "sub/Haus_Teil.xml"), "kaputt") ' a part file of Haus that cannot be read
+        Dim fwd As TORTERIOFileLink = NewLink("sub/Haus.dwf")
+        fwd.IsForwardLink = True
+        AddNode(main, "R1", "Raum", "TORTERIO", {"Nr=1.01"}).AddFileLink(fwd)
+        main.Save(True)
+        Dim ds As DataSet = Nothing
+        WithDialogs(Sub() ds = XMLDataCollector.CollectData(main, False, True), AddressOf Accept)
+        Assert.Equal("R1", ds.Tables("T_Raum").Rows.Cast(Of DataRow).Single()("GID"))
+    End Sub
+
     <Fact> Public Sub StartAsyncCollectionSyncsInTheBackground()
         Dim main As XMLDoc = TwoDrawings()
         Assert.True(XMLDataCollector.StartAsyncCollection(main, True, True))
         Pump(Function() Not XMLDataCollector.IsBusy)
         Assert.False(XMLDataCollector.IsBusy)
         Assert.True(File.Exists(Path.Combine(Root, "sub/Haus.xml.gzip")))
+        ' A collection that fails (a field named as the theme table's GID column) ends without bringing the host down.
+        AddField(main.Themes("Raum"), "GID")
+        Assert.True(XMLDataCollector.StartAsyncCollection(main, False, False))
+        Pump(Function() Not XMLDataCollector.IsBusy)
     End Sub
 
     <Fact> Public Sub FileDataProviderReadsEachDrawingOnceIntoThemeTables()
