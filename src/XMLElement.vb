@@ -227,6 +227,7 @@ Public Class FileDataProvider
         m_CurrentFile = e.UserState
     End Sub
     Public Sub ReadDataCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
+        If e.Error IsNot Nothing Then m_CurrentFile = "Fehler: " & e.Error.Message ' as a file that fails to load
         RaiseEvent BusyStateChanged(Me, EventArgs.Empty)
     End Sub
 #End Region

@@ -119,6 +119,14 @@ Public Class DataCollectionTests
         fdp.ReadData(main, False, True)
         fdp.Wait()
         Assert.Equal({"R1", "R2"}, fdp.ExtendedRowInfos.Values.Select(Function(i) i.ElementKey).OrderBy(Function(k) k).ToArray())
+        ' A value its number field cannot hold fails the read, and the provider says so.
+        AddField(main.Themes("Raum"), "Anzahl", "Zahl")
+        CType(main.Themes("Raum"), TORTERIOTheme).UpdateThemeDataTable()
+        CType(main.GraphNodes(0), TORTERIOGraphNode).ThemeFieldValColl("Anzahl") = "99999999999"
+        fdp = New FileDataProvider()
+        fdp.ReadData(main, False, True)
+        fdp.Wait()
+        Assert.StartsWith("Fehler: ", fdp.CurrentFile)
     End Sub
 
     ''' <summary>Restores itself through IExtSerializeable and has no deserialization constructor.</summary>
