@@ -355,6 +355,7 @@ Public Class XMLProject : Implements ISerializable, IDeserializationCallback, IO
     '</table>
     Public Shared Sub LoadProjects(ByVal ProjectFilePath As String)
         Dim FileSer As New SoapFormatter
+        FileSer.Binder = New ProjectFileBinder
         If System.IO.File.Exists(ProjectFilePath) Then
             Try
                 Using ProjectStream As New FileStream(ProjectFilePath, FileMode.Open, FileAccess.Read)
@@ -929,6 +930,24 @@ Public Class XMLProject : Implements ISerializable, IDeserializationCallback, IO
 
 
 #Region "Serialisierung"
+
+    ''' <summary>
+    ''' Löst beim Laden einer Projektdatei nur die Typen auf, die SaveProjects schreibt: die Listen, Projektgruppen,
+    ''' Projekte, ihre Datenquellen und die Ausnahme, die eine Datenquelle als LastError hält. Jeder andere Typ wird abgewiesen.
+    ''' </summary>
+    Private Class ProjectFileBinder
+        Inherits SerializationBinder
+
+        Private Shared ReadOnly pTypes() As Type = {GetType(ArrayList), GetType(Hashtable), GetType(TORTERIOHashArrayList), GetType(XMLProjectGroup), GetType(XMLProject), _
+            GetType(ProjectLoadState), GetType(ProjectLoadStateErrDesc), GetType(TORTERIOSqlServerDS), GetType(TORTERIOAccessDS), GetType(String), GetType(Object()), GetType(Byte()), _
+            GetType(Guid), GetType(Data.SqlClient.SqlErrorCollection), GetType(Data.SqlClient.SqlError), New Exception().Data.GetType, GetType(Exception).Assembly.GetType("System.Collections.ListDictionaryInternal+DictionaryNode")}
+
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            Dim t As Type = Type.GetType(typeName & ", " & assemblyName, False)
+            If t IsNot Nothing AndAlso (Array.IndexOf(pTypes, t) >= 0 OrElse GetType(Exception).IsAssignableFrom(t)) Then Return t
+            Throw New SerializationException("Der Typ " & typeName & " gehört nicht in eine Projektdatei.")
+        End Function
+    End Class
 
     Public Sub New( _
        ByVal info As SerializationInfo, _

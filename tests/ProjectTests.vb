@@ -122,5 +122,10 @@ Public Class ProjectTests : Implements IDisposable
         Dim ex = Assert.Throws(Of Exception)(Sub() XMLProject.LoadProjects(ProjectFile))
         Assert.StartsWith("Fehler beim Projektladen", ex.Message)
         Assert.Equal(0, XMLProject.XMLProjects.Count)
+        ' a type that projects files do not hold is refused
+        NewProjects()
+        Prj("Bad").DataSources = New ArrayList From {New Uri("http://server/daten")}
+        XMLProject.SaveProjects(ProjectFile)
+        Assert.Contains("System.Uri", Assert.Throws(Of Exception)(Sub() XMLProject.LoadProjects(ProjectFile)).Message)
     End Sub
 End Class
