@@ -408,8 +408,8 @@ Public Class XLMLDocument
     Private Function ParseCommand(ByVal Cmd As String) As XLMLCommands
         ' An exact "UndefImport" match is checked before any pattern. Names matching no case are
         ' treated as tables.
-        Select Case Cmd
-            Case "UndefImport"
+        Select Case True
+            Case Cmd = "UndefImport"
                 Return XLMLCommands.UndefImport
             Case Cmd Like "__?*__?*"
                 Return XLMLCommands.TableColumn

@@ -58,7 +58,7 @@ Public Class ReportTests
     End Sub
 
     <Fact> Public Sub FillXMLWithDataLandsFromTheNamedCellOn()
-        Dim src As String = NewFile(Path.Combine(Dir, "d.xml"), String.Format(Wb, 6, Row("Orders") & Row("T=__T") & Row("") & Row("") & Row("") & Row("U=UndefImport")))
+        Dim src As String = NewFile(Path.Combine(Dir, "d.xml"), String.Format(Wb, 6, Row("Orders=T") & Row("T=__T") & Row("") & Row("") & Row("") & Row("U=UndefImport")))
         Dim ds As New DataSet
         ds.Tables.Add("U").Columns.Add("A")
         ds.Tables("U").Rows.Add("u1")
