@@ -248,7 +248,7 @@ Public Class XLMLRow
         If RowNode.HasChildNodes Then
             For Each lNodeChild In RowNode.ChildNodes
                 If lNodeChild.NodeType = Xml.XmlNodeType.Element AndAlso lNodeChild.Name = "Cell" Then
-                    lNodeCell = New XLMLCell(lNodeChild, Me, pXLMLDoc)
+                    lNodeCell = New XLMLCell(lNodeChild, Me, pXLMLDoc, lLastIndex)
                     ' Set before CellIndex is read below, as an unindexed cell derives its index
                     ' from it.
                     lNodeCell.LastIndex = lLastIndex
@@ -381,11 +381,12 @@ Public Class XLMLCell
     End Property
 
 
-    Public Sub New(ByVal CellNode As Xml.XmlNode, ByVal Row As XLMLRow, ByVal XLMLDoc As XLMLDocument)
+    Public Sub New(ByVal CellNode As Xml.XmlNode, ByVal Row As XLMLRow, ByVal XLMLDoc As XLMLDocument, Optional ByVal LastIndex As Integer = 0)
         Dim lNodeChild As Xml.XmlNode
         pCellNode = CellNode
         pXLMLDoc = XLMLDoc
         pRow = Row
+        pLastIndex = LastIndex
 
         If CellNode.HasChildNodes Then
             For Each lNodeChild In CellNode.ChildNodes
@@ -453,7 +454,11 @@ Public Class XLMLCell
             Dim lText As Xml.XmlText
             Try
                 ' Replaces the existing first child's value, otherwise appends a new text node. A
-                ' cell without a Data node is left unchanged.
+                ' cell without a Data node first gets one of type String.
+                If pDataNode Is Nothing Then
+                    pDataNode = pCellNode.PrependChild(pXLMLDoc.XMLDoc.CreateElement(Nothing, "Data", "urn:schemas-microsoft-com:office:spreadsheet"))
+                    pDataNode.Attributes.Append(pXLMLDoc.XMLDoc.CreateAttribute("ss", "Type", "urn:schemas-microsoft-com:office:spreadsheet")).Value = "String"
+                End If
                 If Not pDataNode.FirstChild Is Nothing Then
                     pDataNode.FirstChild.Value = Text
                 Else

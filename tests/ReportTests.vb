@@ -84,6 +84,20 @@ Public Class ReportTests
         Next
     End Sub
 
+    <Fact> Public Sub FillXMLWritesIntoTemplateCellsWithoutDataOrIndex()
+        ' Excel writes an empty cell without Data; a cell without ss:Index follows the cell before it.
+        Dim src As String = NewFile(Path.Combine(Dir, "e.xml"), String.Format(Wb, 2, Row("Orders") & "<Row><Cell ss:StyleID=""s1""/><Cell><NamedCell ss:Name=""__T""/></Cell></Row>"))
+        Dim x As New XLMLDocument(src)
+        Assert.Equal({"__T;2;2"}, x.NamedCells)
+        Dim t As New DataTable("T")
+        t.Columns.Add("No")
+        t.Columns.Add("Item")
+        t.Rows.Add("1", "a")
+        x.FillXML(t)
+        x.XMLDoc.Save(Path.Combine(Dir, "eo.xml"))
+        Assert.Equal("1:1=Orders / 2:1=1 2=a", Dump(Path.Combine(Dir, "eo.xml")))
+    End Sub
+
     Private Const Wml As String = "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><w:wordDocument xmlns:w=""http://schemas.microsoft.com/office/word/2003/wordml"" xmlns:aml=""http://schemas.microsoft.com/aml/2001/core""><w:body>" & _
         "<w:p><aml:annotation aml:id=""0"" w:type=""Word.Bookmark.Start"" w:name=""Name""/><w:r><w:t>NAME</w:t></w:r><aml:annotation aml:id=""0"" w:type=""Word.Bookmark.End""/></w:p>" & _
         "<w:p><w:r><w:t>Flow: </w:t></w:r><aml:annotation aml:id=""1"" w:type=""Word.Bookmark.Start"" w:name=""Pump__Flow""/><w:r><w:t>FLOW</w:t></w:r><aml:annotation aml:id=""1"" w:type=""Word.Bookmark.End""/></w:p>" & _
