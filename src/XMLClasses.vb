@@ -232,7 +232,7 @@ Public Class XLMLRow
     End Property
 
     Public Sub MergeRow(ByVal RowNode As Xml.XmlNode)
-        ReDim Preserve pRowNodes(pRowNodes.Length + 1)
+        ReDim Preserve pRowNodes(pRowNodes.Length)
         pRowNodes(pRowNodes.Length - 1) = RowNode
         EnumCells(RowNode)
     End Sub
