@@ -29,13 +29,15 @@ Public Class XMLDocTests
     Public Sub SaveWritesEachFormatAndLoadReadsItBack(compress As Boolean, binary As Boolean, rootFile As String)
         Dim dir As String = NewFolder()
         Dim doc As XMLDoc = NewDoc()
+        doc.GraphDoc.LayerManager.AddLayer("Raeume.alt", "Bau") ' the dot is no extension: the layer gets a file of its own
+        AddNode(doc, "R2", "Raum", "Raeume.alt")
         doc.Compress = compress
         doc.Binary = binary
         Assert.True(doc.Save(Path.Combine(dir, "plan.xml"), True))
         Node(doc, "R1").ThemeFieldValColl("Nutzung") = "Labor"
         Assert.True(doc.Save(True))
         Dim ext As String = rootFile.Substring(4)
-        Assert.Equal({rootFile, rootFile & ".backup", "plan__TORTERIO" & ext, "plan__TORTERIO__Bau" & ext, "plan__TORTERIO__Bau__Raeume" & ext},
+        Assert.Equal({rootFile, rootFile & ".backup", "plan__TORTERIO" & ext, "plan__TORTERIO__Bau" & ext, "plan__TORTERIO__Bau__Raeume" & ext, "plan__TORTERIO__Bau__Raeume,alt" & ext},
                      Directory.GetFiles(dir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f.Length).ToArray)
 
         XMLDoc.MainXMLDoc = Nothing
@@ -46,6 +48,7 @@ Public Class XMLDocTests
         Assert.Equal("TORTERIO", loaded.GraphDoc.LayerManager.GetLayer("Raeume").ParentLayer.ParentLayerID)
         Assert.Equal(Color.Red.ToArgb, loaded.GraphDoc.LayerManager.GetLayer("Raeume").Color.ToArgb)
         Assert.Equal("Raeume", CType(loaded.GraphDoc.GraphObjects("R1"), ISHGBase).LayerName)
+        Assert.Equal("Raeume.alt", CType(loaded.GraphDoc.GraphObjects("R2"), ISHGBase).LayerName)
         Assert.Equal(3, CType(loaded.GraphDoc.GraphObjects("R1"), ISHGPolyLine).Points.Length)
         Assert.Equal({"Labor", "12"}, {Node(loaded, "R1").ThemeFieldValColl("Nutzung"), Node(loaded, "R1").ThemeFieldValColl("Flaeche")})
         Assert.Equal("Flur", Node(loaded, "W1").ThemeFieldValColl("Nutzung"))

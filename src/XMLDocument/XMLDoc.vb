@@ -873,7 +873,7 @@ Namespace XMLDocument
                     tParentLayer = CType(Layers(tParentLayer.ParentLayerID), TORTERIOLayer)
                 Loop
             End If
-            tLayerPath = tLayerPath.Replace("____", "__")
+            tLayerPath = tLayerPath.Replace("____", "__").Replace(".", ",") 'ein Punkt im Layernamen würde als Dateiendung abgeschnitten
             If tLayerPath.EndsWith("__") Then
                 tLayerPath = tLayerPath.Substring(0, tLayerPath.Length - 2)
             End If
