@@ -56,6 +56,20 @@ Public Class XMLDocTests
     End Sub
 
     <Fact>
+    Public Sub SaveFailingOnALayerFileReturnsFalseAndTheNextSaveKeepsTheThemes()
+        Dim dir As String = NewFolder()
+        Dim doc As XMLDoc = NewDoc()
+        Assert.True(doc.Save(Path.Combine(dir, "plan.xml"), True))
+        doc.GraphDoc.LayerManager.AddLayer("Neu", "TORTERIO")
+        Directory.CreateDirectory(Path.Combine(dir, "plan__TORTERIO__Neu.xml")) ' the new layer's file cannot be written
+        Assert.False(doc.Save(True))
+        Directory.Delete(Path.Combine(dir, "plan__TORTERIO__Neu.xml"))
+        Assert.True(doc.Save(True))
+        XMLDoc.MainXMLDoc = Nothing
+        Assert.NotNull(XMLDoc.LoadFromXML(Path.Combine(dir, "plan.xml"), False, True).Themes("Raum"))
+    End Sub
+
+    <Fact>
     Public Sub LoadMergesDataFileToImportAndReadsViewports()
         Dim dir As String = NewFolder()
         Dim doc As XMLDoc = NewDoc()

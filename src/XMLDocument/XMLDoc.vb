@@ -734,12 +734,13 @@ Namespace XMLDocument
                 Return True
 
             Catch ex As Exception
+                DontSaveThemes = False
                 UnMarkXMLsToDelete(Path.GetDirectoryName(pXMLPath), GetFilenameWithoutExtension(pXMLPath))
 
                 If Not SupressMessages Then
                     If MsgBox("Beim Speichern der Daten ist ein Fehler aufgetreten! Wollen Sie das letzte Backup zurückspielen?", MsgBoxStyle.YesNo Or MsgBoxStyle.Critical) = MsgBoxResult.Yes Then
-                        If IO.File.Exists(pXMLPath & BackupExt) Then File.Move(pXMLPath & BackupExt, pXMLPath)
-                        If IO.File.Exists(pXMLPath & ".gzip.backup") Then File.Move(pXMLPath & ".gzip.backup", pXMLPath) 'wegen Umgewöhnung von .gzip.backup auf .backup
+                        If IO.File.Exists(pXMLPath & BackupExt) Then File.Copy(pXMLPath & BackupExt, pXMLPath, True)
+                        If IO.File.Exists(pXMLPath & ".gzip.backup") Then File.Copy(pXMLPath & ".gzip.backup", pXMLPath, True) 'wegen Umgewöhnung von .gzip.backup auf .backup
 
                     End If
                     MsgBox("Beim Speichern der Daten ist ein Fehler aufgetreten! Erstelle Objekte sind unwiderbringlich verloren!", MsgBoxStyle.Critical)
@@ -908,6 +909,7 @@ Namespace XMLDocument
                 Dim Fi() As FileInfo = tDir.GetFiles(FileNameWE & "*" & DeletedExt)
                 For Each tFile As FileInfo In Fi
                     If Not tFile.Name.Contains("~") Then
+                        If File.Exists(tFile.FullName.Replace(DeletedExt, "")) Then File.Delete(tFile.FullName.Replace(DeletedExt, ""))
                         File.Move(tFile.FullName, tFile.FullName.Replace(DeletedExt, ""))
                     End If
                 Next
