@@ -70,6 +70,22 @@ Public Class XMLDocTests
     End Sub
 
     <Fact>
+    Public Sub LoadFallsBackOnThePackedBinaryBackup()
+        Dim dir As String = NewFolder()
+        Dim doc As XMLDoc = NewDoc()
+        doc.Compress = True
+        doc.Binary = True
+        Assert.True(doc.Save(Path.Combine(dir, "plan.xml"), True))
+        Assert.True(doc.Save(True)) ' the first root file becomes plan.rkvv.gzip.backup
+        File.WriteAllText(Path.Combine(dir, "plan__TORTERIO.rkvv.gzip"), "kaputt")
+        XMLDoc.MainXMLDoc = Nothing
+        Dim loaded As XMLDoc = Nothing
+        WithDialogs(Sub() loaded = XMLDoc.LoadFromXML(Path.Combine(dir, "plan.xml"), True, True, True), AddressOf Accept)
+        Assert.NotNull(loaded.Themes("Raum"))
+        Assert.Equal("Bau", loaded.GraphDoc.LayerManager.GetLayer("Raeume").ParentLayerID)
+    End Sub
+
+    <Fact>
     Public Sub LoadMergesDataFileToImportAndReadsViewports()
         Dim dir As String = NewFolder()
         Dim doc As XMLDoc = NewDoc()

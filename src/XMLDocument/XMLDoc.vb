@@ -435,8 +435,13 @@ Namespace XMLDocument
                             Else
                                 BackupStream = New FileStream(Path & ".gzip.backup", FileMode.Open)
                             End If
-                            Dim SoapFor As New SoapFormatter
-                            Dim BackupTmpRootXMLDoc As XMLDoc = CType(SoapFor.Deserialize(BackupStream), XMLDoc)
+                            'wie beim Laden: Binärformat oder SOAP nach der Endung, gepackt entpacken, mit SOAPBinder
+                            Dim Formatter As Runtime.Serialization.IFormatter = New SoapFormatter
+                            If IO.Path.GetFileName(BackupStream.Name).Contains(BinExt) Then Formatter = New BinaryFormatter
+                            Formatter.Binder = New SOAPBinder
+                            Dim BackupData As Stream = BackupStream
+                            If IO.Path.GetFileName(BackupStream.Name).Contains(ZipExt) Then BackupData = New DeflateStream(BackupStream, CompressionMode.Decompress)
+                            Dim BackupTmpRootXMLDoc As XMLDoc = CType(Formatter.Deserialize(BackupData), XMLDoc)
                             BackupTmpRootXMLDoc.GraphDoc.InitAfterDeserialize()
                             BackupTmpRootXMLDoc.pXMLPath = Path
 
