@@ -58,7 +58,7 @@ Public Class ReportTests
     End Sub
 
     <Fact> Public Sub FillXMLWithDataLandsFromTheNamedCellOn()
-        Dim src As String = NewFile(Path.Combine(Dir, "d.xml"), String.Format(Wb, 6, Row("Orders") & Row("T=__T") & Row("") & Row("") & Row("") & Row("U=UndefImport")))
+        Dim src As String = NewFile(Path.Combine(Dir, "d.xml"), String.Format(Wb, 6, Row("Orders=T") & Row("T=__T") & Row("") & Row("") & Row("") & Row("U=UndefImport")))
         Dim ds As New DataSet
         ds.Tables.Add("U").Columns.Add("A")
         ds.Tables("U").Rows.Add("u1")
@@ -82,6 +82,20 @@ Public Class ReportTests
             Dim tb As XLMLTable = New XLMLDocument(outFile).Worksheets("Tabelle1").Table
             Assert.True(tb.ExpandedRowCount >= tb.Rows.Count, "ExpandedRowCount " & tb.ExpandedRowCount)
         Next
+    End Sub
+
+    <Fact> Public Sub FillXMLWritesIntoTemplateCellsWithoutDataOrIndex()
+        ' Excel writes an empty cell without Data; a cell without ss:Index follows the cell before it.
+        Dim src As String = NewFile(Path.Combine(Dir, "e.xml"), String.Format(Wb, 2, Row("Orders") & "<Row><Cell ss:StyleID=""s1""/><Cell><NamedCell ss:Name=""__T""/></Cell></Row>"))
+        Dim x As New XLMLDocument(src)
+        Assert.Equal({"__T;2;2"}, x.NamedCells)
+        Dim t As New DataTable("T")
+        t.Columns.Add("No")
+        t.Columns.Add("Item")
+        t.Rows.Add("1", "a")
+        x.FillXML(t)
+        x.XMLDoc.Save(Path.Combine(Dir, "eo.xml"))
+        Assert.Equal("1:1=Orders / 2:1=1 2=a", Dump(Path.Combine(Dir, "eo.xml")))
     End Sub
 
     Private Const Wml As String = "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><w:wordDocument xmlns:w=""http://schemas.microsoft.com/office/word/2003/wordml"" xmlns:aml=""http://schemas.microsoft.com/aml/2001/core""><w:body>" & _

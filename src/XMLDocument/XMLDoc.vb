@@ -435,8 +435,13 @@ Namespace XMLDocument
                             Else
                                 BackupStream = New FileStream(Path & ".gzip.backup", FileMode.Open)
                             End If
-                            Dim SoapFor As New SoapFormatter
-                            Dim BackupTmpRootXMLDoc As XMLDoc = CType(SoapFor.Deserialize(BackupStream), XMLDoc)
+                            'wie beim Laden: Binärformat oder SOAP nach der Endung, gepackt entpacken, mit SOAPBinder
+                            Dim Formatter As Runtime.Serialization.IFormatter = New SoapFormatter
+                            If IO.Path.GetFileName(BackupStream.Name).Contains(BinExt) Then Formatter = New BinaryFormatter
+                            Formatter.Binder = New SOAPBinder
+                            Dim BackupData As Stream = BackupStream
+                            If IO.Path.GetFileName(BackupStream.Name).Contains(ZipExt) Then BackupData = New DeflateStream(BackupStream, CompressionMode.Decompress)
+                            Dim BackupTmpRootXMLDoc As XMLDoc = CType(Formatter.Deserialize(BackupData), XMLDoc)
                             BackupTmpRootXMLDoc.GraphDoc.InitAfterDeserialize()
                             BackupTmpRootXMLDoc.pXMLPath = Path
 
@@ -734,12 +739,13 @@ Namespace XMLDocument
                 Return True
 
             Catch ex As Exception
+                DontSaveThemes = False
                 UnMarkXMLsToDelete(Path.GetDirectoryName(pXMLPath), GetFilenameWithoutExtension(pXMLPath))
 
                 If Not SupressMessages Then
                     If MsgBox("Beim Speichern der Daten ist ein Fehler aufgetreten! Wollen Sie das letzte Backup zurückspielen?", MsgBoxStyle.YesNo Or MsgBoxStyle.Critical) = MsgBoxResult.Yes Then
-                        If IO.File.Exists(pXMLPath & BackupExt) Then File.Move(pXMLPath & BackupExt, pXMLPath)
-                        If IO.File.Exists(pXMLPath & ".gzip.backup") Then File.Move(pXMLPath & ".gzip.backup", pXMLPath) 'wegen Umgewöhnung von .gzip.backup auf .backup
+                        If IO.File.Exists(pXMLPath & BackupExt) Then File.Copy(pXMLPath & BackupExt, pXMLPath, True)
+                        If IO.File.Exists(pXMLPath & ".gzip.backup") Then File.Copy(pXMLPath & ".gzip.backup", pXMLPath, True) 'wegen Umgewöhnung von .gzip.backup auf .backup
 
                     End If
                     MsgBox("Beim Speichern der Daten ist ein Fehler aufgetreten! Erstelle Objekte sind unwiderbringlich verloren!", MsgBoxStyle.Critical)
@@ -873,7 +879,7 @@ Namespace XMLDocument
                     tParentLayer = CType(Layers(tParentLayer.ParentLayerID), TORTERIOLayer)
                 Loop
             End If
-            tLayerPath = tLayerPath.Replace("____", "__")
+            tLayerPath = tLayerPath.Replace("____", "__").Replace(".", ",") 'ein Punkt im Layernamen würde als Dateiendung abgeschnitten
             If tLayerPath.EndsWith("__") Then
                 tLayerPath = tLayerPath.Substring(0, tLayerPath.Length - 2)
             End If
@@ -908,6 +914,7 @@ Namespace XMLDocument
                 Dim Fi() As FileInfo = tDir.GetFiles(FileNameWE & "*" & DeletedExt)
                 For Each tFile As FileInfo In Fi
                     If Not tFile.Name.Contains("~") Then
+                        If File.Exists(tFile.FullName.Replace(DeletedExt, "")) Then File.Delete(tFile.FullName.Replace(DeletedExt, ""))
                         File.Move(tFile.FullName, tFile.FullName.Replace(DeletedExt, ""))
                     End If
                 Next
