@@ -74,9 +74,10 @@ Public Class FTermin
     Private Sub cmdSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSave.Click
         If txtBetreff.Text Is Nothing OrElse txtBetreff.Text.Length = 0 Then
             MsgBox("Kein Betreff angegeben. Um den Termin speichern zu können, müssen Sie einen Betreff angeben!", MsgBoxStyle.Exclamation, "Kein Betreff angegeben")
-        ElseIf txtBetreff.Text <> pTermin.Name AndAlso Not pTermine Is Nothing AndAlso pTermine.Contains(txtBetreff.Text) Then
+        ElseIf (pTermin Is Nothing OrElse txtBetreff.Text <> pTermin.Name) AndAlso Not pTermine Is Nothing AndAlso pTermine.Contains(txtBetreff.Text) Then
             MsgBox("Dieser Betreff ist bereits vorhanden! Bitte ändern Sie den Betreff!", MsgBoxStyle.Exclamation, "Betreff bereits vorhanden...")
         Else
+            If pTermin Is Nothing Then pTermin = New TORTERIOTermin(txtBetreff.Text) ' a new entry
             pTermin.Name = txtBetreff.Text
             pTermin.Ort = txtOrt.Text
             pTermin.Priority = CInt(Val(txtPriority.Text))

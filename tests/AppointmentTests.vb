@@ -58,6 +58,14 @@ Public Class AppointmentTests
                                                  End Sub)
         End Using
         Assert.Equal({"Wartung Heizung", "Keller"}, {old.Name, old.Ort})
+        ' The dialog opened without an appointment saves a new one.
+        Using fresh As New FTermin(termine)
+            WithDialogs(Sub() fresh.ShowDialog(), Sub(f)
+                                                      Find(Of TextBox)(f, "txtBetreff").Text = "Begehung"
+                                                      Find(Of Button)(f, "cmdSave").PerformClick()
+                                                  End Sub)
+            Assert.Equal("Begehung", fresh.Termin?.Name)
+        End Using
     End Sub
 
     <Fact> Public Sub PriorityBoxTakesEditingKeysAndAnEmptyPriorityIsZero()
