@@ -8,6 +8,7 @@ Public Class FQueryEditor
 	''' </summary>
 	Private m_Queries As ArrayList
 	Private m_EditDialog As Form
+	Private m_EditQuery As TORTERIOQuery
 	Private m_Dirty As Boolean = False
 #End Region
 
@@ -65,6 +66,7 @@ Public Class FQueryEditor
 		' Up and Down stay enabled at either end of the list; their handlers check the bounds.
 		cmdEdit.Enabled = lstQueries.SelectedItems.Count > 0
 		cmdDelete.Enabled = cmdEdit.Enabled
+		cmdUpdate.Enabled = cmdEdit.Enabled
 		cmdUp.Enabled = cmdEdit.Enabled
 		cmdDown.Enabled = cmdEdit.Enabled
 	End Sub
@@ -113,9 +115,10 @@ Public Class FQueryEditor
 			m_EditDialog = dlg
 			dlg.AllowNewQuery = False
 			dlg.HandleUnsavedQueries = False
-			dlg.NewQuery(CType(lstQueries.SelectedItems(0).Tag, TORTERIOQuery).SelectSql)
+			m_EditQuery = CType(lstQueries.SelectedItems(0).Tag, TORTERIOQuery)
+			dlg.NewQuery(m_EditQuery.SelectSql)
 			' Shown modeless, so the selection can change while it is open; the save handler
-			' writes to whichever item is selected at that moment.
+			' writes to the query it was opened with.
 			CType(m_EditDialog, QueryBrowserCore.FMain).Show(Me)
 		End If
 	End Sub
@@ -140,7 +143,8 @@ Public Class FQueryEditor
 			m_EditDialog = dlg
 			dlg.AllowNewQuery = False
 			dlg.HandleUnsavedQueries = False
-			dlg.NewQuery(CType(lstQueries.SelectedItems(0).Tag, TORTERIOQuery).UpdateSql)
+			m_EditQuery = CType(lstQueries.SelectedItems(0).Tag, TORTERIOQuery)
+			dlg.NewQuery(m_EditQuery.UpdateSql)
 			CType(m_EditDialog, QueryBrowserCore.FMain).Show(Me)
 		End If
 	End Sub
@@ -153,13 +157,13 @@ Public Class FQueryEditor
 	''' Query is read late-bound from the designer window that raised SaveQuery.
 	''' </summary>
 	Private Sub QuerySaves(ByVal sender As Object, ByVal e As EventArgs)
-		CType(lstQueries.SelectedItems(0).Tag, TORTERIOQuery).SelectSql = sender.Query
+		m_EditQuery.SelectSql = sender.Query
 
 		m_Dirty = True
 	End Sub
 
 	Private Sub UpdateQuerySaves(ByVal sender As Object, ByVal e As EventArgs)
-		CType(lstQueries.SelectedItems(0).Tag, TORTERIOQuery).UpdateSql = sender.Query
+		m_EditQuery.UpdateSql = sender.Query
 
 		m_Dirty = True
 	End Sub

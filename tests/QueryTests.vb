@@ -89,9 +89,12 @@ Public Class QueryTests
     <Fact> Public Sub DesignerOpensWithQuerySqlAndSavesItBack()
         Dim texts As New List(Of String)
         Edit(Theme, "Abfragen", Sub(f)
-                                    Find(Of ListView)(f, "lstQueries").Items(1).Selected = True
+                                    Dim lst = Find(Of ListView)(f, "lstQueries")
+                                    Find(Of Button)(f, "cmdUpdate").PerformClick() ' nothing selected: no designer opens
                                     For Each b In {"cmdEdit", "cmdUpdate"}
+                                        lst.Items(1).Selected = True
                                         Find(Of Button)(f, b).PerformClick()
+                                        lst.Items(0).Selected = True ' the save still goes to the query the designer opened
                                         Dim designer = Application.OpenForms.OfType(Of QueryBrowserCore.FMain).Single()
                                         Dim box = Find(Of TextBox)(designer, "txtQuery")
                                         texts.Add(box.Text)
@@ -104,6 +107,8 @@ Public Class QueryTests
         Assert.Equal({"SELECT id, plz FROM adr WHERE id = [@Nr]", "UPDATE adr SET <CurrentPropertyName> = <CurrentPropertyValue> WHERE id = [@Nr]"}, texts)
         Assert.Equal("cmdEdit [@Nr]", Adr.SelectSql)
         Assert.Equal("cmdUpdate [@Nr]", Adr.UpdateSql)
+        Dim kd = CType(Theme.Queries(0), TORTERIOQuery)
+        Assert.Equal({"SELECT '99999' AS plz", ""}, {kd.SelectSql, kd.UpdateSql & ""})
     End Sub
 
     <Fact> Public Sub RunQueryTakesTokensFromNodeAndGridShowsBoundField()
