@@ -169,6 +169,8 @@ Public Class FQueryEditor
 	End Sub
 
 	Private Sub lstQueries_AfterLabelEdit(ByVal sender As Object, ByVal e As System.Windows.Forms.LabelEditEventArgs) Handles lstQueries.AfterLabelEdit
+		' Nothing means the edit was cancelled or left unchanged; the name stays as it is.
+		If e.Label Is Nothing Then Exit Sub
 		If e.Label <> String.Empty AndAlso Utilites.M_Utilities.CheckString(e.Label) Then
 			CType(lstQueries.SelectedItems(0).Tag, TORTERIOQuery).Name = e.Label
 			m_Dirty = True
