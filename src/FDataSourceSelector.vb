@@ -305,7 +305,8 @@ Public Class FDataSourceSelector
 
         Do
             Try
-                Dim TempData As String = Me.txtQuery.Text
+                ' The text box belongs to the UI thread, so its text is read there.
+                Dim TempData As String = CStr(MyBase.Invoke(New Func(Of String)(Function() Me.txtQuery.Text)))
                 Dim dsConfig As New TORTERIOTypeDescriptor
                 Const TagPattern As String = "(?<Fields><\w*>)"
 
