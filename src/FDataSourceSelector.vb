@@ -319,9 +319,9 @@ Public Class FDataSourceSelector
                 While m.Success
                     If tBuffer(m.Value) Is Nothing Then
                         ' Only the first occurrence of a tag is kept, so "<A> and <A>" yields one
-                        ' property. The stored value is never empty: "Found" for a tag not yet
-                        ' known, otherwise the tag text itself.
-                        tBuffer.Add(m.Value, CStr(IIf(pLastFound Is Nothing OrElse pLastFound(m.Value) Is Nothing, "Found", m.Value)))
+                        ' property. The stored value is never empty: "Found" for a tag without
+                        ' a value yet, otherwise the value entered for it.
+                        tBuffer.Add(m.Value, If(pLastFound Is Nothing OrElse pLastFound(m.Value) & "" = "", "Found", pLastFound(m.Value)))
                         dsConfig.AddProperty(m.Value, m.Value, GetType(System.String), "Ersatzwert.", "", CatFieldConfig, False, False)
                     End If
                     m = m.NextMatch()
@@ -400,6 +400,10 @@ Public Class FDataSourceSelector
                 Case tpMultiDepend.Name
 
                 Case tpQuery.Name
+                    If pDataSource Is Nothing Then
+                        MsgBox("Bitte wählen Sie eine Datenquelle für die Abfrage aus.", MsgBoxStyle.Exclamation, "Datenanbindung...")
+                        Exit Sub
+                    End If
                     nDataBinding.DSN = pDataSource.Name
                     nDataBinding.Type = TORTERIODataBinding.TORTERIODataBindingType.Query
                     nDataBinding.SQL = txtQuery.Text

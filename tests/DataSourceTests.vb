@@ -269,14 +269,18 @@ Public Class DataSourceTests
                              Find(Of TextBox)(f, "txtQuery").Text = "SELECT ort FROM Kunden WHERE name = '<Name>'"
                              Dim grid = Find(Of PropertyGrid)(f, "prgDSConfig")
                              Pump(Function() TypeDescriptor.GetProperties(grid.SelectedObject)("<Name>") IsNot Nothing)
+                             Click(f, "cmdOK") ' no source yet: a message, the form stays open
                              Dim props = TypeDescriptor.GetProperties(grid.SelectedObject)
                              props("Datenquelle").SetValue(grid.SelectedObject, "Main")
                              props("<Name>").SetValue(grid.SelectedObject, "Bert")
+                             ' A second mark rebuilds the properties; the value entered for <Name> stays.
+                             Find(Of TextBox)(f, "txtQuery").Text &= " OR name = '<Vorname>'"
+                             Pump(Function() TypeDescriptor.GetProperties(grid.SelectedObject)("<Vorname>") IsNot Nothing)
                              Click(f, "cmdExcecuteQuery")
-                             tried = CType(Find(Of DataGridView)(f, "dgResult").DataSource, DataTable).Rows(0)(0)
+                             tried = CType(Find(Of DataGridView)(f, "dgResult").DataSource, DataTable).Select().FirstOrDefault()?(0)
                              Click(f, "cmdOK")
                          End Sub)
-        Assert.Empty(msgs)
+        Assert.Equal({"Bitte wählen Sie eine Datenquelle für die Abfrage aus."}, msgs)
         Assert.Equal({"id", "name", "ort"}, columns)
         Assert.Equal("Koeln", tried)
         Dim binding As New TORTERIODataBinding
@@ -284,7 +288,7 @@ Public Class DataSourceTests
         Assert.Equal({"Main", "Main", "SELECT name FROM Kunden"}, {CStr(theme.GetField("Name")(TORTERIOTheme.ThemeFieldCols.DataSource)), binding.DSN, binding.SQL})
         Assert.Equal(TORTERIODataBinding.TORTERIODataBindingType.Query, binding.Type)
         binding.SetBindingString(CStr(theme.GetField("Ort")(TORTERIOTheme.ThemeFieldCols.DataBinding)))
-        Assert.Equal({"Main", "SELECT ort FROM Kunden WHERE name = '<Name>'"}, {binding.DSN, binding.SQL})
+        Assert.Equal({"Main", "SELECT ort FROM Kunden WHERE name = '<Name>' OR name = '<Vorname>'"}, {binding.DSN, binding.SQL})
 
         ' The bound choice field's list is filled from the database, and the node's grid offers it;
         ' the query field's list follows the node's own Name.
