@@ -80,10 +80,13 @@ Public Class FDataSource
                         m_Node = m_QueryParent.Nodes.Add(m_View("TABLE_NAME"))
                     Next
                     m_DataSource.CloseConnection()
+                Else
+                    MsgBox("Die Verbindung zur Datenquelle konnte nicht geöffnet werden!" & If(m_DataSource.LastError Is Nothing, "", vbCrLf & m_DataSource.LastError.Message), MsgBoxStyle.Critical, "Datenquellen...")
                 End If
             Catch ex As Exception
                 ' The connection is closed on failure as well, but only if it is still open.
                 If m_DataSource.ConnOpen Then m_DataSource.CloseConnection()
+                MsgBox("Der Inhalt der Datenquelle konnte nicht gelesen werden!" & vbCrLf & ex.Message, MsgBoxStyle.Critical, "Datenquellen...")
             End Try
         End If
     End Sub
