@@ -308,7 +308,7 @@ Public Class FDataSourceSelector
                 ' The text box belongs to the UI thread, so its text is read there.
                 Dim TempData As String = CStr(MyBase.Invoke(New Func(Of String)(Function() Me.txtQuery.Text)))
                 Dim dsConfig As New TORTERIOTypeDescriptor
-                Const TagPattern As String = "(?<Fields><\w*>)"
+                Const TagPattern As String = "(?<Fields><\w+>)"
 
                 Dim TagRegEx As New Regex(TagPattern)
 

@@ -132,7 +132,7 @@ Public Class TORTERIODataBinding
     ''' </remarks>
     Public Sub ReplaceTagMarks(ByVal Values As Specialized.NameValueCollection)
         'Bindings können selbst auch Tags enthalten, die dann ersetzt werden müssen.
-        Dim TagExp As New System.Text.RegularExpressions.Regex("(?<Fields><\w*>)")
+        Dim TagExp As New System.Text.RegularExpressions.Regex("(?<Fields><\w+>)")
         Dim m As System.Text.RegularExpressions.Match = TagExp.Match(Me.pSQL)
         Dim nv As New Specialized.NameValueCollection
         While m.Success

@@ -291,6 +291,10 @@ Public Class DataSourceTests
         Assert.Equal(TORTERIODataBinding.TORTERIODataBindingType.Query, binding.Type)
         binding.SetBindingString(CStr(theme.GetField("Ort")(TORTERIOTheme.ThemeFieldCols.DataBinding)))
         Assert.Equal({"Main", "SELECT ort FROM Kunden WHERE name = '<Name>' OR name = '<Vorname>'"}, {binding.DSN, binding.SQL})
+        ' The node's values replace the marks; SQL's <> operator is no mark.
+        binding.SQL = "SELECT ort FROM Kunden WHERE ort <> 'Bonn' AND name = '<Name>'"
+        binding.ReplaceTagMarks(New Specialized.NameValueCollection From {{"Name", "Bert"}})
+        Assert.Equal("SELECT ort FROM Kunden WHERE ort <> 'Bonn' AND name = 'Bert'", binding.SQL)
 
         ' The bound choice field's list is filled from the database, and the node's grid offers it;
         ' the query field's list follows the node's own Name.
