@@ -34,7 +34,7 @@ Public Class FThematicsEditor
     Private Sub dgThematics_CellValidating(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellValidatingEventArgs) Handles dgThematics.CellValidating
         Dim eCell As DataGridViewCell
         Try
-            eCell = CType(dgThematics.Rows(e.RowIndex).Cells(e.ColumnIndex), DataGridViewCell)
+            eCell = dgThematics.Rows(e.RowIndex).Cells(e.ColumnIndex)
             If eCell.OwningColumn.Name = TORTERIOTheme.ThematicsCols.Name Then
                 If eCell.FormattedValue <> e.FormattedValue Then
                     ' ChangeThematicsName decides whether the new name is accepted. On refusal,

@@ -252,7 +252,7 @@ Public Class TORTERIOGraphNode
             Dim tTheme As TORTERIOTheme = CType(MainXMLDoc.Themes(pThemeName), TORTERIOTheme)
             Dim tCategory As TORTERIOCategory = CType(tTheme.Categories(TORTERIOTheme.CurrentCategory), TORTERIOCategory)
 
-            DirectCast(GetThemeFieldValues, TORTERIOTypeDescriptor).CallerClass = Me
+            GetThemeFieldValues.CallerClass = Me
             Dim ReadOnlyF As Boolean = False
             ' Without an element, the "Thema" field is read-only.
             If pGElement Is Nothing Then
@@ -517,7 +517,7 @@ Public Class TORTERIOGraphNode
                 Dim tQueryName As String = tName.Substring(0, tName.IndexOf(".")).ToLower
                 tFieldName = Mid(tName, tName.IndexOf(".") + 2).ToLower
                 If tQueries.ContainsKey(tQueryName) Then
-                    tQuery = CType(tQueries(tQueryName), DataTable)
+                    tQuery = tQueries(tQueryName)
                 End If
             ElseIf tQueries.Count > 0 Then
                 tFieldName = tName
