@@ -192,11 +192,11 @@ Public Class TORTERIOFileLink
     Public ReadOnly Property IsValid() As Boolean
         Get
             ' A link counts as valid when it names an existing file or an existing folder.
-            Dim fff As Boolean = IO.File.Exists(pLink)
-            If Not fff Then
-                fff = IO.Directory.Exists(pLink)
+            Dim tExists As Boolean = IO.File.Exists(pLink)
+            If Not tExists Then
+                tExists = IO.Directory.Exists(pLink)
             End If
-            Return fff
+            Return tExists
         End Get
     End Property
     <Browsable(False)> _
@@ -232,9 +232,9 @@ Public Class TORTERIOFileLink
         ' The path is passed to the shell, so files open in their associated program and folders
         ' open in the file browser.
         If Me.IsValid Then
-            Dim sterm As New Process
-            sterm.StartInfo = New ProcessStartInfo(pLink)
-            sterm.Start()
+            Dim tProcess As New Process
+            tProcess.StartInfo = New ProcessStartInfo(pLink)
+            tProcess.Start()
 
         End If
     End Sub
