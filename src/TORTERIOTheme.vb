@@ -646,7 +646,7 @@ Public Class TORTERIOTheme
 
     Public Sub RemoveThematic(ByVal Thematic As String)
         Dim ThematicsRows() As DataRow
-        Dim cola As New Specialized.StringCollection
+        Dim GBaseNames As New Specialized.StringCollection
         If (XMLDocument.XMLDoc.CurrentXMLDoc IsNot Nothing) AndAlso (XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc IsNot Nothing) Then
             ' Thematic shapes are named thematic name + base name and lie on the thematic's layer,
             ' so every graph object on that layer whose name starts with the thematic name is
@@ -654,10 +654,10 @@ Public Class TORTERIOTheme
             ' changed while it is being enumerated.
             For Each GBase As ISHGBase In XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
                 If GBase.LayerName = Thematic AndAlso GBase.Name.StartsWith(Thematic) Then
-                    cola.Add(GBase.Name)
+                    GBaseNames.Add(GBase.Name)
                 End If
             Next
-            Dim e As Specialized.StringEnumerator = cola.GetEnumerator()
+            Dim e As Specialized.StringEnumerator = GBaseNames.GetEnumerator()
             While e.MoveNext()
                 Dim GBaseName As String = e.Current
                 XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.RemoveGraphObject(GBaseName)
@@ -978,8 +978,8 @@ Public Class TORTERIOTheme
     ''' </summary>
     Public Function ExtendsTheme(ByVal Theme As String) As Boolean
         If pExtensionToThemesArr Is Nothing Then Return False
-        For Each Str1 As String In pExtensionToThemesArr
-            If Theme Like Str1 Then Return True
+        For Each Pattern As String In pExtensionToThemesArr
+            If Theme Like Pattern Then Return True
         Next
     End Function
 
