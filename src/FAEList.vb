@@ -43,11 +43,11 @@ Public Class FAEList
 
     lstAEList.Items.Clear()
 
-    Dim Element As String, LongName As String
+    Dim Element As String, State As String
     Dim Listitem As ListViewItem
     For Each Element In pTheme.AEList
-      LongName = Element.Substring(0, Element.IndexOf(";"))
-      Select Case LongName
+      State = Element.Substring(0, Element.IndexOf(";"))
+      Select Case State
         Case TORTERIOTheme.FieldStates.Added
           Listitem = Me.lstAEList.Items.Add("Hinzugefügt")
           Listitem.SubItems.Add(Element.Split(";"c)(1))
