@@ -27,15 +27,15 @@ Public Class ThemeSelectConverter
             End If
             If Not TORTERIO.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc Is Nothing Then
                 Dim tStr() As String
-                Dim pr As Integer
+                Dim i As Integer
                 If TORTERIO.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc.Themes IsNot Nothing AndAlso TORTERIO.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc.Themes.Count > 0 Then
                     ' The upper bound is Count, which gives Count+1 slots. Slot 0 holds the
                     ' unassign entry and the themes fill 1..Count. With 3 themes there are 4
                     ' entries.
                     ReDim tStr(TORTERIO.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc.Themes.Count)
                     tStr(0) = "Zuweisung aufheben"
-                    For pr = 0 To TORTERIO.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc.Themes.Count - 1
-                        tStr(pr + 1) = CType(TORTERIO.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc.Themes.Item(pr), TORTERIOTheme).ThemeName
+                    For i = 0 To TORTERIO.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc.Themes.Count - 1
+                        tStr(i + 1) = CType(TORTERIO.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc.Themes.Item(i), TORTERIOTheme).ThemeName
                     Next
                     Return New StandardValuesCollection(tStr)
                 Else
