@@ -1018,8 +1018,7 @@ Public Class TORTERIOTheme
                     param(i) = Node.ThemeFieldValColl(theParams(i))
                 Next i
             End If
-            Dim rsVal As Object = pComiler.RunInstance(FuncName, param)
-            Return rsVal
+            Return pComiler.RunInstance(FuncName, param)
         Catch ex As Exception
             Return Nothing
         End Try

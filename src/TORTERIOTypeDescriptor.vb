@@ -40,11 +40,7 @@ Imports System.Reflection
 
     Function GetAttributes() As AttributeCollection Implements ICustomTypeDescriptor.GetAttributes
 
-        Dim atts As AttributeCollection
-
-        atts = TypeDescriptor.GetAttributes(Me, True)
-
-        Return atts
+        Return TypeDescriptor.GetAttributes(Me, True)
 
     End Function
 
