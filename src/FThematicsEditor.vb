@@ -14,7 +14,7 @@ Public Class FThematicsEditor
 
     Private Sub cmdAddThematics_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdAddThematics.Click
         Dim i As Integer
-        Dim pRow As DataRow = pTheme.Thematics.NewRow
+        Dim tRow As DataRow = pTheme.Thematics.NewRow
         Dim bOK As Boolean = False
         i = 1
         'Hinzufügen des gewählten Namens nur wenn noch nicht existent!
@@ -22,10 +22,10 @@ Public Class FThematicsEditor
             ' The same row is reused on each pass, trying "Thematik1", "Thematik2" and so on until
             ' AddThematic accepts a name. Items(0) exists because Load closes the form when there
             ' are no theme fields.
-            pRow.Item(TORTERIOTheme.ThematicsCols.Name) = "Thematik" & i
-            pRow.Item(TORTERIOTheme.ThematicsCols.OperatorF) = "="
-            pRow.Item(TORTERIOTheme.ThematicsCols.ThemeField) = CType(dgThematics.Columns(TORTERIOTheme.ThematicsCols.ThemeField), DataGridViewComboBoxColumn).Items(0).ToString()
-            bOK = pTheme.AddThematic(pRow)
+            tRow.Item(TORTERIOTheme.ThematicsCols.Name) = "Thematik" & i
+            tRow.Item(TORTERIOTheme.ThematicsCols.OperatorF) = "="
+            tRow.Item(TORTERIOTheme.ThematicsCols.ThemeField) = CType(dgThematics.Columns(TORTERIOTheme.ThematicsCols.ThemeField), DataGridViewComboBoxColumn).Items(0).ToString()
+            bOK = pTheme.AddThematic(tRow)
             i = i + 1
         Loop Until bOK
 
