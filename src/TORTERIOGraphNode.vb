@@ -219,7 +219,7 @@ Public Class TORTERIOGraphNode
                 V = Nothing
             End If
             ' The previous value is kept and passed to UpdateThematics.
-            Dim s As Object = pThemeFieldsVals(e.PropertyName)
+            Dim OldValue As Object = pThemeFieldsVals(e.PropertyName)
             pThemeFieldsVals(e.PropertyName) = CType(V, String)
             Dim Rows() As DataRow = _
                     (Theme.FieldTable.Select(ThemeFieldCols.Name & "='" & e.PropertyName.Replace("'", "''") & "'"))
@@ -230,7 +230,7 @@ Public Class TORTERIOGraphNode
                         TORTERIOQuery.UpdateValue(e.PropertyName, V, TypeDescr.ParentDescriptor, Theme)
                 End Select
             End If
-            Theme.UpdateThematics(Me, s, "")
+            Theme.UpdateThematics(Me, OldValue, "")
             CurrentXMLDoc.GraphDoc.NotifySubscribers(r, Nothing)
         End If
         If Not pPropertyValueChanged Is Nothing Then
