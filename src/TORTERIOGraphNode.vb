@@ -219,7 +219,7 @@ Public Class TORTERIOGraphNode
                 V = Nothing
             End If
             ' The previous value is kept and passed to UpdateThematics.
-            Dim s As Object = pThemeFieldsVals(e.PropertyName)
+            Dim OldValue As Object = pThemeFieldsVals(e.PropertyName)
             pThemeFieldsVals(e.PropertyName) = CType(V, String)
             Dim Rows() As DataRow = _
                     (Theme.FieldTable.Select(ThemeFieldCols.Name & "='" & e.PropertyName.Replace("'", "''") & "'"))
@@ -230,7 +230,7 @@ Public Class TORTERIOGraphNode
                         TORTERIOQuery.UpdateValue(e.PropertyName, V, TypeDescr.ParentDescriptor, Theme)
                 End Select
             End If
-            Theme.UpdateThematics(Me, s, "")
+            Theme.UpdateThematics(Me, OldValue, "")
             CurrentXMLDoc.GraphDoc.NotifySubscribers(r, Nothing)
         End If
         If Not pPropertyValueChanged Is Nothing Then
@@ -252,7 +252,7 @@ Public Class TORTERIOGraphNode
             Dim tTheme As TORTERIOTheme = CType(MainXMLDoc.Themes(pThemeName), TORTERIOTheme)
             Dim tCategory As TORTERIOCategory = CType(tTheme.Categories(TORTERIOTheme.CurrentCategory), TORTERIOCategory)
 
-            DirectCast(GetThemeFieldValues, TORTERIOTypeDescriptor).CallerClass = Me
+            GetThemeFieldValues.CallerClass = Me
             Dim ReadOnlyF As Boolean = False
             ' Without an element, the "Thema" field is read-only.
             If pGElement Is Nothing Then
@@ -517,7 +517,7 @@ Public Class TORTERIOGraphNode
                 Dim tQueryName As String = tName.Substring(0, tName.IndexOf(".")).ToLower
                 tFieldName = Mid(tName, tName.IndexOf(".") + 2).ToLower
                 If tQueries.ContainsKey(tQueryName) Then
-                    tQuery = CType(tQueries(tQueryName), DataTable)
+                    tQuery = tQueries(tQueryName)
                 End If
             ElseIf tQueries.Count > 0 Then
                 tFieldName = tName
