@@ -231,11 +231,9 @@ Imports TORTERIO.TORTERIOGeometrics
     Public Function TransformPaperModel(ByVal pnt As TORTERIOPoint) As TORTERIOPoint
         ' This is the inverse of TransformModelPaper but has no Try, so missing corners raise
         ' an exception here. Paper x 50 maps back to 50 / 0.1 + 2000 = 2500.
-        Dim ty As Double = (pnt.X - Me.PaperLL.x) / Me.ScalingX + Me.ModelLL.x
-        Dim tx As Double = (pnt.Y - Me.PaperLL.y) / Me.ScalingY + Me.ModelLL.y
-        ' ty holds the model X and tx the model Y, and they are passed in that order with 0 as
-        ' the third argument.
-        Return New TORTERIOPoint(ty, tx, 0)
+        Dim tx As Double = (pnt.X - Me.PaperLL.x) / Me.ScalingX + Me.ModelLL.x
+        Dim ty As Double = (pnt.Y - Me.PaperLL.y) / Me.ScalingY + Me.ModelLL.y
+        Return New TORTERIOPoint(tx, ty, 0)
     End Function
 
 End Class
