@@ -134,9 +134,9 @@ Public Class LayerSettingsManager
 
     Public Shared Function LoadSettings() As Boolean
         Try
-            Dim asFonts = Directory.GetFiles(m_RootPath, "*.xml")
+            Dim asFiles = Directory.GetFiles(m_RootPath, "*.xml")
             Dim bin As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
-            For Each filename In asFonts
+            For Each filename In asFiles
                 Dim fs As New FileStream(filename, FileMode.Open, FileAccess.Read)
                 bin.Binder = New LayerSettingBinder
                 Dim setting = DirectCast(bin.Deserialize(fs), LayerSetting)
@@ -156,7 +156,7 @@ Public Class LayerSettingsManager
     Public Shared Function LoadSettingGroups() As Boolean
         Try
             If Not Directory.Exists(m_RootPathGroups) Then Directory.CreateDirectory(m_RootPathGroups)
-            Dim asFonts = Directory.GetFiles(m_RootPathGroups, "*.xml")
+            Dim asFiles = Directory.GetFiles(m_RootPathGroups, "*.xml")
             Dim bin As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
 
             For Each enumVal In [Enum].GetValues(GetType(LayerSettingGroup.SystemGroups))
@@ -169,7 +169,7 @@ Public Class LayerSettingsManager
                 m_Groups.Add(LayerSettingGroup.SystemGroups.XREF.ToString, LayerSettingGroup.GetSystemGroup(LayerSettingGroup.SystemGroups.XREF))
             End If
 
-            For Each filename In asFonts
+            For Each filename In asFiles
                 Dim fs As New FileStream(filename, FileMode.Open, FileAccess.Read)
                 bin.Binder = New LayerSettingBinder
                 Dim setting = DirectCast(bin.Deserialize(fs), LayerSettingGroup)
