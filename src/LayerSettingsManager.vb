@@ -680,18 +680,18 @@ Public Class LayerSettingsManager
                     End If
                 Next
                 For Each LayerName In inclLayer
-                    For Each itemItem As ListViewItem In m_DWFLayerDoc.DWFLayerListCollection
-                        Dim LayerName2 As String = itemItem.Name
+                    For Each layerItem As ListViewItem In m_DWFLayerDoc.DWFLayerListCollection
+                        Dim LayerName2 As String = layerItem.Name
                         If LayerName.IndexOf("|") = -1 AndAlso LayerName2.IndexOf("|") > 0 Then
                             LayerName2 = LayerName2.Substring(LayerName2.IndexOf("|") + 1)
                         End If
                         If LayerName2.ToLower Like LayerName AndAlso Not IsExcluded(exludeLayer, LayerName2, explicitLayer) Then
                             If setting.Status = LayerSettingStatusEnum.On Then
-                                m_DWFLayerDoc.SetLayerVisible(itemItem.Name, False)
-                                If Not RLayersOff.ContainsKey(itemItem.Name) Then RLayersOff.Add(itemItem.Name, 0)
+                                m_DWFLayerDoc.SetLayerVisible(layerItem.Name, False)
+                                If Not RLayersOff.ContainsKey(layerItem.Name) Then RLayersOff.Add(layerItem.Name, 0)
                             Else
-                                If Not RLayersOff.ContainsKey(itemItem.Name) Then
-                                    m_DWFLayerDoc.SetLayerVisible(itemItem.Name, True)
+                                If Not RLayersOff.ContainsKey(layerItem.Name) Then
+                                    m_DWFLayerDoc.SetLayerVisible(layerItem.Name, True)
                                 End If
                             End If
                         End If
