@@ -658,7 +658,7 @@ Public Class LayerSettingsManager
     Public Shared Sub ApplyLayerSettings(Optional refreshToolStrip As Boolean = False)
         Try
             Dim RLayersOff As New Dictionary(Of String, Integer)
-            Dim RLayersOn As New Dictionary(Of String, Integer)
+            Dim RLayersUnprintable As New Dictionary(Of String, Integer)
 
             RestoreRKVViewLayerViewSetting()
 
@@ -700,7 +700,7 @@ Public Class LayerSettingsManager
 
                 For Each layerName In setting.RKVVLayerNames
                     For Each layer As TORTERIOLayer In XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.LayerManager.Layers
-                        SetSubLayerPrintable(layer, layerName, setting, RLayersOn)
+                        SetSubLayerPrintable(layer, layerName, setting, RLayersUnprintable)
                     Next
                 Next
 
