@@ -461,17 +461,17 @@ Public Class LayerSettingsManager
                         If idxEndXRefName <> -1 Then
                             Dim idxBeginXRefDisplayName = layerName.IndexOf(XREFLayerSearchString, idxEndXRefName + XREFLayerSearchString.Length)
                             Dim xRefName = layerName.Substring(idxBeginXRefName, idxEndXRefName - idxBeginXRefName)
-                            Dim xRefIsActive As Boolean = False
+                            Dim xRefIsInactive As Boolean = False
                             If idxBeginXRefDisplayName = -1 Then idxBeginXRefDisplayName = layerName.Length
                             Dim xRefDisplayName = layerName.Substring(idxEndXRefName + XREFLayerSearchString.Length, idxBeginXRefDisplayName - (idxEndXRefName + XREFLayerSearchString.Length))
                             If idxBeginXRefDisplayName <> layerName.Length Then
                                 Dim xRefIsActiveText = layerName.Substring(idxBeginXRefDisplayName + XREFLayerSearchString.Length)
                                 If xRefIsActiveText.ToLower = "inaktiv".ToLower Then
-                                    xRefIsActive = True
+                                    xRefIsInactive = True
                                 End If
                             End If
                             If Not xrefLayerDetail.ContainsKey(xRefName) Then xrefLayerDetail.Add(xRefName, Nothing)
-                            xrefLayerDetail(xRefName) = New With {.DisplayName = xRefDisplayName, .Active = xRefIsActive, .LayerName = layerName}
+                            xrefLayerDetail(xRefName) = New With {.DisplayName = xRefDisplayName, .Inactive = xRefIsInactive, .LayerName = layerName}
                         End If
                     Catch ex As Exception
                     End Try
@@ -486,8 +486,8 @@ Public Class LayerSettingsManager
                 If xrefLayerDetail.ContainsKey(xrefFile.Key) Then
                     Dim xRefDetail = xrefLayerDetail(xrefFile.Key)
                     setting.IconShortText = xRefDetail.DisplayName
-                    Dim xrefActive As Boolean = xRefDetail.Active
-                    If xrefActive Then
+                    Dim xrefInactive As Boolean = xRefDetail.Inactive
+                    If xrefInactive Then
                         setting.Status = LayerSettingStatusEnum.On
                     Else
                         setting.Status = LayerSettingStatusEnum.Off
