@@ -134,9 +134,9 @@ Public Class LayerSettingsManager
 
     Public Shared Function LoadSettings() As Boolean
         Try
-            Dim asFonts = Directory.GetFiles(m_RootPath, "*.xml")
+            Dim asFiles = Directory.GetFiles(m_RootPath, "*.xml")
             Dim bin As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
-            For Each filename In asFonts
+            For Each filename In asFiles
                 Dim fs As New FileStream(filename, FileMode.Open, FileAccess.Read)
                 bin.Binder = New LayerSettingBinder
                 Dim setting = DirectCast(bin.Deserialize(fs), LayerSetting)
@@ -156,7 +156,7 @@ Public Class LayerSettingsManager
     Public Shared Function LoadSettingGroups() As Boolean
         Try
             If Not Directory.Exists(m_RootPathGroups) Then Directory.CreateDirectory(m_RootPathGroups)
-            Dim asFonts = Directory.GetFiles(m_RootPathGroups, "*.xml")
+            Dim asFiles = Directory.GetFiles(m_RootPathGroups, "*.xml")
             Dim bin As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
 
             For Each enumVal In [Enum].GetValues(GetType(LayerSettingGroup.SystemGroups))
@@ -169,7 +169,7 @@ Public Class LayerSettingsManager
                 m_Groups.Add(LayerSettingGroup.SystemGroups.XREF.ToString, LayerSettingGroup.GetSystemGroup(LayerSettingGroup.SystemGroups.XREF))
             End If
 
-            For Each filename In asFonts
+            For Each filename In asFiles
                 Dim fs As New FileStream(filename, FileMode.Open, FileAccess.Read)
                 bin.Binder = New LayerSettingBinder
                 Dim setting = DirectCast(bin.Deserialize(fs), LayerSettingGroup)
@@ -461,17 +461,17 @@ Public Class LayerSettingsManager
                         If idxEndXRefName <> -1 Then
                             Dim idxBeginXRefDisplayName = layerName.IndexOf(XREFLayerSearchString, idxEndXRefName + XREFLayerSearchString.Length)
                             Dim xRefName = layerName.Substring(idxBeginXRefName, idxEndXRefName - idxBeginXRefName)
-                            Dim xRefIsActive As Boolean = False
+                            Dim xRefIsInactive As Boolean = False
                             If idxBeginXRefDisplayName = -1 Then idxBeginXRefDisplayName = layerName.Length
                             Dim xRefDisplayName = layerName.Substring(idxEndXRefName + XREFLayerSearchString.Length, idxBeginXRefDisplayName - (idxEndXRefName + XREFLayerSearchString.Length))
                             If idxBeginXRefDisplayName <> layerName.Length Then
                                 Dim xRefIsActiveText = layerName.Substring(idxBeginXRefDisplayName + XREFLayerSearchString.Length)
                                 If xRefIsActiveText.ToLower = "inaktiv".ToLower Then
-                                    xRefIsActive = True
+                                    xRefIsInactive = True
                                 End If
                             End If
                             If Not xrefLayerDetail.ContainsKey(xRefName) Then xrefLayerDetail.Add(xRefName, Nothing)
-                            xrefLayerDetail(xRefName) = New With {.DisplayName = xRefDisplayName, .Active = xRefIsActive, .LayerName = layerName}
+                            xrefLayerDetail(xRefName) = New With {.DisplayName = xRefDisplayName, .Inactive = xRefIsInactive, .LayerName = layerName}
                         End If
                     Catch ex As Exception
                     End Try
@@ -486,8 +486,8 @@ Public Class LayerSettingsManager
                 If xrefLayerDetail.ContainsKey(xrefFile.Key) Then
                     Dim xRefDetail = xrefLayerDetail(xrefFile.Key)
                     setting.IconShortText = xRefDetail.DisplayName
-                    Dim xrefActive As Boolean = xRefDetail.Active
-                    If xrefActive Then
+                    Dim xrefInactive As Boolean = xRefDetail.Inactive
+                    If xrefInactive Then
                         setting.Status = LayerSettingStatusEnum.On
                     Else
                         setting.Status = LayerSettingStatusEnum.Off
@@ -658,7 +658,7 @@ Public Class LayerSettingsManager
     Public Shared Sub ApplyLayerSettings(Optional refreshToolStrip As Boolean = False)
         Try
             Dim RLayersOff As New Dictionary(Of String, Integer)
-            Dim RLayersOn As New Dictionary(Of String, Integer)
+            Dim RLayersUnprintable As New Dictionary(Of String, Integer)
 
             RestoreRKVViewLayerViewSetting()
 
@@ -680,18 +680,18 @@ Public Class LayerSettingsManager
                     End If
                 Next
                 For Each LayerName In inclLayer
-                    For Each itemItem As ListViewItem In m_DWFLayerDoc.DWFLayerListCollection
-                        Dim LayerName2 As String = itemItem.Name
+                    For Each layerItem As ListViewItem In m_DWFLayerDoc.DWFLayerListCollection
+                        Dim LayerName2 As String = layerItem.Name
                         If LayerName.IndexOf("|") = -1 AndAlso LayerName2.IndexOf("|") > 0 Then
                             LayerName2 = LayerName2.Substring(LayerName2.IndexOf("|") + 1)
                         End If
                         If LayerName2.ToLower Like LayerName AndAlso Not IsExcluded(exludeLayer, LayerName2, explicitLayer) Then
                             If setting.Status = LayerSettingStatusEnum.On Then
-                                m_DWFLayerDoc.SetLayerVisible(itemItem.Name, False)
-                                If Not RLayersOff.ContainsKey(itemItem.Name) Then RLayersOff.Add(itemItem.Name, 0)
+                                m_DWFLayerDoc.SetLayerVisible(layerItem.Name, False)
+                                If Not RLayersOff.ContainsKey(layerItem.Name) Then RLayersOff.Add(layerItem.Name, 0)
                             Else
-                                If Not RLayersOff.ContainsKey(itemItem.Name) Then
-                                    m_DWFLayerDoc.SetLayerVisible(itemItem.Name, True)
+                                If Not RLayersOff.ContainsKey(layerItem.Name) Then
+                                    m_DWFLayerDoc.SetLayerVisible(layerItem.Name, True)
                                 End If
                             End If
                         End If
@@ -700,7 +700,7 @@ Public Class LayerSettingsManager
 
                 For Each layerName In setting.RKVVLayerNames
                     For Each layer As TORTERIOLayer In XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.LayerManager.Layers
-                        SetSubLayerPrintable(layer, layerName, setting, RLayersOn)
+                        SetSubLayerPrintable(layer, layerName, setting, RLayersUnprintable)
                     Next
                 Next
 
