@@ -11,9 +11,9 @@ Imports TORTERIO.TORTERIOGeometrics
     ''' The model corners give the drawing area shown, and the paper corners give the box on the
     ''' sheet. All four feed the scale factors and transforms below.
     ''' </summary>
-    Private pModelLL As TORTERIOAcadVPPoint  'Statische Gr√∂\e der Viewportbox
+    Private pModelLL As TORTERIOAcadVPPoint  'Statische Größe der Viewportbox
     Private pModelUR As TORTERIOAcadVPPoint
-    Private pPaperLL As TORTERIOAcadVPPoint  'Dynamische Gr√∂\e der Viewportbox
+    Private pPaperLL As TORTERIOAcadVPPoint  'Dynamische Größe der Viewportbox
     Private pPaperUR As TORTERIOAcadVPPoint
     Private pRotation As Double         'Drehwinkel 
     Private pName As String             'Name des Views
@@ -383,9 +383,9 @@ End Class
     ''' This class follows the same layout and scale rules as TORTERIOAcadViewport, but with
     ''' TORTERIOPoint corners.
     ''' </summary>
-    Private pModelLL As TORTERIOPoint  'Statische Gr√∂\e der Viewportbox
+    Private pModelLL As TORTERIOPoint  'Statische Größe der Viewportbox
     Private pModelUR As TORTERIOPoint
-    Private pPaperLL As TORTERIOPoint  'Dynamische Gr√∂\e der Viewportbox
+    Private pPaperLL As TORTERIOPoint  'Dynamische Größe der Viewportbox
     Private pPaperUR As TORTERIOPoint
 
     Private pRotation As Double     'Drehwinkel 
