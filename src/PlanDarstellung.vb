@@ -400,95 +400,95 @@ Public Class PlanDarstellung
         ' keep their defaults (empty lists, False, 0, Nothing).
         If Not values Is Nothing AndAlso values.Rows.Count > 0 Then
             'die Layerinformation
-            For Each col As DataRow In values.Rows
-                Select Case col("APP")
+            For Each valueRow As DataRow In values.Rows
+                Select Case valueRow("APP")
                     Case PlanDarstellungsApps.LayerSettings
-                        If col("NAME").ToString().ToLower() = "Setting".ToLower Then
+                        If valueRow("NAME").ToString().ToLower() = "Setting".ToLower Then
                             ' Duplicate layer values are skipped, and the order of first
                             ' appearance is kept.
-                            If Not Me.ActiveLayerSettings.Contains(CStr(col("VALUE"))) Then Me.ActiveLayerSettings.Add(CStr(col("VALUE")))
+                            If Not Me.ActiveLayerSettings.Contains(CStr(valueRow("VALUE"))) Then Me.ActiveLayerSettings.Add(CStr(valueRow("VALUE")))
                         End If
                     Case PlanDarstellungsApps.Annotation
-                        If col("NAME").ToString().ToLower() = "Annotation".ToLower Then
+                        If valueRow("NAME").ToString().ToLower() = "Annotation".ToLower Then
                             ' Duplicate annotation values are skipped, and the order of first
                             ' appearance is kept.
-                            If Not Me.ActiveAnnotations.Contains(CStr(col("VALUE"))) Then Me.ActiveAnnotations.Add(CStr(col("VALUE")))
-                        ElseIf col("NAME").ToString().ToLower() = "IsActive".ToLower Then
+                            If Not Me.ActiveAnnotations.Contains(CStr(valueRow("VALUE"))) Then Me.ActiveAnnotations.Add(CStr(valueRow("VALUE")))
+                        ElseIf valueRow("NAME").ToString().ToLower() = "IsActive".ToLower Then
                             ' CBool accepts "True"/"False" or a numeric string (non-zero is
                             ' True). Any other text throws.
-                            Me.IsAnnotationActive = CBool(col("VALUE"))
+                            Me.IsAnnotationActive = CBool(valueRow("VALUE"))
                         End If
                     Case PlanDarstellungsApps.DataHighlight                            
                         ' Every DataHighlight row is taken regardless of NAME, so the last
                         ' such row decides. DBNull becomes "".
-                        Me.DoxDataHighlightActive = col("VALUE").ToString
+                        Me.DoxDataHighlightActive = valueRow("VALUE").ToString
                     Case PlanDarstellungsApps.Color
                         ' NAME is lowercased and compared to lowercased constants, so the
                         ' match ignores case: "LEGEND_WIDTH" and "Legend_Width" both hit.
-                        Select Case col("NAME").ToString().ToLower
-                            Case "IsActive".ToLower : Me.IsColorActive = CBool(col("VALUE"))
-                            Case "ColorProperty".ToLower : Me.ColorProperty = col("VALUE").ToString()                                
-                            Case "ColorSumProperty".ToLower : Me.ColorSumProperty = col("VALUE").ToString
+                        Select Case valueRow("NAME").ToString().ToLower
+                            Case "IsActive".ToLower : Me.IsColorActive = CBool(valueRow("VALUE"))
+                            Case "ColorProperty".ToLower : Me.ColorProperty = valueRow("VALUE").ToString()                                
+                            Case "ColorSumProperty".ToLower : Me.ColorSumProperty = valueRow("VALUE").ToString
                             Case "AktCategory".ToLower
-                                Color_AktCategory = CBool(col("VALUE").ToString())
+                                Color_AktCategory = CBool(valueRow("VALUE").ToString())
                             Case "AktProperty".ToLower
-                                Color_AktProperty = CBool(col("VALUE").ToString())
+                                Color_AktProperty = CBool(valueRow("VALUE").ToString())
                             Case "DefaultSum".ToLower
-                                Color_DefaultSum = CBool(col("VALUE").ToString())
+                                Color_DefaultSum = CBool(valueRow("VALUE").ToString())
                             Case "DrawLegend".ToLower
-                                Color_DrawLegend = CBool(col("VALUE").ToString())
+                                Color_DrawLegend = CBool(valueRow("VALUE").ToString())
                             Case "PrintFullColor".ToLower
-                                Color_PrintFullColor = CBool(col("VALUE").ToString())
+                                Color_PrintFullColor = CBool(valueRow("VALUE").ToString())
                             Case "ShowCount".ToLower
-                                Color_ShowCount = CBool(col("VALUE").ToString())
+                                Color_ShowCount = CBool(valueRow("VALUE").ToString())
                             Case "ShowEmpty".ToLower
-                                Color_ShowEmpty = CBool(col("VALUE").ToString())
+                                Color_ShowEmpty = CBool(valueRow("VALUE").ToString())
                             Case "ShowOptionalFields".ToLower
-                                Color_ShowOptionalFields = CBool(col("VALUE").ToString())
+                                Color_ShowOptionalFields = CBool(valueRow("VALUE").ToString())
                             Case "ShowUsed".ToLower
-                                Color_ShowUsed = CBool(col("VALUE").ToString())
+                                Color_ShowUsed = CBool(valueRow("VALUE").ToString())
                             Case "Legend_Width".ToLower
-                                Color_Legend_Width = CInt(col("VALUE").ToString())
+                                Color_Legend_Width = CInt(valueRow("VALUE").ToString())
                             Case "Legend_Height".ToLower
-                                Color_Legend_Height = CInt(col("VALUE").ToString())
+                                Color_Legend_Height = CInt(valueRow("VALUE").ToString())
                             Case "Legend_Distance".ToLower
-                                Color_Legend_Distance = CInt(col("VALUE").ToString())
+                                Color_Legend_Distance = CInt(valueRow("VALUE").ToString())
                             Case "Legend_DistanceLR".ToLower
                                 ' CSng converts with the current culture, so "2.5" and "2,5"
                                 ' read differently depending on the machine's settings.
-                                Color_Legend_DistanceLR = CSng(col("VALUE").ToString())
+                                Color_Legend_DistanceLR = CSng(valueRow("VALUE").ToString())
                             Case "Legend_DistanceTB".ToLower
-                                Color_Legend_DistanceTB = CSng(col("VALUE").ToString())
+                                Color_Legend_DistanceTB = CSng(valueRow("VALUE").ToString())
                             Case "Legend_ColumnValueCount".ToLower
-                                Color_Legend_ColumnValueCount = CInt(col("VALUE").ToString())
+                                Color_Legend_ColumnValueCount = CInt(valueRow("VALUE").ToString())
                             Case "Legend_Font".ToLower
-                                Color_Legend_Font = col("VALUE").ToString()
+                                Color_Legend_Font = valueRow("VALUE").ToString()
                             Case "Legend_Position".ToLower
-                                Color_Legend_Position = CInt(col("VALUE").ToString())
+                                Color_Legend_Position = CInt(valueRow("VALUE").ToString())
                             Case "Legend_Orientation".ToLower
-                                Color_Legend_Orientation = col("VALUE").ToString()
+                                Color_Legend_Orientation = valueRow("VALUE").ToString()
                             Case "Legend_Background_Color".ToLower
-                                Color_Legend_Background_Color = col("VALUE").ToString()
+                                Color_Legend_Background_Color = valueRow("VALUE").ToString()
                             Case "Legend_Background_Show".ToLower
-                                Color_Legend_Background_Show = CBool(col("VALUE").ToString())
+                                Color_Legend_Background_Show = CBool(valueRow("VALUE").ToString())
                             Case "Legend_TextAlign".ToLower
-                                Color_Legend_TextAlign = CInt(col("VALUE").ToString())
+                                Color_Legend_TextAlign = CInt(valueRow("VALUE").ToString())
                             Case "Legend_ViewWindow".ToLower
-                                Color_Legend_ViewWindow = CBool(col("VALUE").ToString())
+                                Color_Legend_ViewWindow = CBool(valueRow("VALUE").ToString())
                             Case "Legend_ShowTitle".ToLower
-                                Color_Legend_ShowTitle = CBool(col("VALUE").ToString())
+                                Color_Legend_ShowTitle = CBool(valueRow("VALUE").ToString())
                             Case "Legend_Scale".ToLower
-                                Color_Legend_Scale = CInt(col("VALUE").ToString())
+                                Color_Legend_Scale = CInt(valueRow("VALUE").ToString())
                         End Select
                     Case PlanDarstellungsApps.SymbolRepresentation
 
-                        If col("NAME").ToString().ToLower() = "SymbolRepresentations".ToLower Then
-                            If Not IsDBNull(col("VALUE")) AndAlso col("VALUE") <> String.Empty Then
+                        If valueRow("NAME").ToString().ToLower() = "SymbolRepresentations".ToLower Then
+                            If Not IsDBNull(valueRow("VALUE")) AndAlso valueRow("VALUE") <> String.Empty Then
                                 ' VALUE is a ;-separated list of "Guid:text|Guid:text" pairs,
                                 ' left side the key and right side the replacement. For
                                 ' example "g1:A|g2:B;" gives (g1,"A") -> (g2,"B"). Empty
                                 ' entries from a trailing ';' are dropped.
-                                Dim _list As String() = col("VALUE").ToString().Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
+                                Dim _list As String() = valueRow("VALUE").ToString().Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
                                 For Each _sv As String In _list
                                     ' Each entry needs a '|' and a ':' on both sides, or
                                     ' indexing throws. The Guid part must parse, or New Guid
