@@ -122,16 +122,16 @@ Public Class TORTERIOAccessDS
     End Sub
 
     Private Sub TimerElapsed(ByVal State As Object)
-        Dim La As Integer = CType(State, Integer)
+        Dim ManagedThreadId As Integer = CType(State, Integer)
         SyncLock Me.m_ConnCloseTimers
             ' Ein inzwischen von OpenConnection entfernter Timer schliesst nichts mehr.
-            If Me.m_ConnCloseTimers.ContainsKey(La) AndAlso Me.pConnections.ContainsKey(La) AndAlso Me.pConnections(La).State = ConnectionState.Open Then
-                Me.pConnections(La).Close()
+            If Me.m_ConnCloseTimers.ContainsKey(ManagedThreadId) AndAlso Me.pConnections.ContainsKey(ManagedThreadId) AndAlso Me.pConnections(ManagedThreadId).State = ConnectionState.Open Then
+                Me.pConnections(ManagedThreadId).Close()
             End If
             pConnOpen = False
-            If Me.m_ConnCloseTimers.ContainsKey(La) Then
-                Me.m_ConnCloseTimers(La).Dispose()
-                Me.m_ConnCloseTimers.Remove(La)
+            If Me.m_ConnCloseTimers.ContainsKey(ManagedThreadId) Then
+                Me.m_ConnCloseTimers(ManagedThreadId).Dispose()
+                Me.m_ConnCloseTimers.Remove(ManagedThreadId)
             End If
         End SyncLock
     End Sub
