@@ -107,7 +107,7 @@ Public Class FQueryEditor
 		  AndAlso XMLProject.ActiveProject.DataSources.Count > 0 Then
 
 			Dim SourceInfo As TORTERIODataSource = CType(XMLProject.ActiveProject.DataSources(0), TORTERIODataSource)
-			Dim Connection As QueryBrowserCore.ConnectionInfo = CType(QueryBrowserCore.ConnectionInfo.FromXMLDataSource(SourceInfo), QueryBrowserCore.ConnectionInfo)
+			Dim Connection As QueryBrowserCore.ConnectionInfo = QueryBrowserCore.ConnectionInfo.FromXMLDataSource(SourceInfo)
 			QueryBrowserCore.ConnectionManager.ImportConnection(Connection)
 			QueryBrowserCore.ConnectionManager.OpenConnection(Connection.Name)
 			AddHandler dlg.FormClosed, AddressOf QueryEditorClosed
@@ -119,7 +119,7 @@ Public Class FQueryEditor
 			dlg.NewQuery(m_EditQuery.SelectSql)
 			' Shown modeless, so the selection can change while it is open; the save handler
 			' writes to the query it was opened with.
-			CType(m_EditDialog, QueryBrowserCore.FMain).Show(Me)
+			m_EditDialog.Show(Me)
 		End If
 	End Sub
 
@@ -135,7 +135,7 @@ Public Class FQueryEditor
 		  AndAlso XMLProject.ActiveProject.DataSources.Count > 0 Then
 
 			Dim SourceInfo As TORTERIODataSource = CType(XMLProject.ActiveProject.DataSources(0), TORTERIODataSource)
-			Dim Connection As QueryBrowserCore.ConnectionInfo = CType(QueryBrowserCore.ConnectionInfo.FromXMLDataSource(SourceInfo), QueryBrowserCore.ConnectionInfo)
+			Dim Connection As QueryBrowserCore.ConnectionInfo = QueryBrowserCore.ConnectionInfo.FromXMLDataSource(SourceInfo)
 			QueryBrowserCore.ConnectionManager.ImportConnection(Connection)
 			QueryBrowserCore.ConnectionManager.OpenConnection(Connection.Name)
 			AddHandler dlg.FormClosed, AddressOf QueryEditorClosed
@@ -145,7 +145,7 @@ Public Class FQueryEditor
 			dlg.HandleUnsavedQueries = False
 			m_EditQuery = CType(lstQueries.SelectedItems(0).Tag, TORTERIOQuery)
 			dlg.NewQuery(m_EditQuery.UpdateSql)
-			CType(m_EditDialog, QueryBrowserCore.FMain).Show(Me)
+			m_EditDialog.Show(Me)
 		End If
 	End Sub
 
