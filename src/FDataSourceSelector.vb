@@ -299,8 +299,6 @@ Public Class FDataSourceSelector
     Private Sub ThemeFieldTagFinder()
         Dim CatFieldConfig As String = "Textmarkenersatzwerte"
 
-        Dim hBuffer As New Collections.Specialized.NameValueCollection
-
         Dim DoRefresh As Boolean
 
         Do
@@ -363,8 +361,7 @@ Public Class FDataSourceSelector
                     ' The property grid belongs to the UI thread, so the new descriptor is handed
                     ' over through pNewDSConfig and applied there by DSSetter. Invoke blocks until
                     ' that is done.
-                    Dim m1 As EventHandler = AddressOf DSSetter
-                    MyBase.Invoke(m1)
+                    MyBase.Invoke(New EventHandler(AddressOf DSSetter))
                     ' Because every tBuffer value is non-empty, the next pass does not rebuild
                     ' again unless the tag count changes.
                     pLastFound = tBuffer
