@@ -69,10 +69,9 @@ Public Class TORTERIOAccessDS
 
 
     Protected Overrides Function BuildConnectionString() As String
-        Dim ConStr As String = "Provider=Microsoft.Jet.OLEDB.4.0;" & _
+        Return "Provider=Microsoft.Jet.OLEDB.4.0;" & _
                                 "Data Source=" & Me.pAccessMDB & ";" & _
                                 "Jet OLEDB:Database Password=" & Me.PassWd
-        Return ConStr
     End Function
 
 
@@ -138,8 +137,7 @@ Public Class TORTERIOAccessDS
 
 
     Public Overrides Function GetProviderFactory() As System.Data.Common.DbProviderFactory
-        Dim fact As System.Data.Common.DbProviderFactory = System.Data.Common.DbProviderFactories.GetFactory("System.Data.OleDb")
-        Return fact
+        Return System.Data.Common.DbProviderFactories.GetFactory("System.Data.OleDb")
     End Function
 
     Public Overrides Function GetTables() As DataTable
@@ -165,8 +163,7 @@ Public Class TORTERIOAccessDS
     Public Overrides Function GetViews() As DataTable
         Try
             Dim ManagedThreadId As Integer = Thread.CurrentThread.ManagedThreadId
-            Dim Views As DataTable = Me.pConnections(ManagedThreadId).GetSchema("tables", New String() {Nothing, Nothing, Nothing, "VIEW"})
-            Return Views
+            Return Me.pConnections(ManagedThreadId).GetSchema("tables", New String() {Nothing, Nothing, Nothing, "VIEW"})
         Catch ex As Exception
 
         End Try
@@ -176,8 +173,7 @@ Public Class TORTERIOAccessDS
     Public Overrides Function GetColumns(ByVal TableName As String) As DataTable
         Try
             Dim ManagedThreadId As Integer = Thread.CurrentThread.ManagedThreadId
-            Dim Columns As DataTable = Me.pConnections(ManagedThreadId).GetSchema("columns", New String() {Nothing, Nothing, TableName, Nothing})
-            Return Columns
+            Return Me.pConnections(ManagedThreadId).GetSchema("columns", New String() {Nothing, Nothing, TableName, Nothing})
         Catch ex As Exception
             Return Nothing
         End Try

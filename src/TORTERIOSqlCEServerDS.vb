@@ -248,8 +248,7 @@ Public NotInheritable Class TORTERIOSqlCEServerDS
             Try
                 ' The fourth restriction filters by table type. Nothing in the other positions
                 ' means no filter.
-                Dim dt As DataTable = pConnections(id).GetSchema("tables", New String() {Nothing, Nothing, Nothing, "BASE TABLE"})
-                Return dt
+                Return pConnections(id).GetSchema("tables", New String() {Nothing, Nothing, Nothing, "BASE TABLE"})
             Catch ex As Exception
                 Return New System.Data.DataTable
             End Try
@@ -262,8 +261,7 @@ Public NotInheritable Class TORTERIOSqlCEServerDS
         Try
             Dim id As Integer = Thread.CurrentThread.ManagedThreadId
             If pConnections.ContainsKey(id) AndAlso pConnections(id).State = ConnectionState.Open Then
-                Dim dt As DataTable = pConnections(id).GetSchema("tables", New String() {Nothing, Nothing, Nothing, "VIEW"})
-                Return dt
+                Return pConnections(id).GetSchema("tables", New String() {Nothing, Nothing, Nothing, "VIEW"})
             End If
         Catch ex As Exception
 
@@ -277,8 +275,7 @@ Public NotInheritable Class TORTERIOSqlCEServerDS
             If pConnections.ContainsKey(id) AndAlso pConnections(id).State = ConnectionState.Open Then
                 ' The third restriction selects the table. The other restrictions are left
                 ' unfiltered.
-                Dim dt As DataTable = pConnections(id).GetSchema("columns", New String() {Nothing, Nothing, TableName, Nothing})
-                Return dt
+                Return pConnections(id).GetSchema("columns", New String() {Nothing, Nothing, TableName, Nothing})
             End If
         Catch ex As Exception
 

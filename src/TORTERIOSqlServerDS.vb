@@ -237,8 +237,7 @@ Public NotInheritable Class TORTERIOSqlServerDS
     End Sub
 
     Public Overrides Function GetProviderFactory() As System.Data.Common.DbProviderFactory
-        Dim pfact = System.Data.Common.DbProviderFactories.GetFactory("System.Data.SqlClient")
-        Return pfact
+        Return System.Data.Common.DbProviderFactories.GetFactory("System.Data.SqlClient")
     End Function
 
     Public Overrides Function GetTables() As System.Data.DataTable
