@@ -795,8 +795,8 @@ Public NotInheritable Class TORTERIOSqlServerDS
                 End If
             Next
 
-            Dim SQNStr As String = "INSERT INTO T_FM_LOG_SQL (UserName,LogDate,DSFunctionName,ExecutionTime,ModuleFunctionName,ModuleName,CallStack,SQLStatement,Parameter,ThreadName) VALUES (" & vbNewLine
-            SQNStr &= "@username,GETDATE(),@dsfunc,@exectime,@modfunc,@modname,@callstack,@sql,@params,@threadname)"
+            Dim logSql As String = "INSERT INTO T_FM_LOG_SQL (UserName,LogDate,DSFunctionName,ExecutionTime,ModuleFunctionName,ModuleName,CallStack,SQLStatement,Parameter,ThreadName) VALUES (" & vbNewLine
+            logSql &= "@username,GETDATE(),@dsfunc,@exectime,@modfunc,@modname,@callstack,@sql,@params,@threadname)"
 
             Dim plist As New List(Of DbParameter)
             plist.Add(GetNewParameter("@username", My.User.Name))
@@ -815,7 +815,7 @@ Public NotInheritable Class TORTERIOSqlServerDS
             Dim cn As DbConnection = Connection
 
             Using cmd = cn.CreateCommand
-                cmd.CommandText = SQNStr
+                cmd.CommandText = logSql
                 cmd.Parameters.AddRange(plist.ToArray)
                 cmd.ExecuteNonQuery()
 
