@@ -104,7 +104,7 @@ Public Class TORTERIODataBinding
                     cc = Concat.Substring(1)
                     Concat = Concat.Substring(0, 1)
                 End If
-                Me.pConcat = CBool(IIf(Concat <> "0", True, False))
+                Me.pConcat = Concat <> "0"
                 Me.pConChar = cc
             Else
                 Type = Str.Substring(Str.IndexOf("#EndSQL#") + 9)
