@@ -69,10 +69,9 @@ Public Class TORTERIOAccessDS
 
 
     Protected Overrides Function BuildConnectionString() As String
-        Dim ConStr As String = "Provider=Microsoft.Jet.OLEDB.4.0;" & _
+        Return "Provider=Microsoft.Jet.OLEDB.4.0;" & _
                                 "Data Source=" & Me.pAccessMDB & ";" & _
                                 "Jet OLEDB:Database Password=" & Me.PassWd
-        Return ConStr
     End Function
 
 
@@ -122,24 +121,23 @@ Public Class TORTERIOAccessDS
     End Sub
 
     Private Sub TimerElapsed(ByVal State As Object)
-        Dim La As Integer = CType(State, Integer)
+        Dim ManagedThreadId As Integer = CType(State, Integer)
         SyncLock Me.m_ConnCloseTimers
             ' Ein inzwischen von OpenConnection entfernter Timer schliesst nichts mehr.
-            If Me.m_ConnCloseTimers.ContainsKey(La) AndAlso Me.pConnections.ContainsKey(La) AndAlso Me.pConnections(La).State = ConnectionState.Open Then
-                Me.pConnections(La).Close()
+            If Me.m_ConnCloseTimers.ContainsKey(ManagedThreadId) AndAlso Me.pConnections.ContainsKey(ManagedThreadId) AndAlso Me.pConnections(ManagedThreadId).State = ConnectionState.Open Then
+                Me.pConnections(ManagedThreadId).Close()
             End If
             pConnOpen = False
-            If Me.m_ConnCloseTimers.ContainsKey(La) Then
-                Me.m_ConnCloseTimers(La).Dispose()
-                Me.m_ConnCloseTimers.Remove(La)
+            If Me.m_ConnCloseTimers.ContainsKey(ManagedThreadId) Then
+                Me.m_ConnCloseTimers(ManagedThreadId).Dispose()
+                Me.m_ConnCloseTimers.Remove(ManagedThreadId)
             End If
         End SyncLock
     End Sub
 
 
     Public Overrides Function GetProviderFactory() As System.Data.Common.DbProviderFactory
-        Dim fact As System.Data.Common.DbProviderFactory = System.Data.Common.DbProviderFactories.GetFactory("System.Data.OleDb")
-        Return fact
+        Return System.Data.Common.DbProviderFactories.GetFactory("System.Data.OleDb")
     End Function
 
     Public Overrides Function GetTables() As DataTable
@@ -165,8 +163,7 @@ Public Class TORTERIOAccessDS
     Public Overrides Function GetViews() As DataTable
         Try
             Dim ManagedThreadId As Integer = Thread.CurrentThread.ManagedThreadId
-            Dim Views As DataTable = Me.pConnections(ManagedThreadId).GetSchema("tables", New String() {Nothing, Nothing, Nothing, "VIEW"})
-            Return Views
+            Return Me.pConnections(ManagedThreadId).GetSchema("tables", New String() {Nothing, Nothing, Nothing, "VIEW"})
         Catch ex As Exception
 
         End Try
@@ -176,8 +173,7 @@ Public Class TORTERIOAccessDS
     Public Overrides Function GetColumns(ByVal TableName As String) As DataTable
         Try
             Dim ManagedThreadId As Integer = Thread.CurrentThread.ManagedThreadId
-            Dim Columns As DataTable = Me.pConnections(ManagedThreadId).GetSchema("columns", New String() {Nothing, Nothing, TableName, Nothing})
-            Return Columns
+            Return Me.pConnections(ManagedThreadId).GetSchema("columns", New String() {Nothing, Nothing, TableName, Nothing})
         Catch ex As Exception
             Return Nothing
         End Try

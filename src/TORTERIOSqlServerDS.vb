@@ -237,8 +237,7 @@ Public NotInheritable Class TORTERIOSqlServerDS
     End Sub
 
     Public Overrides Function GetProviderFactory() As System.Data.Common.DbProviderFactory
-        Dim pfact = System.Data.Common.DbProviderFactories.GetFactory("System.Data.SqlClient")
-        Return pfact
+        Return System.Data.Common.DbProviderFactories.GetFactory("System.Data.SqlClient")
     End Function
 
     Public Overrides Function GetTables() As System.Data.DataTable
@@ -796,8 +795,8 @@ Public NotInheritable Class TORTERIOSqlServerDS
                 End If
             Next
 
-            Dim SQNStr As String = "INSERT INTO T_FM_LOG_SQL (UserName,LogDate,DSFunctionName,ExecutionTime,ModuleFunctionName,ModuleName,CallStack,SQLStatement,Parameter,ThreadName) VALUES (" & vbNewLine
-            SQNStr &= "@username,GETDATE(),@dsfunc,@exectime,@modfunc,@modname,@callstack,@sql,@params,@threadname)"
+            Dim logSql As String = "INSERT INTO T_FM_LOG_SQL (UserName,LogDate,DSFunctionName,ExecutionTime,ModuleFunctionName,ModuleName,CallStack,SQLStatement,Parameter,ThreadName) VALUES (" & vbNewLine
+            logSql &= "@username,GETDATE(),@dsfunc,@exectime,@modfunc,@modname,@callstack,@sql,@params,@threadname)"
 
             Dim plist As New List(Of DbParameter)
             plist.Add(GetNewParameter("@username", My.User.Name))
@@ -816,7 +815,7 @@ Public NotInheritable Class TORTERIOSqlServerDS
             Dim cn As DbConnection = Connection
 
             Using cmd = cn.CreateCommand
-                cmd.CommandText = SQNStr
+                cmd.CommandText = logSql
                 cmd.Parameters.AddRange(plist.ToArray)
                 cmd.ExecuteNonQuery()
 
