@@ -861,12 +861,12 @@ Namespace XMLDocument
         End Function
 
         Public Function BuildFileName(ByVal RootFileName As String, ByVal Layer As TORTERIOLayer, ByVal Layers As TORTERIOCollections.TORTERIOHashArrayList, ByVal Compress As Boolean, ByVal Binary As Boolean) As Object
-            Dim TmpRootXMLDocTmpRootXMLDocTmpFileName As String = RootFileName
-            Dim tExt As String = IO.Path.GetExtension(TmpRootXMLDocTmpRootXMLDocTmpFileName)
+            Dim tFileName As String = RootFileName
+            Dim tExt As String = IO.Path.GetExtension(tFileName)
             Do
                 If Not tExt = String.Empty Then
-                    TmpRootXMLDocTmpRootXMLDocTmpFileName = TmpRootXMLDocTmpRootXMLDocTmpFileName.Replace(tExt, "")
-                    tExt = IO.Path.GetExtension(TmpRootXMLDocTmpRootXMLDocTmpFileName)
+                    tFileName = tFileName.Replace(tExt, "")
+                    tExt = IO.Path.GetExtension(tFileName)
                 End If
             Loop Until tExt = String.Empty
 
@@ -883,7 +883,7 @@ Namespace XMLDocument
             If tLayerPath.EndsWith("__") Then
                 tLayerPath = tLayerPath.Substring(0, tLayerPath.Length - 2)
             End If
-            Return BuildFileName(TmpRootXMLDocTmpRootXMLDocTmpFileName & tLayerPath, Compress, Binary)
+            Return BuildFileName(tFileName & tLayerPath, Compress, Binary)
         End Function
         Private Function GetFileNameByPattern(ByVal Filename As String) As String
             Dim FileList() As String = Directory.GetFiles(Path.GetDirectoryName(Filename))
