@@ -984,19 +984,19 @@ Namespace XMLDocument
             If XMLDoc2Import.GraphDoc IsNot Nothing Then
                 If pMainXMLDoc IsNot Nothing AndAlso XMLDoc2Import.Themes IsNot Nothing Then
                     If pMainXMLDoc.Themes Is Nothing Then pMainXMLDoc.Themes = New TORTERIOCollections.TORTERIOHashArrayList
-                    For Each Theme As TORTERIOTheme In CType(XMLDoc2Import.Themes, ArrayList)
+                    For Each Theme As TORTERIOTheme In XMLDoc2Import.Themes
                         If Not pMainXMLDoc.Themes.Item(Theme.ThemeName) Is Nothing Then
                             '!!!Ein wichtiger Aspekt!!!
                             '===============================================
                             'Mit TargetRef.Item("KEY")
-                            Dim MainTheme As TORTERIOTheme = CType(CType(pMainXMLDoc.Themes, TORTERIOCollections.TORTERIOHashArrayList).Item(Theme.GetKey), TORTERIOTheme)
+                            Dim MainTheme As TORTERIOTheme = CType(pMainXMLDoc.Themes.Item(Theme.GetKey), TORTERIOTheme)
                             SyncThemes(MainTheme, Theme)
-                            CType(pMainXMLDoc.Themes, TORTERIOCollections.TORTERIOHashArrayList).Item(Theme.GetKey) = MainTheme
+                            pMainXMLDoc.Themes.Item(Theme.GetKey) = MainTheme
                             '===============================================
                         Else
-                            CType(pMainXMLDoc.Themes, TORTERIOCollections.TORTERIOHashArrayList).Add(Theme, Theme.GetKey)
+                            pMainXMLDoc.Themes.Add(Theme, Theme.GetKey)
                             If Not ParXMLDoc Is Nothing AndAlso ParXMLDoc IsNot pMainXMLDoc Then
-                                CType(ParXMLDoc.Themes, TORTERIOCollections.TORTERIOHashArrayList).Add(Theme, Theme.GetKey)
+                                ParXMLDoc.Themes.Add(Theme, Theme.GetKey)
                             End If
                         End If
                     Next
@@ -1010,9 +1010,9 @@ Namespace XMLDocument
                     If Not tGNode Is Nothing AndAlso Not tGNode.ImportedTheme Is Nothing Then
                         Dim tMainTheme As TORTERIOTheme
                         If Not pMainXMLDoc Is Nothing Then
-                            tMainTheme = CType(CType(pMainXMLDoc.Themes, TORTERIOCollections.TORTERIOHashArrayList).Item(tGNode.ImportedTheme), TORTERIOTheme)
+                            tMainTheme = CType(pMainXMLDoc.Themes.Item(tGNode.ImportedTheme), TORTERIOTheme)
                         Else
-                            tMainTheme = CType(CType(XMLDoc2Import.Themes, TORTERIOCollections.TORTERIOHashArrayList).Item(tGNode.ImportedTheme), TORTERIOTheme)
+                            tMainTheme = CType(XMLDoc2Import.Themes.Item(tGNode.ImportedTheme), TORTERIOTheme)
                         End If
                         If Not tMainTheme Is Nothing Then
                             tGNode.ThemeStr = tMainTheme.ThemeName
