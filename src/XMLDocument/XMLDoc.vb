@@ -348,8 +348,7 @@ Namespace XMLDocument
                 'At least import XML Docs with ToImport=True
                 AllXMLDocs.AddRange(AllXMLDocs2Import)
 
-                For Each tmpXMLDoc As XMLDoc In AllXMLDocs
-                    Dim tmpNewDoc As XMLDoc = tmpXMLDoc
+                For Each tmpNewDoc As XMLDoc In AllXMLDocs
                     If tmpNewDoc.ToImport Then
                         'Use DWGPath and LayoutName only of Imports for FileselectForm
                         If Not tmpNewDoc.DWGPath = String.Empty Then TmpRootXMLDoc.DWGPath = tmpNewDoc.DWGPath
