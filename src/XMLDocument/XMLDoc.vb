@@ -475,7 +475,7 @@ Namespace XMLDocument
             Dim tDirectory As String = Path.GetDirectoryName(FullFile)
             Dim tFilenameNoEx As String = GetFilenameWithoutExtension(FullFile)
 
-            Dim Files2Deserialize() As String = {Path.Combine(tDirectory, tFilenameNoEx & DefaultExt), Path.Combine(tDirectory, tFilenameNoEx & ".xml" & ZipExt), Path.Combine(tDirectory, tFilenameNoEx & BinExt), Path.Combine(tDirectory, tFilenameNoEx & ".rkvv" & ZipExt)}
+            Dim Files2Deserialize() As String = {Path.Combine(tDirectory, tFilenameNoEx & DefaultExt), Path.Combine(tDirectory, tFilenameNoEx & DefaultExt & ZipExt), Path.Combine(tDirectory, tFilenameNoEx & BinExt), Path.Combine(tDirectory, tFilenameNoEx & BinExt & ZipExt)}
 
             For fi As Integer = Files2Deserialize.Length - 1 To 0 Step -1
                 If File.Exists(Files2Deserialize(fi)) Then
@@ -502,7 +502,7 @@ Namespace XMLDocument
                             '----------Check GZip & Header---------------
                             Using DataMemStream As New MemoryStream(data)
                                 Dim Formatter As Runtime.Serialization.IFormatter
-                                If Files2Deserialize(fi).EndsWith(DefaultExt) OrElse Files2Deserialize(fi).EndsWith(".xml" & ZipExt) Then
+                                If Files2Deserialize(fi).EndsWith(DefaultExt) OrElse Files2Deserialize(fi).EndsWith(DefaultExt & ZipExt) Then
                                     Formatter = New SoapFormatter
                                     CType(Formatter, SoapFormatter).AssemblyFormat = Runtime.Serialization.Formatters.FormatterAssemblyStyle.Simple
                                     Formatter.Binder = New SOAPBinder
@@ -532,9 +532,9 @@ Namespace XMLDocument
 
             'Load Associated Files
             AssociatedFiles.Add(New FileInfo(IO.Path.Combine(Path, FileNameWE & DefaultExt)))
-            AssociatedFiles.Add(New FileInfo(IO.Path.Combine(Path, FileNameWE & ".xml" & ZipExt)))
+            AssociatedFiles.Add(New FileInfo(IO.Path.Combine(Path, FileNameWE & DefaultExt & ZipExt)))
             AssociatedFiles.Add(New FileInfo(IO.Path.Combine(Path, FileNameWE & BinExt)))
-            AssociatedFiles.Add(New FileInfo(IO.Path.Combine(Path, FileNameWE & ".rkvv" & ZipExt)))
+            AssociatedFiles.Add(New FileInfo(IO.Path.Combine(Path, FileNameWE & BinExt & ZipExt)))
             '.... default
             AssociatedFiles.AddRange(Dir.GetFiles(FileNameWE & ".xml__*.xml"))
             '....object
@@ -794,7 +794,7 @@ Namespace XMLDocument
             If pXMLPath = String.Empty Then Return False
             Dim tDirectory As String = Path.GetDirectoryName(pXMLPath)
             Dim tFilenameNoEx As String = GetFilenameWithoutExtension(pXMLPath)
-            Dim Files2Verify() As String = {Path.Combine(tDirectory, tFilenameNoEx & DefaultExt), Path.Combine(tDirectory, tFilenameNoEx & ".xml" & ZipExt), Path.Combine(tDirectory, tFilenameNoEx & BinExt), Path.Combine(tDirectory, tFilenameNoEx & ".rkvv" & ZipExt)}
+            Dim Files2Verify() As String = {Path.Combine(tDirectory, tFilenameNoEx & DefaultExt), Path.Combine(tDirectory, tFilenameNoEx & DefaultExt & ZipExt), Path.Combine(tDirectory, tFilenameNoEx & BinExt), Path.Combine(tDirectory, tFilenameNoEx & BinExt & ZipExt)}
             For fi As Integer = 0 To Files2Verify.Length - 1
                 If IO.File.Exists(Files2Verify(fi)) Then Return True
             Next
