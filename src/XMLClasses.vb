@@ -464,7 +464,7 @@ Public Class XLMLCell
                 Else
                     lText = CType(pXLMLDoc.XMLDoc.CreateNode(Xml.XmlNodeType.Text, "", Text), Xml.XmlText)
                     lText.Value = Text
-                    pDataNode.AppendChild(CType(lText, Xml.XmlNode))
+                    pDataNode.AppendChild(lText)
                 End If
             Catch ex As Exception
                 'continue

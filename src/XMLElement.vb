@@ -195,8 +195,8 @@ Public Class FileDataProvider
                     If Not thisTable Is Nothing AndAlso Values IsNot Nothing Then
                         Dim NewRow As DataRow = thisTable.NewRow
                         Dim valuesRow As DataRow
-                        valuesRow = CType(Values, TORTERIOTypeDescriptor).PropertyTable.Rows(0)
-                        For Each Col As DataColumn In CType(Values, TORTERIOTypeDescriptor).PropertyTable.Columns
+                        valuesRow = Values.PropertyTable.Rows(0)
+                        For Each Col As DataColumn In Values.PropertyTable.Columns
                             Select Case thisTable.Columns.Item(Col.ColumnName).DataType.Name
                                 Case GetType(String).Name
                                     NewRow(Col.ColumnName) = Values(Col.ColumnName)
