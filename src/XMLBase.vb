@@ -271,8 +271,7 @@ Public Class XLMLDocument
                     ' Attributes are cloned so the new cell gets its own copies and the template
                     ' cell keeps its formatting.
                     For Each tXMLAttr As XmlAttribute In tDocuRows.Item(j).cells(k).cellnode.attributes
-                        Dim nnode As XmlAttribute = tXMLAttr
-                        tCellCtr.Cellnode.Attributes.Append(nnode.Clone)
+                        tCellCtr.Cellnode.Attributes.Append(tXMLAttr.Clone)
                     Next
                 Next
                 ' Index l only addresses the matching cell because the loop above appended the new
@@ -282,7 +281,6 @@ Public Class XLMLDocument
                     ' The template cell's name is the key looked up in the graph node's field
                     ' values.
                     tvalue = TryCast(nodes.Item(i), TORTERIOGraphNode).ThemeFieldValColl(TryCast(TryCast(tDocuRows.Item(j), XLMLRow).Cells.Item(l), XLMLCell).CellName)
-                    Dim tindex As Integer = TryCast(TryCast(tDocuRows.Item(j), XLMLRow).Cells.Item(l), XLMLCell).CellIndex
                     TryCast(tRowCtr.Cells(l), XLMLCell).Value = tvalue
                 Next
             Next
@@ -303,8 +301,7 @@ Public Class XLMLDocument
                 tCellCtr = tRowCtr.AppendCell(TryCast(tRows.Item(j).cells(k), XLMLCell).CellIndex, "")
                 tCellCtr.Value = TryCast(tRows.Item(j).cells(k), XLMLCell).Value
                 For Each tXMLAttr As XmlAttribute In tRows.Item(j).cells(k).cellnode.attributes
-                    Dim nnode As XmlAttribute = tXMLAttr
-                    tCellCtr.Cellnode.Attributes.Append(nnode.Clone)
+                    tCellCtr.Cellnode.Attributes.Append(tXMLAttr.Clone)
                 Next
             Next
         Next
