@@ -1,7 +1,7 @@
 #Region "Enumerations"
 
 ''' <summary>
-''' Status welcher For an Ebene An Oder aus ist
+''' Status, ob eine Ebene an oder aus ist
 ''' </summary>
 Public Enum LayerSettingStatusEnum
     ''' <summary>
@@ -17,7 +17,7 @@ End Enum
 ''' </summary>
 Public Enum ProjectLoadStateErrDesc
 
-    ''' <summary>The Rootverzeichnis is ongueltig</summary>
+    ''' <summary>Das Rootverzeichnis ist ungueltig</summary>
     RootPathInvalid
 
     ''' <summary>No project available</summary>
