@@ -348,8 +348,7 @@ Namespace XMLDocument
                 'At least import XML Docs with ToImport=True
                 AllXMLDocs.AddRange(AllXMLDocs2Import)
 
-                For Each tmpXMLDoc As XMLDoc In AllXMLDocs
-                    Dim tmpNewDoc As XMLDoc = tmpXMLDoc
+                For Each tmpNewDoc As XMLDoc In AllXMLDocs
                     If tmpNewDoc.ToImport Then
                         'Use DWGPath and LayoutName only of Imports for FileselectForm
                         If Not tmpNewDoc.DWGPath = String.Empty Then TmpRootXMLDoc.DWGPath = tmpNewDoc.DWGPath
@@ -476,7 +475,7 @@ Namespace XMLDocument
             Dim tDirectory As String = Path.GetDirectoryName(FullFile)
             Dim tFilenameNoEx As String = GetFilenameWithoutExtension(FullFile)
 
-            Dim Files2Deserialize() As String = {Path.Combine(tDirectory, tFilenameNoEx & DefaultExt), Path.Combine(tDirectory, tFilenameNoEx & ".xml" & ZipExt), Path.Combine(tDirectory, tFilenameNoEx & BinExt), Path.Combine(tDirectory, tFilenameNoEx & ".rkvv" & ZipExt)}
+            Dim Files2Deserialize() As String = {Path.Combine(tDirectory, tFilenameNoEx & DefaultExt), Path.Combine(tDirectory, tFilenameNoEx & DefaultExt & ZipExt), Path.Combine(tDirectory, tFilenameNoEx & BinExt), Path.Combine(tDirectory, tFilenameNoEx & BinExt & ZipExt)}
 
             For fi As Integer = Files2Deserialize.Length - 1 To 0 Step -1
                 If File.Exists(Files2Deserialize(fi)) Then
@@ -503,7 +502,7 @@ Namespace XMLDocument
                             '----------Check GZip & Header---------------
                             Using DataMemStream As New MemoryStream(data)
                                 Dim Formatter As Runtime.Serialization.IFormatter
-                                If Files2Deserialize(fi).EndsWith(DefaultExt) OrElse Files2Deserialize(fi).EndsWith(".xml" & ZipExt) Then
+                                If Files2Deserialize(fi).EndsWith(DefaultExt) OrElse Files2Deserialize(fi).EndsWith(DefaultExt & ZipExt) Then
                                     Formatter = New SoapFormatter
                                     CType(Formatter, SoapFormatter).AssemblyFormat = Runtime.Serialization.Formatters.FormatterAssemblyStyle.Simple
                                     Formatter.Binder = New SOAPBinder
@@ -533,9 +532,9 @@ Namespace XMLDocument
 
             'Load Associated Files
             AssociatedFiles.Add(New FileInfo(IO.Path.Combine(Path, FileNameWE & DefaultExt)))
-            AssociatedFiles.Add(New FileInfo(IO.Path.Combine(Path, FileNameWE & ".xml" & ZipExt)))
+            AssociatedFiles.Add(New FileInfo(IO.Path.Combine(Path, FileNameWE & DefaultExt & ZipExt)))
             AssociatedFiles.Add(New FileInfo(IO.Path.Combine(Path, FileNameWE & BinExt)))
-            AssociatedFiles.Add(New FileInfo(IO.Path.Combine(Path, FileNameWE & ".rkvv" & ZipExt)))
+            AssociatedFiles.Add(New FileInfo(IO.Path.Combine(Path, FileNameWE & BinExt & ZipExt)))
             '.... default
             AssociatedFiles.AddRange(Dir.GetFiles(FileNameWE & ".xml__*.xml"))
             '....object
@@ -795,7 +794,7 @@ Namespace XMLDocument
             If pXMLPath = String.Empty Then Return False
             Dim tDirectory As String = Path.GetDirectoryName(pXMLPath)
             Dim tFilenameNoEx As String = GetFilenameWithoutExtension(pXMLPath)
-            Dim Files2Verify() As String = {Path.Combine(tDirectory, tFilenameNoEx & DefaultExt), Path.Combine(tDirectory, tFilenameNoEx & ".xml" & ZipExt), Path.Combine(tDirectory, tFilenameNoEx & BinExt), Path.Combine(tDirectory, tFilenameNoEx & ".rkvv" & ZipExt)}
+            Dim Files2Verify() As String = {Path.Combine(tDirectory, tFilenameNoEx & DefaultExt), Path.Combine(tDirectory, tFilenameNoEx & DefaultExt & ZipExt), Path.Combine(tDirectory, tFilenameNoEx & BinExt), Path.Combine(tDirectory, tFilenameNoEx & BinExt & ZipExt)}
             For fi As Integer = 0 To Files2Verify.Length - 1
                 If IO.File.Exists(Files2Verify(fi)) Then Return True
             Next
@@ -861,12 +860,12 @@ Namespace XMLDocument
         End Function
 
         Public Function BuildFileName(ByVal RootFileName As String, ByVal Layer As TORTERIOLayer, ByVal Layers As TORTERIOCollections.TORTERIOHashArrayList, ByVal Compress As Boolean, ByVal Binary As Boolean) As Object
-            Dim TmpRootXMLDocTmpRootXMLDocTmpFileName As String = RootFileName
-            Dim tExt As String = IO.Path.GetExtension(TmpRootXMLDocTmpRootXMLDocTmpFileName)
+            Dim tFileName As String = RootFileName
+            Dim tExt As String = IO.Path.GetExtension(tFileName)
             Do
                 If Not tExt = String.Empty Then
-                    TmpRootXMLDocTmpRootXMLDocTmpFileName = TmpRootXMLDocTmpRootXMLDocTmpFileName.Replace(tExt, "")
-                    tExt = IO.Path.GetExtension(TmpRootXMLDocTmpRootXMLDocTmpFileName)
+                    tFileName = tFileName.Replace(tExt, "")
+                    tExt = IO.Path.GetExtension(tFileName)
                 End If
             Loop Until tExt = String.Empty
 
@@ -883,7 +882,7 @@ Namespace XMLDocument
             If tLayerPath.EndsWith("__") Then
                 tLayerPath = tLayerPath.Substring(0, tLayerPath.Length - 2)
             End If
-            Return BuildFileName(TmpRootXMLDocTmpRootXMLDocTmpFileName & tLayerPath, Compress, Binary)
+            Return BuildFileName(tFileName & tLayerPath, Compress, Binary)
         End Function
         Private Function GetFileNameByPattern(ByVal Filename As String) As String
             Dim FileList() As String = Directory.GetFiles(Path.GetDirectoryName(Filename))
@@ -984,19 +983,19 @@ Namespace XMLDocument
             If XMLDoc2Import.GraphDoc IsNot Nothing Then
                 If pMainXMLDoc IsNot Nothing AndAlso XMLDoc2Import.Themes IsNot Nothing Then
                     If pMainXMLDoc.Themes Is Nothing Then pMainXMLDoc.Themes = New TORTERIOCollections.TORTERIOHashArrayList
-                    For Each Theme As TORTERIOTheme In CType(XMLDoc2Import.Themes, ArrayList)
+                    For Each Theme As TORTERIOTheme In XMLDoc2Import.Themes
                         If Not pMainXMLDoc.Themes.Item(Theme.ThemeName) Is Nothing Then
                             '!!!Ein wichtiger Aspekt!!!
                             '===============================================
                             'Mit TargetRef.Item("KEY")
-                            Dim MainTheme As TORTERIOTheme = CType(CType(pMainXMLDoc.Themes, TORTERIOCollections.TORTERIOHashArrayList).Item(Theme.GetKey), TORTERIOTheme)
+                            Dim MainTheme As TORTERIOTheme = CType(pMainXMLDoc.Themes.Item(Theme.GetKey), TORTERIOTheme)
                             SyncThemes(MainTheme, Theme)
-                            CType(pMainXMLDoc.Themes, TORTERIOCollections.TORTERIOHashArrayList).Item(Theme.GetKey) = MainTheme
+                            pMainXMLDoc.Themes.Item(Theme.GetKey) = MainTheme
                             '===============================================
                         Else
-                            CType(pMainXMLDoc.Themes, TORTERIOCollections.TORTERIOHashArrayList).Add(Theme, Theme.GetKey)
+                            pMainXMLDoc.Themes.Add(Theme, Theme.GetKey)
                             If Not ParXMLDoc Is Nothing AndAlso ParXMLDoc IsNot pMainXMLDoc Then
-                                CType(ParXMLDoc.Themes, TORTERIOCollections.TORTERIOHashArrayList).Add(Theme, Theme.GetKey)
+                                ParXMLDoc.Themes.Add(Theme, Theme.GetKey)
                             End If
                         End If
                     Next
@@ -1010,9 +1009,9 @@ Namespace XMLDocument
                     If Not tGNode Is Nothing AndAlso Not tGNode.ImportedTheme Is Nothing Then
                         Dim tMainTheme As TORTERIOTheme
                         If Not pMainXMLDoc Is Nothing Then
-                            tMainTheme = CType(CType(pMainXMLDoc.Themes, TORTERIOCollections.TORTERIOHashArrayList).Item(tGNode.ImportedTheme), TORTERIOTheme)
+                            tMainTheme = CType(pMainXMLDoc.Themes.Item(tGNode.ImportedTheme), TORTERIOTheme)
                         Else
-                            tMainTheme = CType(CType(XMLDoc2Import.Themes, TORTERIOCollections.TORTERIOHashArrayList).Item(tGNode.ImportedTheme), TORTERIOTheme)
+                            tMainTheme = CType(XMLDoc2Import.Themes.Item(tGNode.ImportedTheme), TORTERIOTheme)
                         End If
                         If Not tMainTheme Is Nothing Then
                             tGNode.ThemeStr = tMainTheme.ThemeName
