@@ -415,7 +415,7 @@ Public Class LayerSettingsManager
         If layerSetting IsNot Nothing AndAlso layerSetting.ShowIcon Then
             button = CreateLayerSettingItem(New ToolStripButton(layerSetting.IconShortText, layerSetting.Icon), layerSetting, addClickHandler)
             button.CheckOnClick = True
-            button.Checked = IIf(layerSetting.Status = LayerSettingStatusEnum.On, True, False)
+            button.Checked = layerSetting.Status = LayerSettingStatusEnum.On
         End If
         Return button
     End Function
@@ -425,7 +425,7 @@ Public Class LayerSettingsManager
         If layerSetting IsNot Nothing AndAlso layerSetting.ShowIcon Then
             button = CreateLayerSettingItem(New ToolStripMenuItem(layerSetting.IconShortText, layerSetting.Icon), layerSetting, addClickHandler)
             button.CheckOnClick = True
-            button.Checked = IIf(layerSetting.Status = LayerSettingStatusEnum.On, True, False)
+            button.Checked = layerSetting.Status = LayerSettingStatusEnum.On
         End If
         Return button
     End Function
@@ -720,18 +720,18 @@ Public Class LayerSettingsManager
                     For Each item In m_ToolStrip.Items
                         If TypeOf (item) Is ToolStripButton Then
                             If TypeOf (CType(item, ToolStripButton).Tag) Is LayerSetting Then
-                                CType(item, ToolStripButton).Checked = If(CType(CType(item, ToolStripButton).Tag, LayerSetting).Status = LayerSettingStatusEnum.On, 1, 0)
+                                CType(item, ToolStripButton).Checked = CType(CType(item, ToolStripButton).Tag, LayerSetting).Status = LayerSettingStatusEnum.On
                             End If
                         ElseIf TypeOf (item) Is ToolStripDropDownButton AndAlso CType(item, ToolStripDropDownButton).HasDropDownItems = True Then
                             For Each subitem In CType(item, ToolStripDropDownButton).DropDownItems
                                 If TypeOf (subitem) Is ToolStripMenuItem AndAlso TypeOf (CType(subitem, ToolStripMenuItem).Tag) Is LayerSetting Then
-                                    CType(subitem, ToolStripMenuItem).Checked = If(CType(CType(subitem, ToolStripMenuItem).Tag, LayerSetting).Status = LayerSettingStatusEnum.On, 1, 0)
+                                    CType(subitem, ToolStripMenuItem).Checked = CType(CType(subitem, ToolStripMenuItem).Tag, LayerSetting).Status = LayerSettingStatusEnum.On
                                 ElseIf TypeOf (subitem) Is ToolStripButton AndAlso TypeOf (CType(subitem, ToolStripButton).Tag) Is LayerSetting Then
-                                    CType(subitem, ToolStripButton).Checked = If(CType(CType(subitem, ToolStripButton).Tag, LayerSetting).Status = LayerSettingStatusEnum.On, 1, 0)
+                                    CType(subitem, ToolStripButton).Checked = CType(CType(subitem, ToolStripButton).Tag, LayerSetting).Status = LayerSettingStatusEnum.On
                                 ElseIf TypeOf (subitem) Is ToolStripDropDownButton AndAlso CType(subitem, ToolStripDropDownButton).HasDropDownItems = True Then
                                     For Each subSubItem In CType(subitem, ToolStripDropDownButton).DropDownItems
                                         If TypeOf (subSubItem) Is ToolStripMenuItem AndAlso TypeOf (CType(subSubItem, ToolStripMenuItem).Tag) Is LayerSetting Then
-                                            CType(subSubItem, ToolStripMenuItem).Checked = If(CType(CType(subSubItem, ToolStripMenuItem).Tag, LayerSetting).Status = LayerSettingStatusEnum.On, 1, 0)
+                                            CType(subSubItem, ToolStripMenuItem).Checked = CType(CType(subSubItem, ToolStripMenuItem).Tag, LayerSetting).Status = LayerSettingStatusEnum.On
                                         End If
                                     Next
                                     ToolStripGroupClosed(CType(subitem, ToolStripDropDownButton))
