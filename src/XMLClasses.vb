@@ -248,10 +248,9 @@ Public Class XLMLRow
         If RowNode.HasChildNodes Then
             For Each lNodeChild In RowNode.ChildNodes
                 If lNodeChild.NodeType = Xml.XmlNodeType.Element AndAlso lNodeChild.Name = "Cell" Then
+                    ' LastIndex is handed to the constructor, as an unindexed cell derives its
+                    ' index from it.
                     lNodeCell = New XLMLCell(lNodeChild, Me, pXLMLDoc, lLastIndex)
-                    ' Set before CellIndex is read below, as an unindexed cell derives its index
-                    ' from it.
-                    lNodeCell.LastIndex = lLastIndex
                     'übernehmen, da neue Zelle in vorhandene Row aufnehmen.
                     Try
                         ' A cell with index -1 is skipped. Any exception from Add is swallowed,
