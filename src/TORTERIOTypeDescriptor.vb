@@ -7,7 +7,7 @@ Imports System.ComponentModel
 Imports System.Collections
 Imports System.Reflection
 
-<System.Serializable(), TypeConverter(GetType(ExpandableObjectConverter))> Public Class TORTERIOTypeDescriptor
+<System.Serializable(), TypeConverter("ExpandableObjectConverter")> Public Class TORTERIOTypeDescriptor
 
     Implements ICustomTypeDescriptor
 

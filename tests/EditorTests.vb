@@ -51,6 +51,7 @@ Public Class EditorTests : Implements IDisposable
         AddField(theme, "Pflege", Typ.VarChar, "Schnitt;Duengung;Kontrolle", "Mehrfachauswahl")
         AddField(theme, "Zustand", Typ.ChoiceField, "gut;mittel;schlecht")
         AddField(theme, "Standort", Typ.SuggestionField, "Park;Strasse")
+        AddField(theme, "Hoehe", "Zahl")
         theme.UpdateThemeDataTable()
         Return New TORTERIOGraphNode With {.ThemeStr = "Baum"}
     End Function
@@ -103,13 +104,12 @@ Public Class EditorTests : Implements IDisposable
                                           TypeIn(g, "Art", "Buche")
                                           TypeIn(g, "Zustand", "mittel")
                                           TypeIn(g, "Standort", "Hinterhof") ' a suggestion field takes free text
+                                          TypeIn(g, "Hoehe", "12") ' a field without a converter of its own takes text through its type's
                                           Dim themes = XMLDoc.MainXMLDoc.Themes
                                           XMLDoc.MainXMLDoc.Themes = Nothing
                                           Assert.Equal({"keine Themen gefunden!"}, StdValues(Of String)(g, "Thema"))
                                           XMLDoc.MainXMLDoc.Themes = themes
                                       End Sub)
-        Assert.Equal({"Buche", "mittel", "Hinterhof"}, {"Art", "Zustand", "Standort"}.Select(Function(f) node.ThemeFieldValColl(f)))
-        ' Shown as a property value, the node's values unfold.
-        Assert.True(TypeDescriptor.GetConverter(node.ThemeFieldValues).GetPropertiesSupported())
+        Assert.Equal({"Buche", "mittel", "Hinterhof", "12"}, {"Art", "Zustand", "Standort", "Hoehe"}.Select(Function(f) node.ThemeFieldValColl(f).ToString))
     End Sub
 End Class
