@@ -110,6 +110,6 @@ Public Class EditorTests : Implements IDisposable
                                           Assert.Equal({"keine Themen gefunden!"}, StdValues(Of String)(g, "Thema"))
                                           XMLDoc.MainXMLDoc.Themes = themes
                                       End Sub)
-        Assert.Equal({"Buche", "mittel", "Hinterhof", "12"}, {"Art", "Zustand", "Standort", "Hoehe"}.Select(Function(f) node.ThemeFieldValColl(f).ToString))
+        Assert.Equal({"Buche", "mittel", "Hinterhof", "12"}, {"Art", "Zustand", "Standort", "Hoehe"}.Select(Function(f) node.ThemeFieldValColl(f)))
     End Sub
 End Class
